@@ -53,13 +53,13 @@ SELECT P.*,
        IFNULL(A.AliquotaIVA, 0) AS AliquotaIVA,
        CASE WHEN P.PrezzoAcq = 0 THEN 0 ELSE ROUND((P.PrezzoVend - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico,
        CASE WHEN P.PrezzoVend = 0 THEN 0 ELSE ROUND((P.PrezzoVend - P.PrezzoAcq) * 100.0 / P.PrezzoVend, 2) END AS PercMargine,
-       CASE WHEN P.PrezzoAcq = 0 THEN 0 ELSE ROUND((P.PrezzoVend2 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico2,
+       CASE WHEN P.PrezzoAcq = 0 OR P.PrezzoVend2 = 0 THEN 0 ELSE ROUND((P.PrezzoVend2 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico2,
        CASE WHEN P.PrezzoVend2 = 0 THEN 0 ELSE ROUND((P.PrezzoVend2 - P.PrezzoAcq) * 100.0 / P.PrezzoVend2, 2) END AS PercMargine2,
-       CASE WHEN P.PrezzoAcq = 0 THEN 0 ELSE ROUND((P.PrezzoVend3 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico3,
+       CASE WHEN P.PrezzoAcq = 0 OR P.PrezzoVend3 = 0 THEN 0 ELSE ROUND((P.PrezzoVend3 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico3,
        CASE WHEN P.PrezzoVend3 = 0 THEN 0 ELSE ROUND((P.PrezzoVend3 - P.PrezzoAcq) * 100.0 / P.PrezzoVend3, 2) END AS PercMargine3,
-       CASE WHEN P.PrezzoAcq = 0 THEN 0 ELSE ROUND((P.PrezzoVend4 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico4,
+       CASE WHEN P.PrezzoAcq = 0 OR P.PrezzoVend4 = 0 THEN 0 ELSE ROUND((P.PrezzoVend4 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico4,
        CASE WHEN P.PrezzoVend4 = 0 THEN 0 ELSE ROUND((P.PrezzoVend4 - P.PrezzoAcq) * 100.0 / P.PrezzoVend4, 2) END AS PercMargine4,
-       CASE WHEN P.PrezzoAcq = 0 THEN 0 ELSE ROUND((P.PrezzoVend5 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico5,
+       CASE WHEN P.PrezzoAcq = 0 OR P.PrezzoVend5 = 0 THEN 0 ELSE ROUND((P.PrezzoVend5 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico5,
        CASE WHEN P.PrezzoVend5 = 0 THEN 0 ELSE ROUND((P.PrezzoVend5 - P.PrezzoAcq) * 100.0 / P.PrezzoVend5, 2) END AS PercMargine5
 FROM Articolo_PrezzoVendCluster P
 LEFT JOIN viewArticolo A ON A.IDArt = P.IDArt
@@ -287,20 +287,22 @@ ORDER BY U.IDArt;
 GO
 
 -- New purchase prices from the supplier price lists of the cluster valid on @Data (any supplier
--- when @IDFornitore is -1); per article the list that starts last, then the lowest price.
+-- when @IDFornitore is -1), with the rule of ArtFornPrezziListino.GetValidItemID: a list price
+-- (CodTipo 1) from its start date on, a sell-in (CodTipo 2) within its period; per article the
+-- one started last wins, then the lowest net price.
 CREATE PROCEDURE uspGetPrzListinoGestPolitaPrzVendArt
     @IDClusterPrezzi INT, @IDFornitore INT, @Data DATETIME
 AS
 WITH Listini AS (
     SELECT L.IDArt, L.PrezzoNetto, L.CodForn, L.DescrForn, L.CodArtForn,
-           ROW_NUMBER() OVER (PARTITION BY L.IDArt ORDER BY L.DataInizioValidita DESC, L.PrezzoNetto) AS NumRigaListino
+           ROW_NUMBER() OVER (PARTITION BY L.IDArt ORDER BY L.DataInizioValidita DESC, L.CodTipo DESC, L.PrezzoNetto) AS NumRigaListino
     FROM viewFornitore_Articoli_PrezziListino L
     WHERE L.IDClusterPrezzi = @IDClusterPrezzi
       AND (@IDFornitore = -1 OR L.IDFornitore = @IDFornitore)
-      AND substr(L.DataInizioValidita, 1, 10) <= substr(@Data, 1, 10)
-      AND substr(L.DataFineValidita, 1, 10) >= substr(@Data, 1, 10))
+      AND ((L.CodTipo = 1 AND date(L.DataInizioValidita) <= date(@Data))
+        OR (L.CodTipo = 2 AND date(@Data) BETWEEN date(L.DataInizioValidita) AND date(L.DataFineValidita))))
 SELECT L.IDArt, L.PrezzoNetto AS PrezzoAcq, IFNULL(A.AliquotaIVA, 0) AS AliquotaIVA,
-       L.CodForn, L.DescrForn, L.CodArtForn, A.Descrizione
+       IFNULL(L.CodForn, '') AS CodForn, IFNULL(L.DescrForn, '') AS DescrForn, L.CodArtForn, A.Descrizione
 FROM Listini L
 INNER JOIN viewArticolo A ON A.IDArt = L.IDArt
 WHERE L.NumRigaListino = 1
@@ -354,4 +356,57 @@ FROM Prezzi P
 INNER JOIN Articolo_CodiciCassa C ON C.IDArt = P.IDArt
 WHERE C.Prezzo > 0
 ORDER BY 1, 2, 3;
+GO
+
+-- ---------------------------------------------------------------------------------------
+-- Merge two articles (Articoli.UnisciArticolo): the source's POS and scale codes, supplier links
+-- and the per-store rows the destination lacks move to the destination; with @EreditaPrezziAcq
+-- the destination takes the source's purchase price in each of its clusters and its purchase
+-- history, with @EreditaPrezziVend its sale prices (1..5, recommended) and sale history. The
+-- source is then deleted with its remaining price rows, histories and per-store rows.
+CREATE PROCEDURE uspUnisciArticolo
+    @IDArtSorgente INT, @IDArtDestinazione INT, @EreditaPrezziAcq BIT, @EreditaPrezziVend BIT
+AS
+IF NOT EXISTS (SELECT 1 FROM Articolo WHERE IDArt = @IDArtSorgente) RAISERROR('Articolo sorgente non trovato', 16, 1);
+IF NOT EXISTS (SELECT 1 FROM Articolo WHERE IDArt = @IDArtDestinazione) RAISERROR('Articolo destinazione non trovato', 16, 1);
+IF @IDArtSorgente = @IDArtDestinazione RAISERROR('Articolo sorgente e destinazione coincidono', 16, 1);
+UPDATE Articolo_CodiciCassa SET IDArt = @IDArtDestinazione WHERE IDArt = @IDArtSorgente;
+UPDATE Articolo_CodiciBilancia SET IDArt = @IDArtDestinazione WHERE IDArt = @IDArtSorgente;
+UPDATE Fornitore_Articoli SET IDArt = @IDArtDestinazione WHERE IDArt = @IDArtSorgente;
+UPDATE Articolo_PuntoVendita SET IDArt = @IDArtDestinazione
+WHERE IDArt = @IDArtSorgente
+  AND IDPV NOT IN (SELECT upv.IDPV FROM Articolo_PuntoVendita upv WHERE upv.IDArt = @IDArtDestinazione);
+INSERT INTO Articolo_PrezzoVendCluster (IDClusterPrezzi, IDArt)
+SELECT ups.IDClusterPrezzi, @IDArtDestinazione FROM Articolo_PrezzoVendCluster ups
+WHERE ups.IDArt = @IDArtSorgente AND (@EreditaPrezziAcq = 1 OR @EreditaPrezziVend = 1)
+  AND NOT EXISTS (SELECT 1 FROM Articolo_PrezzoVendCluster upd WHERE upd.IDArt = @IDArtDestinazione AND upd.IDClusterPrezzi = ups.IDClusterPrezzi);
+UPDATE Articolo_PrezzoVendCluster
+SET PrezzoAcq = (SELECT ups.PrezzoAcq FROM Articolo_PrezzoVendCluster ups
+                 WHERE ups.IDArt = @IDArtSorgente AND ups.IDClusterPrezzi = Articolo_PrezzoVendCluster.IDClusterPrezzi)
+WHERE IDArt = @IDArtDestinazione AND @EreditaPrezziAcq = 1
+  AND IDClusterPrezzi IN (SELECT ups.IDClusterPrezzi FROM Articolo_PrezzoVendCluster ups WHERE ups.IDArt = @IDArtSorgente);
+UPDATE Articolo_PrezzoVendCluster
+SET (PrezzoVend, PrezzoVendIvato, PrezzoVend2, PrezzoVendIvato2, PrezzoVend3, PrezzoVendIvato3,
+     PrezzoVend4, PrezzoVendIvato4, PrezzoVend5, PrezzoVendIvato5,
+     PrezzoVendConsigliato, PrezzoVendConsigliatoData, PrezzoVendConsigliatoCodApplicazione) =
+    (SELECT ups.PrezzoVend, ups.PrezzoVendIvato, ups.PrezzoVend2, ups.PrezzoVendIvato2, ups.PrezzoVend3, ups.PrezzoVendIvato3,
+            ups.PrezzoVend4, ups.PrezzoVendIvato4, ups.PrezzoVend5, ups.PrezzoVendIvato5,
+            ups.PrezzoVendConsigliato, ups.PrezzoVendConsigliatoData, ups.PrezzoVendConsigliatoCodApplicazione
+     FROM Articolo_PrezzoVendCluster ups
+     WHERE ups.IDArt = @IDArtSorgente AND ups.IDClusterPrezzi = Articolo_PrezzoVendCluster.IDClusterPrezzi)
+WHERE IDArt = @IDArtDestinazione AND @EreditaPrezziVend = 1
+  AND IDClusterPrezzi IN (SELECT ups.IDClusterPrezzi FROM Articolo_PrezzoVendCluster ups WHERE ups.IDArt = @IDArtSorgente);
+UPDATE Articolo_StoricoPrezziAcq SET IDArt = @IDArtDestinazione
+WHERE IDArt = @IDArtSorgente AND @EreditaPrezziAcq = 1
+  AND NOT EXISTS (SELECT 1 FROM Articolo_StoricoPrezziAcq usa WHERE usa.IDArt = @IDArtDestinazione
+                  AND usa.IDClusterPrezzi = Articolo_StoricoPrezziAcq.IDClusterPrezzi AND usa.Data = Articolo_StoricoPrezziAcq.Data);
+UPDATE Articolo_StoricoPrezziVend SET IDArt = @IDArtDestinazione
+WHERE IDArt = @IDArtSorgente AND @EreditaPrezziVend = 1
+  AND NOT EXISTS (SELECT 1 FROM Articolo_StoricoPrezziVend usv WHERE usv.IDArt = @IDArtDestinazione
+                  AND usv.IDClusterPrezzi = Articolo_StoricoPrezziVend.IDClusterPrezzi AND usv.Data = Articolo_StoricoPrezziVend.Data);
+DELETE FROM Articolo_StoricoPrezziAcq WHERE IDArt = @IDArtSorgente;
+DELETE FROM Articolo_StoricoPrezziVend WHERE IDArt = @IDArtSorgente;
+DELETE FROM Articolo_PrezzoVendCluster WHERE IDArt = @IDArtSorgente;
+DELETE FROM Articolo_PuntoVendita WHERE IDArt = @IDArtSorgente;
+DELETE FROM Articolo WHERE IDArt = @IDArtSorgente;
 GO
