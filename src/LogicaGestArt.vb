@@ -259,9 +259,9 @@ Public Class LogicaGestArt
 
             ' Only today's entries with causale FlussoDati are selected; the causale is
             ' written as its numeric value.
-            Dim rowFilter As String = String.Format("{0} = '{1:yyyyMMdd}' AND {2} = {3:D}", ArtStoricoPrezziVend.FieldNames.Data, Now.Date,
-                                                    ArtStoricoPrezziVend.FieldNames.CodCausale, ArtStoricoPrezziVend.Causale.FlussoDati)
-            Dim rowSort As String = String.Format("{0}, {1}", ArtStoricoPrezziVend.FieldNames.IDArt, ArtStoricoPrezziVend.FieldNames.IDClusterPrezzi)
+            Dim rowFilter As String = String.Format("{0} = '{1:yyyyMMdd}' AND {2} = {3:D}", ArtStoricoPrezziVend.TableField_Data, Now.Date,
+                                                    ArtStoricoPrezziVend.TableField_CodCausale, ArtStoricoPrezziVend.Causale.FlussoDati)
+            Dim rowSort As String = String.Format("{0}, {1}", ArtStoricoPrezziVend.TableField_IDArt, ArtStoricoPrezziVend.TableField_IDClusterPrezzi)
             Dim StoricoPrezziVend As DataTable = BizStoricoPrezziVend.ItemList(Nothing, rowFilter, rowSort)
             Dim NewPrezziVend(), OldPrezziVend() As Decimal
             Dim VarPrezziVend, VarPrezzoBaseDec, VarPrezzoBaseInc As Boolean
@@ -362,9 +362,9 @@ Public Class LogicaGestArt
             BizPrezziVendCluster As New ArtPrezziVendCluster(_DBParams),
             BizStoricoPrezziVend As New ArtStoricoPrezziVend(_DBParams)
 
-            Dim rowFilter As String = String.Format("{0} = '{1:yyyyMMdd}' AND {2} = {3:D}", ArtStoricoPrezziVend.FieldNames.Data, Now.Date,
-                                                    ArtStoricoPrezziVend.FieldNames.CodCausale, ArtStoricoPrezziVend.Causale.PrezzoConsCeDi)
-            Dim rowSort As String = String.Format("{0}, {1}", ArtStoricoPrezziVend.FieldNames.IDArt, ArtStoricoPrezziVend.FieldNames.IDClusterPrezzi)
+            Dim rowFilter As String = String.Format("{0} = '{1:yyyyMMdd}' AND {2} = {3:D}", ArtStoricoPrezziVend.TableField_Data, Now.Date,
+                                                    ArtStoricoPrezziVend.TableField_CodCausale, ArtStoricoPrezziVend.Causale.PrezzoConsCeDi)
+            Dim rowSort As String = String.Format("{0}, {1}", ArtStoricoPrezziVend.TableField_IDArt, ArtStoricoPrezziVend.TableField_IDClusterPrezzi)
             Dim StoricoPrezziVend As DataTable = BizStoricoPrezziVend.ItemList(Nothing, rowFilter, rowSort)
             Dim PrzCons As Decimal
             Dim VarPrezzoBaseDec, VarPrezzoBaseInc As Boolean
@@ -527,7 +527,7 @@ Public Class LogicaGestArt
             BizPrezziVendCluster As New ArtPrezziVendCluster(_DBParams),
             BizEtichetteCodaStampa As New ArtEtichetteCodaStampa(_DBParams)
 
-            Dim rowFilter As String = String.Format("{0} = {1}", Articoli.FieldNames.IDGruppoArt, IDGruppoArt)
+            Dim rowFilter As String = String.Format("{0} = {1}", ArticoloFields.IDGruppoArt.Name, IDGruppoArt)
             Dim artPrezzoVendCluster As ArtPrezziVendCluster.ArtPrezzoVendCluster
             Dim newBaseSalePrice, oldBaseSalePrice As Boolean         ' FLAG PER INDICARE CHE IL PREZZO BASE E' DIMINUITO O AUMENTATO
 
@@ -1486,7 +1486,7 @@ Public Class LogicaGestArt
                                  artPrezzoVendCluster_Old.PrezzoVendIvato5}
 
                 If CheckVarPrzVend(newPrezziVend, oldPrezziVend) Then
-                    UpdStoricoPrzVend(IDClusterPrezzi, IDArt, ArtStoricoPrezziVend.Causale.Manuale,
+                    UpdStoricoPrzVend(IDClusterPrezzi, IDArt, ArtStoricoPrezziVend.Causale.ModificaManualeArticolo,
                                       newPrezziVend, Nothing, Nothing, Nothing)
                 End If
 

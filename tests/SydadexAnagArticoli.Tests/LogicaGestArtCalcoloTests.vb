@@ -1,0 +1,4 @@
+Imports Xunit
+
+Public Class LogicaGestArtCalcoloTests
+End Class
