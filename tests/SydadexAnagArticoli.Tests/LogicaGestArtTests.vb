@@ -132,7 +132,7 @@ Public Class LogicaGestArtTests
         Assert.Null(DS.Tables("Principale").Rows.Find({D2, 1, -1}))
         Dim Riga As DataRow = DS.Tables("Principale").Rows.Find({D1, 1, -1})
         Assert.Equal({2.3D, 15D, 2.875D, 3.5075D}, {CDec(Riga("NewPrezzoAcq")), CDec(Riga("PercDeltaPrezzoAcq")), CDec(Riga("PrezzoVend")), CDec(Riga("PrezzoVendIvatoNew"))})
-        Assert.Equal("F1", Riga("CodForn"))
+        Assert.Equal("F1", Riga("CodForn").ToString())
         Dim Alt2 As DataRow = Riga.GetChildRows("Info-AlternativePrices").Single(Function(r) CInt(r("CodPrezzo")) = 2)
         Assert.Equal(2.806D, CDec(Alt2("PrezzoVendIvatoNew")))
 
@@ -150,11 +150,12 @@ Public Class LogicaGestArtTests
     Public Sub SessioneDaListinoFornitoreSoloAcquistoEPropagazione()
         Dim L1 As Integer = NuovoArticolo(P, "LG09"), L2 As Integer = NuovoArticolo(P, "LG10")
         Prezzo(P, L1, 1, 8D, 12D) : Prezzo(P, L2, 1, 4D, 5D) : Prezzo(P, L2, 2, 4D, 5D)
-        For Each L In {(L1, 10D), (L2, 5D)}
-            Sql(P, String.Format("INSERT INTO Fornitore_Articoli (IDFornitore, IDArt, CodArtForn) VALUES (1, {0}, 'FL{0}')", L.Item1))
-            Sql(P, String.Format("INSERT INTO Fornitore_Articoli_PrezziListino (IDArtForn, IDClusterPrezzi, CodTipo, Prezzo, DataInizioValidita) " &
-                                 "SELECT IDArtForn, 1, 1, {1}, '2025-01-01 00:00:00.000' FROM Fornitore_Articoli WHERE IDArt = {0}", L.Item1, L.Item2))
-        Next
+        Dim Listino = Sub(IDArt As Integer, Prezzo As Decimal)
+                          Sql(P, String.Format("INSERT INTO Fornitore_Articoli (IDFornitore, IDArt, CodArtForn) VALUES (1, {0}, 'FL{0}')", IDArt))
+                          Sql(P, String.Format("INSERT INTO Fornitore_Articoli_PrezziListino (IDArtForn, IDClusterPrezzi, CodTipo, Prezzo, DataInizioValidita) " &
+                                               "SELECT IDArtForn, 1, 1, {1}, '2025-01-01 00:00:00.000' FROM Fornitore_Articoli WHERE IDArt = {0}", IDArt, Prezzo))
+                      End Sub
+        Listino(L1, 10D)
         Dim Logica As New LogicaGestArt(P)
 
         ' Without recalculation the sale price stays and the markup follows the new purchase price.
@@ -168,6 +169,7 @@ Public Class LogicaGestArtTests
         Assert.Equal(0, Storico("Articolo_StoricoPrezziVend", L1))
 
         ' L1 is now up to date; L2 is saved to every cluster.
+        Listino(L2, 5D)
         DS = Logica.GetInfoGestPrzVendArt(1, 1, #2/1/2025#, True, False, 2)
         Assert.Equal({L2}, DS.Tables("Principale").Rows.Cast(Of DataRow).Select(Function(r) CInt(r("IDArt"))).Distinct().ToArray())
         Logica.SalvaPrezziVendArt(#2/1/2025#, DS, 1, 1, PropagaPrezziVenditaTraCluster:=True)
@@ -213,7 +215,7 @@ Public Class LogicaGestArtTests
             Storico = S.ItemListSchema()
             Call New LogicaGestArt(P).UpdStoricoPrzVend(Nuovi, Vecchi, SPV.Causale.ModificaManualeArticolo, Storico, Causali, CP.ItemList())
         End Using
-        Assert.Equal("Manuale", Storico.Rows.Cast(Of DataRow).Single()("DescrCausale"))
+        Assert.Equal("Manuale", Storico.Rows.Cast(Of DataRow).Single()("DescrCausale").ToString())
         Assert.Equal(1, Me.Storico("Articolo_StoricoPrezziVend", H, "IDClusterPrezzi = 1 AND PrezzoVendIvato = 2.5"))
 
         Call New LogicaGestArt(P).UpdStoricoPrzAcq(Nuovi, Vecchi, ArticoloStoricoPrezziAcq.Causale.ModificaManualeArticolo, #4/1/2025#)
