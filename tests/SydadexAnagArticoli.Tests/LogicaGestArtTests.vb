@@ -125,6 +125,8 @@ Public Class LogicaGestArtTests
         Sql(P, "INSERT INTO DocAcqTestata (IDPV, IDFornitore, Data) VALUES (1, 1, '2025-03-01 00:00:00.000')")
         Sql(P, String.Format("INSERT INTO DocAcqRighe (IDDocAcqTestata, IDArt, CodArtForn, PrezzoAcq) SELECT MAX(IDDocAcqTestata), {0}, 'FD1', 2.3 FROM DocAcqTestata", D1))
         Sql(P, String.Format("INSERT INTO DocAcqRighe (IDDocAcqTestata, IDArt, CodArtForn, PrezzoAcq) SELECT MAX(IDDocAcqTestata), {0}, 'FD2', 1 FROM DocAcqTestata", D2))
+        Sql(P, String.Format("INSERT INTO Articolo_CodiciCassa (IDArt, Codice, NumPezzi, Prezzo, ScontoVal) VALUES ({0}, 'LG07X6', 6, 18.3, 1)", D1))
+        Dim IDCodice As Integer = CInt(Sql(P, "SELECT IDArtCodCassa FROM Articolo_CodiciCassa WHERE Codice = 'LG07X6'"))
         Dim Logica As New LogicaGestArt(P)
 
         ' With recalculation the markup (25%) stays; an unchanged purchase price drops the row.
@@ -136,7 +138,14 @@ Public Class LogicaGestArtTests
         Dim Alt2 As DataRow = Riga.GetChildRows("Info-AlternativePrices").Single(Function(r) CInt(r("CodPrezzo")) = 2)
         Assert.Equal(2.806D, CDec(Alt2("PrezzoVendIvatoNew")))
 
+        ' The six-pack POS code: its cost is six new unit costs, its markup (25%) stays.
+        Dim Codice As DataRow = DS.Tables("Principale").Rows.Find({D1, 2, IDCodice})
+        Assert.Equal({13.8D, 21.045D}, {CDec(Codice("NewPrezzoAcq")), CDec(Codice("PrezzoVendIvatoNew"))})
+
         Logica.SalvaPrezziVendArt(#3/1/2025#, DS, 1, 1)
+        Using Codici As New ArtCodiciCassa(P)
+            Assert.Equal({21.045D, 0D}, {Codici.GetItem(IDCodice).Prezzo, Codici.GetItem(IDCodice).ScontoVal})
+        End Using
         Dim Salvato = Item(D1, 1)
         Assert.Equal({2.3D, 3.5075D, 2.806D}, {Salvato.PrezzoAcq, Salvato.PrezzoVendIvato, Salvato.PrezzoVendIvato2})
         Assert.Equal(3.5075D, Item(D1, 2).PrezzoVendIvato)      ' the other cluster had no price
