@@ -217,12 +217,10 @@ Public Class LogicaGestArtTests
         Dim Riga As DataRow = Nuovi.Rows.Find({1, H})
         Riga("PrezzoVendIvato") = 2.5D : Riga("PrezzoAcq") = 1.2D : Riga("InfoPrezzoAcq") = "1.3|0.1|0|0|5||x|0||FH"
 
-        Dim Storico As DataTable, Causali As New DataTable
-        Causali.Columns.Add("Codice", GetType(Integer)) : Causali.Columns.Add("Descrizione", GetType(String))
-        Causali.Rows.Add(1, "Manuale")
-        Using S As New SPV(P), CP As New Sydadex.Anag.ClusterPrezzi(P)
+        Dim Storico As DataTable, T = Tabelle(P)
+        Using S As New SPV(P)
             Storico = S.ItemListSchema()
-            Call New LogicaGestArt(P).UpdStoricoPrzVend(Nuovi, Vecchi, SPV.Causale.ModificaManualeArticolo, Storico, Causali, CP.ItemList())
+            Call New LogicaGestArt(P).UpdStoricoPrzVend(Nuovi, Vecchi, SPV.Causale.ModificaManualeArticolo, Storico, T.Causali, T.Cluster)
         End Using
         Assert.Equal("Manuale", Storico.Rows.Cast(Of DataRow).Single()("DescrCausale").ToString())
         Assert.Equal(1, Me.Storico("Articolo_StoricoPrezziVend", H, "IDClusterPrezzi = 1 AND PrezzoVendIvato = 2.5"))

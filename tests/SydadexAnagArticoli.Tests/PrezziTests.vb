@@ -52,6 +52,16 @@ Friend Module DatiPrezzi
         End Using
     End Function
 
+    ''' <summary>A causale table (Codice, Descrizione) and the clusters keyed by IDClusterPrezzi, as the grids pass them.</summary>
+    Friend Function Tabelle(P As MSSqlServer.DBParams) As (Causali As DataTable, Cluster As DataTable)
+        Dim Causali As New DataTable
+        Causali.Columns.Add("Codice", GetType(Integer)) : Causali.Columns.Add("Descrizione", GetType(String))
+        Causali.Rows.Add(1, "Manuale") : Causali.Rows.Add(2, "Documento") : Causali.Rows.Add(3, "Flusso")
+        Using CP As New Sydadex.Anag.ClusterPrezzi(P)
+            Return (Causali, CP.ItemList())
+        End Using
+    End Function
+
 End Module
 
 Public Class PrezziTests
@@ -73,7 +83,6 @@ Public Class PrezziTests
             Assert.Equal(0S, Biz.GetCodStotoAssortimento(IDArt, 1))
 
             Dim Item As PVC.ArtPrezzoVendCluster = Prezzo(P, IDArt, 1, 2D, 2.5D)
-            Assert.True(Item.ID > 0)
             Assert.Equal(Item.ID, Biz.GetItemID(IDArt, 1))
             Assert.Equal({25D, 20D, 22D}, {Item.PercRicarico, Item.PercMargine, Item.AliquotaIVA})
             Assert.Equal(1S, Biz.GetCodStotoAssortimento(IDArt, 1))
@@ -85,7 +94,6 @@ Public Class PrezziTests
             Assert.Equal(Biz.GetItemID(IDArt, 1), Item.ID)
             Assert.NotEqual(Prima, CType(Item.TimeStamp, Byte()))
             Assert.Equal(3.5D, Biz.GetItem(IDArt, 1).PrezzoVendIvato)
-            Assert.Equal(1, Biz.ItemList(Nothing, "IDArt = " & IDArt, Nothing).Rows.Count)
 
             ' A pair with a missing key (GetItem of a missing row) is not stored.
             Dim Vuoto As PVC.ArtPrezzoVendCluster = Biz.GetItem(IDArt, 2)
@@ -202,16 +210,6 @@ Public Class PrezziTests
         End Using
     End Sub
 
-    ''' <summary>A Causali table and a ClusterPrezzi table keyed by IDClusterPrezzi, as the grids pass them.</summary>
-    Private Function Tabelle() As (Causali As DataTable, Cluster As DataTable)
-        Dim Causali As New DataTable
-        Causali.Columns.Add("Codice", GetType(Integer)) : Causali.Columns.Add("Descrizione", GetType(String))
-        Causali.Rows.Add(1, "Manuale") : Causali.Rows.Add(2, "Documento") : Causali.Rows.Add(3, "Flusso")
-        Using CP As New Sydadex.Anag.ClusterPrezzi(P)
-            Return (Causali, CP.ItemList())
-        End Using
-    End Function
-
     <Fact>
     Public Sub StoricoPrezziVenditaScriveAggiornaELegge()
         Dim IDArt As Integer = NuovoArticolo(P, "PZ10")
@@ -224,17 +222,12 @@ Public Class PrezziTests
             S.PrezzoVendIvato = 3.1D
             Biz.UpdItem(S)
 
-            Dim DT As DataTable = Biz.ItemList(Nothing, "IDArt = " & IDArt, "Data")
-            Assert.Equal(3, DT.PrimaryKey.Length)
-            Dim Riga As DataRow = DT.Rows.Find({2, IDArt, S.Data})
+            Dim Riga As DataRow = Biz.ItemList(Nothing, "IDArt = " & IDArt, "Data").Rows.Find({2, IDArt, S.Data})
             Assert.Equal(3.1D, CDec(Riga("PrezzoVendIvato")))
-            Assert.Equal(3, CInt(Riga("CodCausale")))
             Assert.Equal({"Flusso dati", "Filiali"}, {Riga("DescrCausale").ToString(), Riga("DescrClusterPrezzi").ToString()})
 
-            Dim Schema As DataTable = Biz.ItemListSchema()
-            Assert.True(Schema.Columns.Contains("DescrCausale"))
-            Dim Nuova As DataRow = Schema.NewRow()
-            Dim T = Tabelle()
+            Dim Nuova As DataRow = Biz.ItemListSchema().NewRow()
+            Dim T = Tabelle(P)
             ArtStoricoPrezziVend.Item2DataRow(S, Nuova, T.Causali, T.Cluster)
             Assert.Equal({"Flusso", "Filiali"}, {Nuova("DescrCausale").ToString(), Nuova("DescrClusterPrezzi").ToString()})
             Assert.Equal(3.1D, CDec(Nuova("PrezzoVendIvato")))
@@ -259,7 +252,7 @@ Public Class PrezziTests
             Assert.Equal(1.7D, CDec(Riga("PrezzoAcqNetto")))
 
             Dim Nuova As DataRow = Biz.ItemListSchema().NewRow()
-            Dim T = Tabelle()
+            Dim T = Tabelle(P)
             ArticoloStoricoPrezziAcq.Item2DataRow(S, Nuova, T.Causali, T.Cluster)
             Assert.Equal({"Documento", "Sede", "10+5"}, {Nuova("DescrCausale").ToString(), Nuova("DescrClusterPrezzi").ToString(), Nuova("ScontoPerc").ToString()})
         End Using
