@@ -18,22 +18,16 @@ Public Class LogicaGestArtTests
     End Sub
 
     Private Function Item(IDArt As Integer, IDCluster As Integer) As PVC.ArtPrezzoVendCluster
-        Using Biz As New PVC(P)
-            Return Biz.GetItem(IDArt, IDCluster)
-        End Using
+        Using Biz As New PVC(P) : Return Biz.GetItem(IDArt, IDCluster) : End Using
     End Function
 
     Private Function Chiuso(IDArt As Integer) As Integer
-        Using Biz As New Articoli(P)
-            Biz.SetArtStatus(IDArt, Articolo_CodStato.Chiuso)
-        End Using
+        Using Biz As New Articoli(P) : Biz.SetArtStatus(IDArt, Articolo_CodStato.Chiuso) : End Using
         Return IDArt
     End Function
 
     Private Function Stato(IDArt As Integer) As Articolo_CodStato
-        Using Biz As New Articoli(P)
-            Return Biz.GetItem(IDArt).CodStato
-        End Using
+        Using Biz As New Articoli(P) : Return Biz.GetItem(IDArt).CodStato : End Using
     End Function
 
     ''' <summary>The shelf-label reasons queued for the article: price down, price up.</summary>
@@ -123,8 +117,8 @@ Public Class LogicaGestArtTests
         Dim D1 As Integer = Chiuso(NuovoArticolo(P, "LG07")), D2 As Integer = NuovoArticolo(P, "LG08")
         Prezzo(P, D1, 1, 2D, 2.5D, 3.05D, 2.44D) : Prezzo(P, D1, 2, 2D, 0D, 0D) : Prezzo(P, D2, 1, 1D, 1.5D)
         Sql(P, "INSERT INTO DocAcqTestata (IDPV, IDFornitore, Data) VALUES (1, 1, '2025-03-01 00:00:00.000')")
-        Sql(P, String.Format("INSERT INTO DocAcqRighe (IDDocAcqTestata, IDArt, CodArtForn, PrezzoAcq) SELECT MAX(IDDocAcqTestata), {0}, 'FD1', 2.3 FROM DocAcqTestata", D1))
-        Sql(P, String.Format("INSERT INTO DocAcqRighe (IDDocAcqTestata, IDArt, CodArtForn, PrezzoAcq) SELECT MAX(IDDocAcqTestata), {0}, 'FD2', 1 FROM DocAcqTestata", D2))
+        Sql(P, String.Format("INSERT INTO DocAcqRighe (IDDocAcqTestata, IDArt, CodArtForn, PrezzoAcq) SELECT MAX(IDDocAcqTestata), {0}, 'FD1', 2.3 FROM DocAcqTestata " &
+                             "UNION ALL SELECT MAX(IDDocAcqTestata), {1}, 'FD2', 1 FROM DocAcqTestata", D1, D2))
         Sql(P, String.Format("INSERT INTO Articolo_CodiciCassa (IDArt, Codice, NumPezzi, Prezzo, ScontoVal) VALUES ({0}, 'LG07X6', 6, 18.3, 1)", D1))
         Dim IDCodice As Integer = CInt(Sql(P, "SELECT IDArtCodCassa FROM Articolo_CodiciCassa WHERE Codice = 'LG07X6'"))
         Dim Logica As New LogicaGestArt(P)

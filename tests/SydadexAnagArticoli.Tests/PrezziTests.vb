@@ -141,23 +141,6 @@ Public Class PrezziTests
     End Sub
 
     <Fact>
-    Public Sub UltimoPrezzoAcquistoDelPuntoVendita()
-        Dim IDArt As Integer = NuovoArticolo(P, "PZ05")
-        Using Storico As New ArticoloStoricoPrezziAcq(P)
-            For Each D In {(#1/10/2025#, 1.5D), (#2/10/2025#, 1.8D)}
-                Dim S As New ArticoloStoricoPrezziAcq.ArticoloStoricoPrezzoAcq
-                S.SetDefault() : S.IDClusterPrezzi = 1 : S.IDArt = IDArt : S.Data = D.Item1 : S.PrezzoAcq = D.Item2
-                Storico.AddItem(S)
-            Next
-        End Using
-        Using Biz As New PVC(P)
-            Assert.Equal(1.5D, Biz.GetUltimoPrezzoAcq(1, IDArt, #1/31/2025#))
-            Assert.Equal(1.8D, Biz.GetUltimoPrezzoAcq(1, IDArt, #2/10/2025#))
-            Assert.Equal(0D, Biz.GetUltimoPrezzoAcq(1, IDArt, #1/1/2025#))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub PrezziDelleOfferteArticoloGruppoEVariazioni()
         Sql(P, "INSERT INTO GruppoArticoli (Codice) VALUES ('GOF')")
         Dim IDGruppo As Integer = CInt(Sql(P, "SELECT MAX(IDGruppoArt) FROM GruppoArticoli"))
@@ -250,6 +233,10 @@ Public Class PrezziTests
             Assert.Equal({"10+5", "1/10", "F-11", "Fornitore Uno", "Documento di acquisto"},
                          {"ScontoPerc", "ScontoMerce", "CodArtForn", "DescrForn", "DescrCausale"}.Select(Function(c) Riga(c).ToString()).ToArray())
             Assert.Equal(1.7D, CDec(Riga("PrezzoAcqNetto")))
+            ' The store's last purchase price on a date comes from this history (store 1 is in cluster 1).
+            Using PV As New PVC(P)
+                Assert.Equal({2D, 0D}, {PV.GetUltimoPrezzoAcq(1, IDArt, #3/31/2025#), PV.GetUltimoPrezzoAcq(1, IDArt, #2/28/2025#)})
+            End Using
 
             Dim Nuova As DataRow = Biz.ItemListSchema().NewRow()
             Dim T = Tabelle(P)
