@@ -1,0 +1,611 @@
+' A stand-in for SQL Server: the SQLite database, the scripts, stored procedures and statements.
+Imports System.IO
+Imports System.Text.RegularExpressions
+Imports Microsoft.Data.Sqlite
+
+''' <summary>An error that reaches the client as an ERROR token (SqlException).</summary>
+Public Class SqlError
+    Inherits Exception
+    Public Number As Integer, Severity As Integer, ProcName As String
+    Public Sub New(msg As String, Optional number As Integer = 50000, Optional severity As Integer = 16, Optional procName As String = "")
+        MyBase.New(msg)
+        Me.Number = number : Me.Severity = severity : Me.ProcName = procName
+    End Sub
+End Class
+
+Public Class StoredProc
+    Public Name As String
+    Public Params As New List(Of ProcParam)
+    Public Body As List(Of String)
+End Class
+
+Public Class ProcParam
+    Public Name As String, TypeName As String, DefaultExpr As String, IsOutput As Boolean
+End Class
+
+''' <summary>The database: one SQLite file per server, built from the scripts; runs batches and procedures.</summary>
+Public Class ScriptRunner
+    Implements IDisposable
+
+    Public ReadOnly SyncRoot As New Object()
+    Public ReadOnly Procs As New Dictionary(Of String, StoredProc)(StringComparer.OrdinalIgnoreCase)
+    Public ReadOnly Rewriter As New SqlRewriter()
+    Public ReadOnly LoadErrors As New List(Of String)
+    Private ReadOnly conn As SqliteConnection
+    Private ReadOnly dbFile As String
+    Private ReadOnly typeHints As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly bigIdentity As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly tableTypes As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
+    Private columnTypes As Dictionary(Of String, String)
+    Private ReadOnly rewriteCache As New Dictionary(Of String, String)
+    Private loaded As Boolean
+    Private rowVersion As Long = 2000
+
+    Public Sub New(scriptsFolder As String)
+        dbFile = Path.Combine(Path.GetTempPath(), "standin-" & Guid.NewGuid().ToString("N") & ".db")
+        conn = New SqliteConnection("Data Source=" & dbFile & ";Pooling=False")
+        conn.Open()
+        conn.CreateFunction("rv_next", Function() NextRowVersion(), False)
+        NonQuery("PRAGMA journal_mode=MEMORY; PRAGMA synchronous=OFF;")
+        Rewriter.ColumnType = AddressOf ColumnTypeByName
+        If scriptsFolder IsNot Nothing Then LoadScripts(scriptsFolder)
+        loaded = True
+    End Sub
+
+    Private Function NextRowVersion() As Byte()
+        rowVersion += 1
+        Dim b = BitConverter.GetBytes(rowVersion) : Array.Reverse(b)
+        Return b
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SyncLock SyncRoot
+            conn.Dispose()
+            Try : File.Delete(dbFile) : Catch : End Try
+        End SyncLock
+    End Sub
+
+    Private Sub NonQuery(sql As String)
+        Using cmd = conn.CreateCommand()
+            cmd.CommandText = sql
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+#Region " Scripts"
+    Private Sub LoadScripts(folder As String)
+        Dim files = Directory.GetFiles(folder, "*.sql").OrderBy(Function(f) Path.GetFileName(f), StringComparer.Ordinal)
+        For Each f In files
+            Dim text = File.ReadAllText(f)
+            For Each m As Match In Regex.Matches(text, "^\s*--#TYPE\s+(\S+)\s+(.+?)\s*$", RegexOptions.Multiline)
+                typeHints(m.Groups(1).Value) = m.Groups(2).Value
+            Next
+            For Each batch In Regex.Split(text, "^\s*GO\s*;?\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+                If SqlRewriter.Join(SqlRewriter.Lex(batch).Where(Function(t) t.Kind <> TokKind.Space)).Trim() = "" Then Continue For
+                Try
+                    RunScriptBatch(batch)
+                Catch ex As Exception
+                    Dim msg = Path.GetFileName(f) & ": " & ex.Message & " in: " & Left(batch.Trim(), 200)
+                    LoadErrors.Add(msg)
+                    Console.Error.WriteLine("SqlServerStandIn script error: " & msg)
+                End Try
+            Next
+        Next
+        ' ROWVERSION columns: a new database-wide value on every insert and update
+        For Each t In TableNames()
+            For Each kv In TableColumns(t)
+                Dim u = kv.Value.ToUpperInvariant()
+                If u = "ROWVERSION" OrElse u = "TIMESTAMP" Then
+                    For Each ev In {"INSERT", "UPDATE"}
+                        NonQuery(String.Format("CREATE TRIGGER ""rv_{0}_{1}_{2}"" AFTER {0} ON ""{1}"" BEGIN UPDATE ""{1}"" SET ""{2}"" = rv_next() WHERE rowid = NEW.rowid; END", ev, t, kv.Key))
+                    Next
+                End If
+            Next
+        Next
+    End Sub
+
+    Private Sub RunScriptBatch(batch As String)
+        Dim toks = SqlRewriter.Lex(batch).Where(Function(t) t.Kind <> TokKind.Space).ToList()
+        Dim k = 0
+        If toks(0).Is_("CREATE") OrElse toks(0).Is_("ALTER") Then k = 1
+        If toks(k).Is_("OR") Then k += 2
+        If k > 0 AndAlso (toks(k).Is_("PROCEDURE") OrElse toks(k).Is_("PROC")) Then
+            DefineProc(batch)
+        ElseIf k > 0 AndAlso toks(k).Is_("FUNCTION") Then
+            DefineFunction(batch)
+        Else
+            If k > 0 AndAlso toks(k).Is_("TABLE") Then batch = SqlRewriter.TableDdl(batch, bigIdentity)
+            NonQuery(Rewriter.Rewrite(batch))
+            tableTypes.Clear() : columnTypes = Nothing
+        End If
+    End Sub
+
+    ''' <summary>Header tokens up to the top-level AS: name and parameter list.</summary>
+    Private Function SplitHeader(batch As String, ByRef name As String, ByRef paramText As String, ByRef afterAs As String) As Boolean
+        Dim toks = SqlRewriter.Lex(batch)
+        Dim i = SqlRewriter.NextTok(toks, 0)
+        i = SqlRewriter.NextTok(toks, i + 1) ' CREATE PROCEDURE|FUNCTION
+        If toks(i).Is_("OR") Then i = SqlRewriter.NextTok(toks, SqlRewriter.NextTok(toks, i + 1) + 1)
+        i = SqlRewriter.NextTok(toks, i + 1)
+        name = toks(i).Text.Trim("["c, "]"c)
+        Dim nx = SqlRewriter.NextTok(toks, i + 1)
+        If name.Equals("dbo", StringComparison.OrdinalIgnoreCase) AndAlso toks(nx).Text = "." Then
+            i = SqlRewriter.NextTok(toks, nx + 1) : name = toks(i).Text.Trim("["c, "]"c)
+        End If
+        Dim d = 0, j = i + 1
+        While j < toks.Count
+            If toks(j).Kind = TokKind.LParen Then d += 1
+            If toks(j).Kind = TokKind.RParen Then d -= 1
+            If d = 0 AndAlso toks(j).Is_("AS") Then Exit While
+            j += 1
+        End While
+        paramText = SqlRewriter.Join(toks.GetRange(i + 1, j - i - 1)).Trim()
+        afterAs = SqlRewriter.Join(toks.GetRange(j + 1, toks.Count - j - 1)).Trim()
+        Return True
+    End Function
+
+    Private Shared Function ParseParams(text As String) As List(Of ProcParam)
+        Dim r As New List(Of ProcParam)
+        If text.StartsWith("(") AndAlso text.EndsWith(")") Then text = text.Substring(1, text.Length - 2)
+        For Each p In SqlRewriter.SplitTop(text, TokKind.Comma)
+            If p = "" Then Continue For
+            Dim m = Regex.Match(p, "^(@\w+)\s+(?:AS\s+)?(\w+(?:\s*\([^)]*\))?)\s*(?:=\s*(.*?))?\s*(OUTPUT|OUT)?\s*(READONLY)?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            If Not m.Success Then Throw New SqlError("Cannot parse parameter: " & p)
+            r.Add(New ProcParam With {.Name = m.Groups(1).Value, .TypeName = m.Groups(2).Value,
+                  .DefaultExpr = If(m.Groups(3).Success AndAlso m.Groups(3).Value <> "", m.Groups(3).Value, Nothing), .IsOutput = m.Groups(4).Success})
+        Next
+        Return r
+    End Function
+
+    Private Shared Function StripBeginEnd(body As String) As String
+        body = body.Trim().TrimEnd(";"c).Trim()
+        If Regex.IsMatch(body, "^BEGIN\b", RegexOptions.IgnoreCase) AndAlso Regex.IsMatch(body, "\bEND$", RegexOptions.IgnoreCase) Then
+            Dim inner = body.Substring(5, body.Length - 8)
+            ' only when the outer BEGIN matches the final END
+            Dim parts = SqlRewriter.SplitTop(body, TokKind.Semi)
+            If parts.Count = 1 Then Return inner.Trim()
+        End If
+        Return body
+    End Function
+
+    Private Sub DefineProc(batch As String)
+        Dim name = "", ptext = "", body = ""
+        SplitHeader(batch, name, ptext, body)
+        Dim sp As New StoredProc With {.Name = name, .Params = ParseParams(ptext)}
+        sp.Body = SqlRewriter.SplitTop(StripBeginEnd(body), TokKind.Semi)
+        Procs(name) = sp
+    End Sub
+
+    Private Sub DefineFunction(batch As String)
+        Dim name = "", ptext = "", body = ""
+        SplitHeader(batch, name, ptext, body)
+        Dim m = Regex.Match(ptext, "^(.*)\bRETURNS\s+(.+?)\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        If Not m.Success Then Throw New SqlError("CREATE FUNCTION " & name & ": RETURNS not found")
+        Dim fn As New SqlFunction With {.Name = name, .IsTable = m.Groups(2).Value.Trim().Equals("TABLE", StringComparison.OrdinalIgnoreCase)}
+        For Each p In ParseParams(m.Groups(1).Value.Trim())
+            fn.ParamNames.Add(p.Name) : fn.ParamTypes.Add(p.TypeName)
+        Next
+        body = StripBeginEnd(body)
+        body = Regex.Replace(body, "^RETURN\s*", "", RegexOptions.IgnoreCase).Trim().TrimEnd(";"c)
+        If Not body.StartsWith("(") Then body = "(" & body & ")"
+        fn.Body = Rewriter.Rewrite(body)
+        Rewriter.Functions(name) = fn
+    End Sub
+#End Region
+
+#Region " Column types"
+    Private Function TableNames() As List(Of String)
+        Dim r As New List(Of String)
+        Using cmd = conn.CreateCommand()
+            cmd.CommandText = "SELECT name FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite_%'"
+            Using rd = cmd.ExecuteReader()
+                While rd.Read() : r.Add(rd.GetString(0)) : End While
+            End Using
+        End Using
+        Return r
+    End Function
+
+    ''' <summary>Declared types of a table's columns (PRAGMA table_info keeps "(18,4)").</summary>
+    Private Function TableColumns(table As String) As Dictionary(Of String, String)
+        Dim r As Dictionary(Of String, String) = Nothing
+        If tableTypes.TryGetValue(table, r) Then Return r
+        r = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Using cmd = conn.CreateCommand()
+            cmd.CommandText = "PRAGMA table_info(""" & table.Replace("""", """""") & """)"
+            Using rd = cmd.ExecuteReader()
+                While rd.Read()
+                    Dim col = rd.GetString(1), typ = If(rd.IsDBNull(2), "", rd.GetString(2))
+                    If typ.Equals("INTEGER", StringComparison.OrdinalIgnoreCase) Then typ = If(bigIdentity.Contains(col), "BIGINT", "INT")
+                    r(col) = typ
+                End While
+            End Using
+        End Using
+        tableTypes(table) = r
+        Return r
+    End Function
+
+    Private Function ColumnTypeByName(name As String) As String
+        If columnTypes Is Nothing Then
+            columnTypes = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            For Each t In TableNames()
+                For Each kv In TableColumns(t)
+                    If Not columnTypes.ContainsKey(kv.Key) Then columnTypes(kv.Key) = kv.Value
+                Next
+            Next
+        End If
+        Dim r As String = Nothing
+        columnTypes.TryGetValue(name, r)
+        Return r
+    End Function
+
+    Public Shared Function ParseType(name As String, declared As String) As ColumnInfo
+        Dim m = Regex.Match(If(declared, "").Trim().ToUpperInvariant(), "^(\w+)\s*(?:\(\s*(MAX|\d+)\s*(?:,\s*(\d+))?\s*\))?")
+        If Not m.Success Then Return Nothing
+        Dim c As New ColumnInfo With {.Name = name, .Length = 4000}
+        Dim n = If(m.Groups(2).Success, If(m.Groups(2).Value = "MAX", -1, CInt(Math.Min(CLng(m.Groups(2).Value), Integer.MaxValue))), 0)
+        If n > 8000 Then n = -1
+        Select Case m.Groups(1).Value
+            Case "INT", "INTEGER" : c.SqlType = "INT"
+            Case "BIGINT", "SMALLINT", "TINYINT", "BIT", "FLOAT", "DATETIME" : c.SqlType = m.Groups(1).Value
+            Case "REAL", "DOUBLE" : c.SqlType = "FLOAT"
+            Case "DATE", "SMALLDATETIME", "DATETIME2" : c.SqlType = "DATETIME"
+            Case "DECIMAL", "NUMERIC"
+                c.SqlType = "DECIMAL" : c.Precision = If(n > 0, n, 18) : c.Scale = If(m.Groups(3).Success, CInt(m.Groups(3).Value), 0)
+            Case "MONEY" : c.SqlType = "DECIMAL" : c.Precision = 19 : c.Scale = 4
+            Case "NVARCHAR", "VARCHAR", "NCHAR", "CHAR", "TEXT", "NTEXT"
+                c.SqlType = "NVARCHAR" : c.Length = If(n <> 0, n, If(m.Groups(1).Value.EndsWith("TEXT"), -1, 4000))
+            Case "UNIQUEIDENTIFIER" : c.SqlType = "NVARCHAR" : c.Length = 36
+            Case "VARBINARY", "BLOB", "IMAGE" : c.SqlType = "VARBINARY" : c.Length = If(n <> 0, n, -1)
+            Case "BINARY" : c.SqlType = "BINARY" : c.Length = If(n > 0, n, 8)
+            Case "ROWVERSION", "TIMESTAMP" : c.SqlType = "BINARY" : c.Length = 8
+            Case Else : Return Nothing
+        End Select
+        Return c
+    End Function
+
+    ''' <summary>Result column type: table column read directly, --#TYPE hint, same-named table column, else values.</summary>
+    Private Function ResultColumn(name As String, baseTable As String, baseColumn As String, rows As List(Of Object()), ord As Integer) As ColumnInfo
+        Dim c As ColumnInfo = Nothing
+        If Not String.IsNullOrEmpty(baseTable) AndAlso Not String.IsNullOrEmpty(baseColumn) Then
+            Dim typ As String = Nothing
+            If TableColumns(baseTable).TryGetValue(baseColumn, typ) Then c = ParseType(name, typ)
+        End If
+        If c Is Nothing AndAlso typeHints.ContainsKey(name) Then c = ParseType(name, typeHints(name))
+        If c Is Nothing Then c = ParseType(name, ColumnTypeByName(name))
+        If c IsNot Nothing Then Return c
+        c = New ColumnInfo With {.Name = name, .SqlType = "NVARCHAR", .Length = -1}
+        Dim kind = ""
+        For Each r In rows
+            Dim v = r(ord)
+            If TypeOf v Is Long Then
+                If kind = "" OrElse kind = "INT" Then kind = If(CLng(v) > Integer.MaxValue OrElse CLng(v) < Integer.MinValue, "BIGINT", "INT")
+            ElseIf TypeOf v Is Double Then
+                If kind <> "NVARCHAR" AndAlso kind <> "VARBINARY" Then kind = "FLOAT"
+            ElseIf TypeOf v Is String Then
+                kind = "NVARCHAR"
+            ElseIf TypeOf v Is Byte() Then
+                kind = "VARBINARY"
+            End If
+        Next
+        If kind <> "" Then c.SqlType = kind
+        Return c
+    End Function
+#End Region
+
+#Region " Execution"
+    ''' <summary>Runs a SQL batch or sp_executesql text with the given variables.</summary>
+    Public Sub RunText(sql As String, vars As Dictionary(Of String, Object), w As TdsWriter, inRpc As Boolean)
+        RunInTransaction(Sub() RunList(SqlRewriter.SplitTop(sql, TokKind.Semi), vars, w, If(inRpc, &HFF, &HFD), ""))
+    End Sub
+
+    ''' <summary>Runs a stored procedure; returns its RETURN status. Output values are left in vars.</summary>
+    Public Function RunProc(sp As StoredProc, vars As Dictionary(Of String, Object), w As TdsWriter) As Integer
+        Dim status = 0
+        RunInTransaction(
+            Sub()
+                Dim given As New Dictionary(Of String, Object)(vars, StringComparer.OrdinalIgnoreCase)
+                vars.Clear()
+                For Each p In sp.Params
+                    Dim v As Object = Nothing
+                    If given.TryGetValue(p.Name, v) Then
+                        vars(p.Name) = Coerce(v, p.TypeName)
+                        given.Remove(p.Name)
+                    ElseIf p.DefaultExpr IsNot Nothing Then
+                        vars(p.Name) = Scalar("SELECT " & p.DefaultExpr, vars)
+                    ElseIf p.IsOutput Then
+                        vars(p.Name) = DBNull.Value
+                    Else
+                        Throw New SqlError(String.Format("Procedure or function '{0}' expects parameter '{1}', which was not supplied.", sp.Name, p.Name), 201, 16, sp.Name)
+                    End If
+                Next
+                If given.Count > 0 Then Throw New SqlError(String.Format("{0} is not a parameter for procedure {1}.", given.Keys.First(), sp.Name), 8145, 16, sp.Name)
+                status = RunList(sp.Body, vars, w, &HFF, sp.Name)
+            End Sub)
+        Return status
+    End Function
+
+    Private Sub RunInTransaction(work As Action)
+        NonQuery("BEGIN")
+        Try
+            work()
+            NonQuery("COMMIT")
+        Catch
+            NonQuery("ROLLBACK")
+            Throw
+        End Try
+    End Sub
+
+    Private Class ReturnSignal
+        Inherits Exception
+        Public Status As Integer
+    End Class
+
+    ''' <summary>Runs a statement list; returns the RETURN status (0 by default).</summary>
+    Private Function RunList(stmts As List(Of String), vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer, procName As String) As Integer
+        Try
+            Dim lastIf As Boolean? = Nothing
+            For Each s In stmts
+                lastIf = RunStatement(s, vars, w, doneToken, procName, lastIf)
+            Next
+        Catch r As ReturnSignal
+            Return r.Status
+        End Try
+        Return 0
+    End Function
+
+    Private Shared ReadOnly StmtStarts As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
+        "SET", "SELECT", "INSERT", "UPDATE", "DELETE", "RAISERROR", "THROW", "RETURN", "DECLARE", "BEGIN", "IF", "WITH", "PRINT", "EXEC", "EXECUTE"}
+
+    ''' <summary>Runs one statement. Returns whether an IF took its THEN branch (for a following ELSE), else Nothing.</summary>
+    Private Function RunStatement(s As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer, procName As String, lastIf As Boolean?) As Boolean?
+        Dim toks = SqlRewriter.Lex(s)
+        Dim i = SqlRewriter.NextTok(toks, 0)
+        If i >= toks.Count Then Return Nothing
+        Dim first = toks(i).Text.ToUpperInvariant()
+        Dim rest = Function(k As Integer) SqlRewriter.Join(toks.Skip(k)).Trim()
+        Select Case first
+            Case "ELSE"
+                If lastIf.HasValue AndAlso Not lastIf.Value Then Return RunStatement(rest(i + 1), vars, w, doneToken, procName, Nothing)
+                Return Nothing
+            Case "IF"
+                Dim d = 0, blk = 0, j = i + 1, thenStart = -1
+                While j < toks.Count
+                    If toks(j).Kind = TokKind.LParen Then d += 1
+                    If toks(j).Kind = TokKind.RParen Then d -= 1
+                    If d = 0 AndAlso thenStart < 0 AndAlso toks(j).Kind = TokKind.Ident AndAlso StmtStarts.Contains(toks(j).Text) Then thenStart = j
+                    j += 1
+                End While
+                If thenStart < 0 Then Throw New SqlError("IF without a statement: " & s, 156, 15, procName)
+                Dim cond = SqlRewriter.Join(toks.GetRange(i + 1, thenStart - i - 1))
+                ' a top-level ELSE inside the same statement
+                Dim elseAt = -1
+                d = 0
+                For j = thenStart To toks.Count - 1
+                    If toks(j).Kind = TokKind.LParen Then d += 1
+                    If toks(j).Kind = TokKind.RParen Then d -= 1
+                    If toks(j).Is_("BEGIN") OrElse toks(j).Is_("CASE") Then blk += 1
+                    If toks(j).Is_("END") Then blk -= 1
+                    If d = 0 AndAlso blk = 0 AndAlso toks(j).Is_("ELSE") AndAlso Not toks(thenStart).Is_("IF") Then elseAt = j : Exit For
+                Next
+                Dim thenText = SqlRewriter.Join(toks.GetRange(thenStart, If(elseAt < 0, toks.Count, elseAt) - thenStart))
+                Dim ok = Truth(Scalar("SELECT CASE WHEN (" & cond & ") THEN 1 ELSE 0 END", vars))
+                If ok Then
+                    RunBlock(thenText, vars, w, doneToken, procName)
+                ElseIf elseAt >= 0 Then
+                    RunBlock(rest(elseAt + 1), vars, w, doneToken, procName)
+                End If
+                Return ok
+            Case "BEGIN"
+                Dim nx = SqlRewriter.NextTok(toks, i + 1)
+                If nx < toks.Count AndAlso (toks(nx).Is_("TRAN") OrElse toks(nx).Is_("TRANSACTION")) Then Return Nothing
+                RunBlock(s, vars, w, doneToken, procName)
+            Case "COMMIT", "ROLLBACK", "PRINT", "GO"
+                ' the whole call already runs in one transaction
+            Case "DECLARE"
+                For Each part In SqlRewriter.SplitTop(rest(i + 1), TokKind.Comma)
+                    Dim m = Regex.Match(part, "^(@\w+)\s+(?:AS\s+)?(\w+(?:\s*\([^)]*\))?)\s*(?:=\s*(.*))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                    If Not m.Success Then Throw New SqlError("Cannot parse DECLARE: " & part, 102, 15, procName)
+                    vars(m.Groups(1).Value) = If(m.Groups(3).Success, Coerce(Scalar("SELECT " & m.Groups(3).Value, vars), m.Groups(2).Value), DBNull.Value)
+                Next
+            Case "SET"
+                Dim v = SqlRewriter.NextTok(toks, i + 1)
+                If toks(v).Kind <> TokKind.Var Then Return Nothing ' SET NOCOUNT ON and the like
+                Dim eq = SqlRewriter.NextTok(toks, v + 1)
+                vars(toks(v).Text) = Scalar("SELECT " & rest(eq + 1), vars)
+            Case "RAISERROR", "THROW"
+                Dim argText = rest(i + 1)
+                If argText.StartsWith("(") Then argText = argText.Substring(1, argText.LastIndexOf(")"c) - 1)
+                Dim args = SqlRewriter.SplitTop(argText, TokKind.Comma)
+                If first = "THROW" Then
+                    Throw New SqlError(ToStr(Scalar("SELECT " & args(1), vars)), CInt(Scalar("SELECT " & args(0), vars)), 16, procName)
+                End If
+                Dim msg = ToStr(Scalar("SELECT " & args(0), vars))
+                Dim sev = If(args.Count > 1, CInt(Scalar("SELECT " & args(1), vars)), 16)
+                If args.Count > 3 Then ' %s / %d with arguments
+                    Dim k = 3
+                    msg = Regex.Replace(msg, "%[sdi]", Function(mm)
+                                                           If k >= args.Count Then Return mm.Value
+                                                           k += 1 : Return ToStr(Scalar("SELECT " & args(k - 1), vars))
+                                                       End Function)
+                End If
+                If sev > 10 Then Throw New SqlError(msg, 50000, sev, procName)
+                w.Message(&HAB, 50000, 1, sev, msg, procName, 1)
+            Case "RETURN"
+                Dim e = rest(i + 1)
+                Throw New ReturnSignal With {.Status = If(e = "", 0, CInt(Scalar("SELECT " & e, vars)))}
+            Case Else
+                If first = "SELECT" Then
+                    Dim v = SqlRewriter.NextTok(toks, i + 1)
+                    Dim eq = SqlRewriter.NextTok(toks, v + 1)
+                    If v < toks.Count AndAlso toks(v).Kind = TokKind.Var AndAlso eq < toks.Count AndAlso toks(eq).Text = "=" Then
+                        SelectAssign(toks, i, vars) : Return Nothing
+                    End If
+                End If
+                ExecSql(s, vars, w, doneToken, first)
+        End Select
+        Return Nothing
+    End Function
+
+    Private Sub RunBlock(text As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer, procName As String)
+        Dim t = text.Trim().TrimEnd(";"c).Trim()
+        If Regex.IsMatch(t, "^BEGIN\b", RegexOptions.IgnoreCase) AndAlso Regex.IsMatch(t, "\bEND$", RegexOptions.IgnoreCase) Then
+            Dim lastIf As Boolean? = Nothing
+            For Each s In SqlRewriter.SplitTop(t.Substring(5, t.Length - 8), TokKind.Semi)
+                lastIf = RunStatement(s, vars, w, doneToken, procName, lastIf)
+            Next
+        Else
+            RunStatement(t, vars, w, doneToken, procName, Nothing)
+        End If
+    End Sub
+
+    ''' <summary>SELECT @a = expr, @b = expr [FROM ...]: the variables take the values of the last row.</summary>
+    Private Sub SelectAssign(toks As List(Of Tok), selectAt As Integer, vars As Dictionary(Of String, Object))
+        Dim d = 0, j = selectAt + 1
+        While j < toks.Count
+            If toks(j).Kind = TokKind.LParen Then d += 1
+            If toks(j).Kind = TokKind.RParen Then d -= 1
+            If d = 0 AndAlso (toks(j).Is_("FROM") OrElse toks(j).Is_("WHERE") OrElse toks(j).Is_("ORDER") OrElse toks(j).Is_("GROUP")) Then Exit While
+            j += 1
+        End While
+        Dim names As New List(Of String), exprs As New List(Of String)
+        For Each item In SqlRewriter.SplitTop(SqlRewriter.Join(toks.GetRange(selectAt + 1, j - selectAt - 1)), TokKind.Comma)
+            Dim m = Regex.Match(item, "^(@\w+)\s*=\s*(.*)$", RegexOptions.Singleline)
+            names.Add(m.Groups(1).Value) : exprs.Add(m.Groups(2).Value)
+        Next
+        Dim sql = "SELECT " & String.Join(", ", exprs) & " " & SqlRewriter.Join(toks.Skip(j))
+        Using cmd = Command(sql, vars), rd = cmd.ExecuteReader()
+            While rd.Read()
+                For k = 0 To names.Count - 1 : vars(names(k)) = rd.GetValue(k) : Next
+            End While
+        End Using
+    End Sub
+
+    Private Function RewriteCached(sql As String) As String
+        Dim r As String = Nothing
+        If rewriteCache.TryGetValue(sql, r) Then Return r
+        r = Rewriter.Rewrite(sql)
+        If loaded AndAlso rewriteCache.Count < 5000 Then rewriteCache(sql) = r
+        Return r
+    End Function
+
+    ''' <summary>A SQLite command with the @variables it names bound.</summary>
+    Private Function Command(sql As String, vars As Dictionary(Of String, Object)) As SqliteCommand
+        Dim text = RewriteCached(sql)
+        Dim cmd = conn.CreateCommand()
+        cmd.CommandText = text
+        For Each t In SqlRewriter.Lex(text)
+            If t.Kind = TokKind.Var AndAlso Not cmd.Parameters.Contains(t.Text) Then
+                Dim v As Object = Nothing
+                If vars Is Nothing OrElse Not vars.TryGetValue(t.Text, v) Then Throw New SqlError(String.Format("Must declare the scalar variable ""{0}"".", t.Text), 137, 15)
+                cmd.Parameters.AddWithValue(t.Text, ToSqlite(v))
+            End If
+        Next
+        Return cmd
+    End Function
+
+    Public Function Scalar(sql As String, vars As Dictionary(Of String, Object)) As Object
+        Try
+            Using cmd = Command(sql, vars)
+                Dim r = cmd.ExecuteScalar()
+                Return If(r, DBNull.Value)
+            End Using
+        Catch ex As SqliteException
+            Throw Translate(ex, sql)
+        End Try
+    End Function
+
+    ''' <summary>Any other statement: rows go to the client as a result set, else a DONE with the rows affected.</summary>
+    Private Sub ExecSql(sql As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer, verb As String)
+        Try
+            Using cmd = Command(sql, vars)
+                Using rd = cmd.ExecuteReader()
+                    Dim anyResult = False
+                    Do
+                        If rd.FieldCount > 0 Then
+                            anyResult = True
+                            Dim schema = rd.GetSchemaTable()
+                            Dim rows As New List(Of Object())
+                            While rd.Read()
+                                Dim vals(rd.FieldCount - 1) As Object
+                                rd.GetValues(vals)
+                                rows.Add(vals)
+                            End While
+                            Dim cols As New List(Of ColumnInfo)
+                            For k = 0 To rd.FieldCount - 1
+                                Dim sr = schema.Rows(k)
+                                cols.Add(ResultColumn(rd.GetName(k), TryCast(sr("BaseTableName"), String), TryCast(sr("BaseColumnName"), String), rows, k))
+                            Next
+                            w.ColMetadata(cols)
+                            For Each r In rows : w.Row(cols, r) : Next
+                            w.Done(doneToken, &H11, &HC1, rows.Count)
+                        End If
+                    Loop While rd.NextResult()
+                    If Not anyResult Then
+                        Dim cmdCode = If(verb = "INSERT", &HC3, If(verb = "UPDATE", &HC5, If(verb = "DELETE", &HC4, 0)))
+                        If cmdCode <> 0 Then w.Done(doneToken, &H11, cmdCode, Math.Max(rd.RecordsAffected, 0))
+                    End If
+                End Using
+            End Using
+        Catch ex As SqliteException
+            Throw Translate(ex, sql)
+        End Try
+    End Sub
+
+    Private Shared Function Translate(ex As SqliteException, sql As String) As SqlError
+        Dim num = 50000
+        If ex.Message.Contains("UNIQUE constraint") Then num = 2627
+        If ex.Message.Contains("NOT NULL constraint") Then num = 515
+        If ex.Message.Contains("FOREIGN KEY constraint") Then num = 547
+        If ex.Message.Contains("syntax error") OrElse ex.Message.Contains("no such") Then num = 102
+        Return New SqlError(ex.Message & " [stand-in SQL: " & Left(sql.Trim(), 400) & "]", num)
+    End Function
+
+    Private Shared Function Left(s As String, n As Integer) As String
+        Return If(s.Length > n, s.Substring(0, n) & "...", s)
+    End Function
+#End Region
+
+#Region " Values"
+    ''' <summary>.NET value -> the form SQLite stores (DATETIME as text, bit 0/1, decimal as number).</summary>
+    Public Shared Function ToSqlite(v As Object) As Object
+        If v Is Nothing OrElse TypeOf v Is DBNull Then Return DBNull.Value
+        If TypeOf v Is Boolean Then Return If(CBool(v), 1L, 0L)
+        If TypeOf v Is DateTime Then Return CDate(v).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
+        If TypeOf v Is Decimal Then Return CDbl(v)
+        If TypeOf v Is Guid Then Return v.ToString()
+        If TypeOf v Is Integer OrElse TypeOf v Is Short OrElse TypeOf v Is Byte Then Return Convert.ToInt64(v)
+        Return v
+    End Function
+
+    ''' <summary>A value given to a typed parameter or variable.</summary>
+    Public Shared Function Coerce(v As Object, typeName As String) As Object
+        If v Is Nothing OrElse TypeOf v Is DBNull Then Return DBNull.Value
+        Dim c = ParseType("", typeName)
+        If c Is Nothing Then Return v
+        Try
+            Select Case c.SqlType
+                Case "INT", "BIGINT", "SMALLINT", "TINYINT"
+                    If TypeOf v Is String OrElse TypeOf v Is Double OrElse TypeOf v Is Decimal Then Return Convert.ToInt64(Convert.ToDecimal(v, Globalization.CultureInfo.InvariantCulture))
+                Case "BIT"
+                    Return If(TdsWriter.ToBool(v), 1L, 0L)
+                Case "DECIMAL", "FLOAT"
+                    If TypeOf v Is String OrElse TypeOf v Is Decimal Then Return CDbl(TdsWriter.ToDecimal(v))
+                Case "DATETIME"
+                    Return ToSqlite(TdsWriter.ToDate(v))
+                Case "NVARCHAR"
+                    If Not TypeOf v Is String AndAlso Not TypeOf v Is Byte() Then Return TdsWriter.ToText(ToSqlite(v))
+            End Select
+        Catch
+        End Try
+        Return v
+    End Function
+
+    Private Shared Function Truth(v As Object) As Boolean
+        Return v IsNot Nothing AndAlso Not TypeOf v Is DBNull AndAlso TdsWriter.ToBool(v)
+    End Function
+
+    Private Shared Function ToStr(v As Object) As String
+        Return If(v Is Nothing OrElse TypeOf v Is DBNull, "", TdsWriter.ToText(v))
+    End Function
+#End Region
+End Class
