@@ -18,6 +18,7 @@
 --#TYPE DataUltimoAcqAssoluta DATETIME
 --#TYPE InfoPrezzoAcq NVARCHAR(MAX)
 --#TYPE DescrArt NVARCHAR(100)
+-- the key of the repricing session's rows must come back as Int32 (the DataSet relation pairs them with Integer columns)
 --#TYPE CodTipo INT
 --#TYPE IDArtCodCassa INT
 
