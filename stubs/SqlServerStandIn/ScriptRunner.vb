@@ -40,6 +40,8 @@ Public Class ScriptRunner
     Private ReadOnly rewriteCache As New Dictionary(Of String, String)
     Private loaded As Boolean
     Private rowVersion As Long = 2000
+    ''' <summary>STANDIN_TRACE=1 prints every statement and its SQLite form to stderr.</summary>
+    Private Shared ReadOnly Trace As Boolean = Environment.GetEnvironmentVariable("STANDIN_TRACE") = "1"
 
     Public Sub New(scriptsFolder As String)
         dbFile = Path.Combine(Path.GetTempPath(), "standin-" & Guid.NewGuid().ToString("N") & ".db")
@@ -354,7 +356,7 @@ Public Class ScriptRunner
     End Function
 
     Private Shared ReadOnly StmtStarts As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
-        "SET", "SELECT", "INSERT", "UPDATE", "DELETE", "RAISERROR", "THROW", "RETURN", "DECLARE", "BEGIN", "IF", "WITH", "PRINT", "EXEC", "EXECUTE"}
+        "SET", "SELECT", "INSERT", "UPDATE", "DELETE", "RAISERROR", "RETURN", "DECLARE", "BEGIN", "IF", "WITH", "PRINT", "EXEC", "EXECUTE"}
 
     ''' <summary>Runs one statement. Returns whether an IF took its THEN branch (for a following ELSE), else Nothing.</summary>
     Private Function RunStatement(s As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer, procName As String, lastIf As Boolean?) As Boolean?
@@ -412,13 +414,10 @@ Public Class ScriptRunner
                 If toks(v).Kind <> TokKind.Var Then Return Nothing ' SET NOCOUNT ON and the like
                 Dim eq = SqlRewriter.NextTok(toks, v + 1)
                 vars(toks(v).Text) = Scalar("SELECT " & rest(eq + 1), vars)
-            Case "RAISERROR", "THROW"
+            Case "RAISERROR"
                 Dim argText = rest(i + 1)
                 If argText.StartsWith("(") Then argText = argText.Substring(1, argText.LastIndexOf(")"c) - 1)
                 Dim args = SqlRewriter.SplitTop(argText, TokKind.Comma)
-                If first = "THROW" Then
-                    Throw New SqlError(ToStr(Scalar("SELECT " & args(1), vars)), CInt(Scalar("SELECT " & args(0), vars)), 16, procName)
-                End If
                 Dim msg = ToStr(Scalar("SELECT " & args(0), vars))
                 Dim sev = If(args.Count > 1, CInt(Scalar("SELECT " & args(1), vars)), 16)
                 If args.Count > 3 Then ' %s / %d with arguments
@@ -484,6 +483,7 @@ Public Class ScriptRunner
         Dim r As String = Nothing
         If rewriteCache.TryGetValue(sql, r) Then Return r
         r = Rewriter.Rewrite(sql)
+        If Trace Then Console.Error.WriteLine("[stand-in] " & sql.Trim() & Environment.NewLine & "       -> " & r.Trim())
         If loaded AndAlso rewriteCache.Count < 5000 Then rewriteCache(sql) = r
         Return r
     End Function

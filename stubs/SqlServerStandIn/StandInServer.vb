@@ -80,7 +80,6 @@ Public Class StandInServer
                         Case &H1 : Batch(msg, w)
                         Case &H3 : Rpc(msg, w)
                         Case &H6 : w.Done(&HFD, &H20, 0, 0)
-                        Case &HE : Transaction(msg, w)
                         Case Else : Exit Do
                     End Select
                     Tds.SendMessage(s, w.ToArray())
@@ -193,16 +192,13 @@ Public Class StandInServer
         Dim ti = p.TypeInfo
         Dim c As New ColumnInfo With {.Name = p.Name}
         Select Case p.TypeId
-            Case &H26, &H38, &H7F, &H34, &H30
-                Dim len = If(p.TypeId = &H26, ti(1), If(p.TypeId = &H38, 4, If(p.TypeId = &H7F, 8, If(p.TypeId = &H34, 2, 1))))
-                c.SqlType = If(len = 8, "BIGINT", If(len = 2, "SMALLINT", If(len = 1, "TINYINT", "INT")))
-            Case &H68, &H32 : c.SqlType = "BIT"
-            Case &H6D, &H3E : c.SqlType = "FLOAT"
+            Case &H26 : c.SqlType = If(ti(1) = 8, "BIGINT", If(ti(1) = 2, "SMALLINT", If(ti(1) = 1, "TINYINT", "INT")))
+            Case &H68 : c.SqlType = "BIT"
+            Case &H6D : c.SqlType = "FLOAT"
             Case &H6F, &H28, &H2A : c.SqlType = "DATETIME"
-            Case &H6C, &H6A, &H6E
-                c.SqlType = "DECIMAL" : c.Precision = If(p.TypeId = &H6E, 19, ti(2)) : c.Scale = If(p.TypeId = &H6E, 4, ti(3))
+            Case &H6C, &H6A : c.SqlType = "DECIMAL" : c.Precision = ti(2) : c.Scale = ti(3)
             Case &HA5, &HAD
-                c.SqlType = "VARBINARY" : Dim n = BitConverter.ToUInt16(ti, 1) : c.Length = If(n = &HFFFF, -1, n)
+                c.SqlType = If(p.TypeId = &HAD, "BINARY", "VARBINARY") : Dim n = BitConverter.ToUInt16(ti, 1) : c.Length = If(n = &HFFFF, -1, n)
             Case &HE7, &HEF, &HA7, &HAF
                 c.SqlType = "NVARCHAR" : Dim n = BitConverter.ToUInt16(ti, 1)
                 c.Length = If(n = &HFFFF, -1, Math.Max(If(p.TypeId = &HE7 OrElse p.TypeId = &HEF, n \ 2, n), 1))
@@ -218,18 +214,5 @@ Public Class StandInServer
         w.Message(&HAA, se.Number, 1, se.Severity, se.Message, se.ProcName, 1)
     End Sub
 
-    ''' <summary>Transaction manager requests: acknowledged; every call already runs in its own transaction.</summary>
-    Private Shared Sub Transaction(msg As Byte(), w As TdsWriter)
-        Dim r As New TdsReader(msg)
-        r.SkipAllHeaders()
-        Dim req = r.U16()
-        Dim desc = BitConverter.GetBytes(1L)
-        If req = 5 Then
-            w.U8(&HE3) : w.U16(1 + 1 + 8 + 1) : w.U8(8) : w.U8(8) : w.Bytes(desc) : w.U8(0)
-        ElseIf req = 7 OrElse req = 8 Then
-            w.U8(&HE3) : w.U16(1 + 1 + 1 + 8) : w.U8(If(req = 7, 9, 10)) : w.U8(0) : w.U8(8) : w.Bytes(desc)
-        End If
-        w.Done(&HFD, 0, 0, 0)
-    End Sub
 #End Region
 End Class

@@ -349,26 +349,17 @@ Public Class TdsReader
         p.TypeId = t
         Dim maxLen = 0, scale = 0, isPlp = False
         Select Case t
-            Case &H26, &H68, &H6D, &H6F, &H6E, &H24, &H6C ' INTN BITN FLTN DATETIMN MONEYN GUID DECIMALN
+            Case &H26, &H68, &H6D, &H6F, &H24 ' INTN BITN FLTN DATETIMN GUID
                 maxLen = U8()
-                If t = &H6C Then U8() : scale = U8()
-            Case &H6A
+            Case &H6A, &H6C ' DECIMALN NUMERICN
                 maxLen = U8() : U8() : scale = U8()
-            Case &H28
-            Case &H2A, &H29, &H2B
+            Case &H28 ' DATE
+            Case &H2A ' DATETIME2
                 scale = U8()
-            Case &HE7, &HEF, &HA7, &HAF
+            Case &HE7, &HEF, &HA7, &HAF ' NVARCHAR NCHAR VARCHAR CHAR
                 maxLen = U16() : Take(5) : isPlp = (maxLen = &HFFFF)
-            Case &HA5, &HAD
+            Case &HA5, &HAD ' VARBINARY BINARY
                 maxLen = U16() : isPlp = (maxLen = &HFFFF)
-            Case &H63, &H23, &H22
-                maxLen = I32()
-                If t <> &H22 Then Take(5)
-            Case &H30, &H32 : maxLen = 1
-            Case &H34 : maxLen = 2
-            Case &H38 : maxLen = 4
-            Case &H7F, &H3E : maxLen = 8
-            Case &H3B : maxLen = 4
             Case Else
                 Throw New NotSupportedException("Parameter type 0x" & Hex(t) & " is not supported by the stand-in")
         End Select
@@ -379,41 +370,27 @@ Public Class TdsReader
     End Function
 
     Private Function ReadValue(t As Byte, maxLen As Integer, scale As Integer, isPlp As Boolean) As Object
-        Select Case t
-            Case &H30 : Return CLng(U8())
-            Case &H32 : Return U8() <> 0
-            Case &H34 : Return CLng(BitConverter.ToInt16(Take(2), 0))
-            Case &H38 : Return CLng(I32())
-            Case &H7F : Return I64()
-            Case &H3E : Return BitConverter.ToDouble(Take(8), 0)
-            Case &H3B : Return CDbl(BitConverter.ToSingle(Take(4), 0))
-            Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD, &H63, &H23, &H22
-                Dim data As Byte()
-                If isPlp Then
-                    Dim total = I64()
-                    If total = -1 Then Return DBNull.Value
-                    Dim ms As New MemoryStream()
-                    Do
-                        Dim n = I32()
-                        If n = 0 Then Exit Do
-                        ms.Write(Take(n), 0, n)
-                    Loop
-                    data = ms.ToArray()
-                ElseIf t = &H63 OrElse t = &H23 OrElse t = &H22 Then
+        If t = &HA5 OrElse t = &HAD OrElse t = &HE7 OrElse t = &HEF OrElse t = &HA7 OrElse t = &HAF Then
+            Dim data As Byte()
+            If isPlp Then
+                Dim total = I64()
+                If total = -1 Then Return DBNull.Value
+                Dim ms As New MemoryStream()
+                Do
                     Dim n = I32()
-                    If n = -1 Then Return DBNull.Value
-                    data = Take(n)
-                Else
-                    Dim n = U16()
-                    If n = &HFFFF Then Return DBNull.Value
-                    data = Take(n)
-                End If
-                Select Case t
-                    Case &HE7, &HEF, &H63 : Return Encoding.Unicode.GetString(data)
-                    Case &HA7, &HAF, &H23 : Return Encoding.Latin1.GetString(data)
-                    Case Else : Return data
-                End Select
-        End Select
+                    If n = 0 Then Exit Do
+                    ms.Write(Take(n), 0, n)
+                Loop
+                data = ms.ToArray()
+            Else
+                Dim n = U16()
+                If n = &HFFFF Then Return DBNull.Value
+                data = Take(n)
+            End If
+            If t = &HE7 OrElse t = &HEF Then Return Encoding.Unicode.GetString(data)
+            If t = &HA7 OrElse t = &HAF Then Return Encoding.Latin1.GetString(data)
+            Return data
+        End If
         Dim len = U8()
         If len = 0 Then Return DBNull.Value
         Dim v = Take(len)
@@ -433,22 +410,18 @@ Public Class TdsReader
                 Dim bi = New BigInteger(mag) ' trailing zero byte keeps it positive
                 Dim d = CDec(bi) / CDec(Math.Pow(10, scale))
                 Return If(v(0) = 0, -d, d)
-            Case &H6E
-                Dim raw As Long = If(len = 4, CLng(BitConverter.ToInt32(v, 0)), (CLng(BitConverter.ToInt32(v, 0)) << 32) Or BitConverter.ToUInt32(v, 4))
-                Return CDec(raw) / 10000D
             Case &H6F
                 If len = 4 Then Return BaseDate.AddDays(BitConverter.ToUInt16(v, 0)).AddMinutes(BitConverter.ToUInt16(v, 2))
                 Return BaseDate.AddDays(BitConverter.ToInt32(v, 0)).AddTicks(CLng(Math.Round(BitConverter.ToUInt32(v, 4) * 10000000.0 / 300.0)))
             Case &H24 : Return New Guid(v)
             Case &H28 : Return New DateTime(1, 1, 1).AddDays(v(0) Or (CInt(v(1)) << 8) Or (CInt(v(2)) << 16))
-            Case &H2A, &H29, &H2B
+            Case &H2A
                 Dim tlen = If(scale <= 2, 3, If(scale <= 4, 4, 5))
                 Dim ticks As Long = 0
                 For i = tlen - 1 To 0 Step -1
                     ticks = (ticks << 8) Or v(i)
                 Next
                 ticks = ticks * CLng(Math.Pow(10, 7 - scale))
-                If t = &H29 Then Return New DateTime(ticks)
                 Dim days = v(tlen) Or (CInt(v(tlen + 1)) << 8) Or (CInt(v(tlen + 2)) << 16)
                 Return New DateTime(1, 1, 1).AddDays(days).AddTicks(ticks)
         End Select

@@ -1,0 +1,43 @@
+Imports Sydadex.DB.SqlServer
+Imports SqlServerStandIn
+
+''' <summary>
+''' Starts the SQL Server stand-in (stubs/SqlServerStandIn) in-process on a free loopback port with a
+''' fresh database built from src/Database, and gives the DBParams that point at it. Use it with
+''' IClassFixture(Of StandInFixture): one database per test class.
+''' </summary>
+Public Class StandInFixture
+    Implements IDisposable
+
+    Public ReadOnly Server As StandInServer
+    Public ReadOnly DBParams As MSSqlServer.DBParams
+
+    Public Sub New()
+        Server = New StandInServer(IO.Path.Combine(SolutionFolder(), "src", "Database"))
+        Server.Start(0)
+        DBParams = New MSSqlServer.DBParams With {.Server = "127.0.0.1," & Server.Port, .Database = "SydadexAnag",
+                                                  .UserID = "sa", .Password = "standin"}
+    End Sub
+
+    ''' <summary>Script errors met while the database was built ("file: message").</summary>
+    Public ReadOnly Property LoadErrors As List(Of String)
+        Get
+            Return Server.LoadErrors
+        End Get
+    End Property
+
+    ''' <summary>The folder holding the .sln, found by walking up from the test's base directory.</summary>
+    Private Shared Function SolutionFolder() As String
+        Dim Dir As New IO.DirectoryInfo(AppContext.BaseDirectory)
+        While Dir IsNot Nothing AndAlso Dir.GetFiles("*.sln").Length = 0
+            Dir = Dir.Parent
+        End While
+        If Dir Is Nothing Then Throw New IO.DirectoryNotFoundException("No .sln above " & AppContext.BaseDirectory)
+        Return Dir.FullName
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Server.Dispose()
+    End Sub
+
+End Class
