@@ -302,13 +302,15 @@ Public Class SqlRewriter
 #Region " CREATE TABLE"
     Private Shared ReadOnly IdentityRx As New Regex("(\[?\w+\]?)\s+(BIGINT|INT|INTEGER|SMALLINT|TINYINT)\s+(NOT\s+NULL\s+)?IDENTITY\s*(\(\s*\d+\s*,\s*\d+\s*\))?", RegexOptions.IgnoreCase)
 
-    ''' <summary>IDENTITY columns become SQLite rowid keys; BIGINT ones are remembered by name.</summary>
+    ''' <summary>IDENTITY columns become SQLite rowid keys (BIGINT ones remembered by name); text columns COLLATE NOCASE.</summary>
     Public Shared Function TableDdl(sql As String, bigIdentity As HashSet(Of String)) As String
         sql = IdentityRx.Replace(sql, Function(m)
                                           If m.Groups(2).Value.ToUpperInvariant() = "BIGINT" Then bigIdentity.Add(m.Groups(1).Value.Trim("["c, "]"c))
                                           Return m.Groups(1).Value & " INTEGER " & m.Groups(3).Value
                                       End Function)
-        Return Regex.Replace(sql, "\b(NON)?CLUSTERED\b", "", RegexOptions.IgnoreCase)
+        sql = Regex.Replace(sql, "\b(NON)?CLUSTERED\b", "", RegexOptions.IgnoreCase)
+        ' text compares, sorts and unique keys ignore case, as with SQL Server's usual collation
+        Return Regex.Replace(sql, "\b(N?VARCHAR|N?CHAR)\s*\(\s*(\d+|MAX)\s*\)(?!\s*COLLATE)", "$0 COLLATE NOCASE", RegexOptions.IgnoreCase)
     End Function
 #End Region
 End Class
