@@ -385,7 +385,7 @@ Public Class ScriptRunner
                 For j = thenStart To toks.Count - 1
                     If toks(j).Kind = TokKind.LParen Then d += 1
                     If toks(j).Kind = TokKind.RParen Then d -= 1
-                    If toks(j).Is_("BEGIN") OrElse toks(j).Is_("CASE") Then blk += 1
+                    If SqlRewriter.IsBlockStart(toks, j) Then blk += 1
                     If toks(j).Is_("END") Then blk -= 1
                     If d = 0 AndAlso blk = 0 AndAlso toks(j).Is_("ELSE") AndAlso Not toks(thenStart).Is_("IF") Then elseAt = j : Exit For
                 Next

@@ -133,14 +133,23 @@ Public Class SqlRewriter
         Return toks.Count - 1
     End Function
 
+    ''' <summary>BEGIN (not BEGIN TRAN) or CASE: a block closed by END.</summary>
+    Public Shared Function IsBlockStart(toks As List(Of Tok), k As Integer) As Boolean
+        If toks(k).Is_("CASE") Then Return True
+        If Not toks(k).Is_("BEGIN") Then Return False
+        Dim n = NextTok(toks, k + 1)
+        Return n >= toks.Count OrElse Not (toks(n).Is_("TRAN") OrElse toks(n).Is_("TRANSACTION"))
+    End Function
+
     ''' <summary>Splits at top-level separators (commas, or ';' outside BEGIN/CASE ... END).</summary>
     Public Shared Function SplitTop(text As String, sep As TokKind) As List(Of String)
         Dim toks = Lex(text), r As New List(Of String), cur As New List(Of Tok)
         Dim d = 0, blk = 0
-        For Each t In toks
+        For k = 0 To toks.Count - 1
+            Dim t = toks(k)
             If t.Kind = TokKind.LParen Then d += 1
             If t.Kind = TokKind.RParen Then d -= 1
-            If t.Is_("BEGIN") OrElse t.Is_("CASE") Then blk += 1
+            If IsBlockStart(toks, k) Then blk += 1
             If t.Is_("END") AndAlso blk > 0 Then blk -= 1
             If t.Kind = sep AndAlso d = 0 AndAlso blk = 0 Then
                 r.Add(Join(cur).Trim()) : cur.Clear()
