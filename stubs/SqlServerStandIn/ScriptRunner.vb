@@ -268,6 +268,7 @@ Public Class ScriptRunner
     ''' <summary>Result column type: table column read directly, --#TYPE hint, same-named table column, else values.</summary>
     Private Function ResultColumn(name As String, baseTable As String, baseColumn As String, rows As List(Of Object()), ord As Integer) As ColumnInfo
         Dim c As ColumnInfo = Nothing
+        If name.Length > 128 Then name = ""     ' an unaliased expression: SQL Server sends no name
         If Not String.IsNullOrEmpty(baseTable) AndAlso Not String.IsNullOrEmpty(baseColumn) Then
             Dim typ As String = Nothing
             If TableColumns(baseTable).TryGetValue(baseColumn, typ) Then c = ParseType(name, typ)
