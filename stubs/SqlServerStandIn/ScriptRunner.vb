@@ -49,7 +49,7 @@ Public Class ScriptRunner
         conn.Open()
         conn.CreateFunction("rv_next", Function() NextRowVersion(), False)
         NonQuery("PRAGMA journal_mode=MEMORY; PRAGMA synchronous=OFF;")
-        Rewriter.ColumnType = AddressOf ColumnTypeByName
+        Rewriter.ColumnType = Function(n) If(typeHints.ContainsKey(n), typeHints(n), ColumnTypeByName(n))
         If scriptsFolder IsNot Nothing Then LoadScripts(scriptsFolder)
         loaded = True
     End Sub
@@ -196,10 +196,10 @@ Public Class ScriptRunner
 #End Region
 
 #Region " Column types"
-    Private Function TableNames() As List(Of String)
+    Private Function TableNames(Optional withViews As Boolean = False) As List(Of String)
         Dim r As New List(Of String)
         Using cmd = conn.CreateCommand()
-            cmd.CommandText = "SELECT name FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite_%'"
+            cmd.CommandText = "SELECT name FROM sqlite_master WHERE type IN ('table', '" & If(withViews, "view", "table") & "') AND name NOT LIKE 'sqlite_%' ORDER BY type"
             Using rd = cmd.ExecuteReader()
                 While rd.Read() : r.Add(rd.GetString(0)) : End While
             End Using
@@ -229,10 +229,13 @@ Public Class ScriptRunner
     Private Function ColumnTypeByName(name As String) As String
         If columnTypes Is Nothing Then
             columnTypes = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-            For Each t In TableNames()
-                For Each kv In TableColumns(t)
-                    If Not columnTypes.ContainsKey(kv.Key) Then columnTypes(kv.Key) = kv.Value
-                Next
+            For Each t In TableNames(True) ' tables first, then views
+                Try
+                    For Each kv In TableColumns(t)
+                        If Not columnTypes.ContainsKey(kv.Key) AndAlso kv.Value <> "" Then columnTypes(kv.Key) = kv.Value
+                    Next
+                Catch ex As SqliteException ' a view that does not compile
+                End Try
             Next
         End If
         Dim r As String = Nothing
