@@ -159,22 +159,11 @@ Public Class ScriptRunner
         Return r
     End Function
 
-    Private Shared Function StripBeginEnd(body As String) As String
-        body = body.Trim().TrimEnd(";"c).Trim()
-        If Regex.IsMatch(body, "^BEGIN\b", RegexOptions.IgnoreCase) AndAlso Regex.IsMatch(body, "\bEND$", RegexOptions.IgnoreCase) Then
-            Dim inner = body.Substring(5, body.Length - 8)
-            ' only when the outer BEGIN matches the final END
-            Dim parts = SqlRewriter.SplitTop(body, TokKind.Semi)
-            If parts.Count = 1 Then Return inner.Trim()
-        End If
-        Return body
-    End Function
-
     Private Sub DefineProc(batch As String)
         Dim name = "", ptext = "", body = ""
         SplitHeader(batch, name, ptext, body)
         Dim sp As New StoredProc With {.Name = name, .Params = ParseParams(ptext)}
-        sp.Body = SqlRewriter.SplitTop(StripBeginEnd(body), TokKind.Semi)
+        sp.Body = SqlRewriter.SplitTop(body, TokKind.Semi)
         Procs(name) = sp
     End Sub
 
@@ -187,8 +176,7 @@ Public Class ScriptRunner
         For Each p In ParseParams(m.Groups(1).Value.Trim())
             fn.ParamNames.Add(p.Name) : fn.ParamTypes.Add(p.TypeName)
         Next
-        body = StripBeginEnd(body)
-        body = Regex.Replace(body, "^RETURN\s*", "", RegexOptions.IgnoreCase).Trim().TrimEnd(";"c)
+        body = Regex.Replace(body.Trim(), "^RETURN\s*", "", RegexOptions.IgnoreCase).Trim().TrimEnd(";"c)
         If Not body.StartsWith("(") Then body = "(" & body & ")"
         fn.Body = Rewriter.Rewrite(body)
         Rewriter.Functions(name) = fn
@@ -349,9 +337,8 @@ Public Class ScriptRunner
     ''' <summary>Runs a statement list; returns the RETURN status (0 by default).</summary>
     Private Function RunList(stmts As List(Of String), vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer, procName As String) As Integer
         Try
-            Dim lastIf As Boolean? = Nothing
             For Each s In stmts
-                lastIf = RunStatement(s, vars, w, doneToken, procName, lastIf)
+                RunStatement(s, vars, w, doneToken, procName)
             Next
         Catch r As ReturnSignal
             Return r.Status
@@ -360,53 +347,27 @@ Public Class ScriptRunner
     End Function
 
     Private Shared ReadOnly StmtStarts As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
-        "SET", "SELECT", "INSERT", "UPDATE", "DELETE", "RAISERROR", "RETURN", "DECLARE", "BEGIN", "IF", "WITH", "PRINT", "EXEC", "EXECUTE"}
+        "SET", "SELECT", "INSERT", "UPDATE", "DELETE", "RAISERROR", "RETURN", "DECLARE", "IF", "WITH"}
 
-    ''' <summary>Runs one statement. Returns whether an IF took its THEN branch (for a following ELSE), else Nothing.</summary>
-    Private Function RunStatement(s As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer, procName As String, lastIf As Boolean?) As Boolean?
+    ''' <summary>Runs one statement: DECLARE, SET, IF, RAISERROR, RETURN or a SQLite statement.</summary>
+    Private Sub RunStatement(s As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer, procName As String)
         Dim toks = SqlRewriter.Lex(s)
         Dim i = SqlRewriter.NextTok(toks, 0)
-        If i >= toks.Count Then Return Nothing
+        If i >= toks.Count Then Return
         Dim first = toks(i).Text.ToUpperInvariant()
         Dim rest = Function(k As Integer) SqlRewriter.Join(toks.Skip(k)).Trim()
         Select Case first
-            Case "ELSE"
-                If lastIf.HasValue AndAlso Not lastIf.Value Then Return RunStatement(rest(i + 1), vars, w, doneToken, procName, Nothing)
-                Return Nothing
             Case "IF"
-                Dim d = 0, blk = 0, j = i + 1, thenStart = -1
+                Dim d = 0, j = i + 1
                 While j < toks.Count
                     If toks(j).Kind = TokKind.LParen Then d += 1
                     If toks(j).Kind = TokKind.RParen Then d -= 1
-                    If d = 0 AndAlso thenStart < 0 AndAlso toks(j).Kind = TokKind.Ident AndAlso StmtStarts.Contains(toks(j).Text) Then thenStart = j
+                    If d = 0 AndAlso toks(j).Kind = TokKind.Ident AndAlso StmtStarts.Contains(toks(j).Text) Then Exit While
                     j += 1
                 End While
-                If thenStart < 0 Then Throw New SqlError("IF without a statement: " & s, 156, 15, procName)
-                Dim cond = SqlRewriter.Join(toks.GetRange(i + 1, thenStart - i - 1))
-                ' a top-level ELSE inside the same statement
-                Dim elseAt = -1
-                d = 0
-                For j = thenStart To toks.Count - 1
-                    If toks(j).Kind = TokKind.LParen Then d += 1
-                    If toks(j).Kind = TokKind.RParen Then d -= 1
-                    If SqlRewriter.IsBlockStart(toks, j) Then blk += 1
-                    If toks(j).Is_("END") Then blk -= 1
-                    If d = 0 AndAlso blk = 0 AndAlso toks(j).Is_("ELSE") AndAlso Not toks(thenStart).Is_("IF") Then elseAt = j : Exit For
-                Next
-                Dim thenText = SqlRewriter.Join(toks.GetRange(thenStart, If(elseAt < 0, toks.Count, elseAt) - thenStart))
-                Dim ok = Truth(Scalar("SELECT CASE WHEN (" & cond & ") THEN 1 ELSE 0 END", vars))
-                If ok Then
-                    RunBlock(thenText, vars, w, doneToken, procName)
-                ElseIf elseAt >= 0 Then
-                    RunBlock(rest(elseAt + 1), vars, w, doneToken, procName)
-                End If
-                Return ok
-            Case "BEGIN"
-                Dim nx = SqlRewriter.NextTok(toks, i + 1)
-                If nx < toks.Count AndAlso (toks(nx).Is_("TRAN") OrElse toks(nx).Is_("TRANSACTION")) Then Return Nothing
-                RunBlock(s, vars, w, doneToken, procName)
-            Case "COMMIT", "ROLLBACK", "PRINT", "GO"
-                ' the whole call already runs in one transaction
+                If j >= toks.Count Then Throw New SqlError("IF without a statement: " & s, 156, 15, procName)
+                Dim cond = SqlRewriter.Join(toks.GetRange(i + 1, j - i - 1))
+                If Truth(Scalar("SELECT CASE WHEN (" & cond & ") THEN 1 ELSE 0 END", vars)) Then RunStatement(rest(j), vars, w, doneToken, procName)
             Case "DECLARE"
                 For Each part In SqlRewriter.SplitTop(rest(i + 1), TokKind.Comma)
                     Dim m = Regex.Match(part, "^(@\w+)\s+(?:AS\s+)?(\w+(?:\s*\([^)]*\))?)\s*(?:=\s*(.*))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
@@ -415,7 +376,7 @@ Public Class ScriptRunner
                 Next
             Case "SET"
                 Dim v = SqlRewriter.NextTok(toks, i + 1)
-                If toks(v).Kind <> TokKind.Var Then Return Nothing ' SET NOCOUNT ON and the like
+                If toks(v).Kind <> TokKind.Var Then Return ' SET NOCOUNT ON and the like
                 Dim eq = SqlRewriter.NextTok(toks, v + 1)
                 vars(toks(v).Text) = Scalar("SELECT " & rest(eq + 1), vars)
             Case "RAISERROR"
@@ -424,63 +385,14 @@ Public Class ScriptRunner
                 Dim args = SqlRewriter.SplitTop(argText, TokKind.Comma)
                 Dim msg = ToStr(Scalar("SELECT " & args(0), vars))
                 Dim sev = If(args.Count > 1, CInt(Scalar("SELECT " & args(1), vars)), 16)
-                If args.Count > 3 Then ' %s / %d with arguments
-                    Dim k = 3
-                    msg = Regex.Replace(msg, "%[sdi]", Function(mm)
-                                                           If k >= args.Count Then Return mm.Value
-                                                           k += 1 : Return ToStr(Scalar("SELECT " & args(k - 1), vars))
-                                                       End Function)
-                End If
                 If sev > 10 Then Throw New SqlError(msg, 50000, sev, procName)
                 w.Message(&HAB, 50000, 1, sev, msg, procName, 1)
             Case "RETURN"
                 Dim e = rest(i + 1)
                 Throw New ReturnSignal With {.Status = If(e = "", 0, CInt(Scalar("SELECT " & e, vars)))}
             Case Else
-                If first = "SELECT" Then
-                    Dim v = SqlRewriter.NextTok(toks, i + 1)
-                    Dim eq = SqlRewriter.NextTok(toks, v + 1)
-                    If v < toks.Count AndAlso toks(v).Kind = TokKind.Var AndAlso eq < toks.Count AndAlso toks(eq).Text = "=" Then
-                        SelectAssign(toks, i, vars) : Return Nothing
-                    End If
-                End If
                 ExecSql(s, vars, w, doneToken, first)
         End Select
-        Return Nothing
-    End Function
-
-    Private Sub RunBlock(text As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer, procName As String)
-        Dim t = text.Trim().TrimEnd(";"c).Trim()
-        If Regex.IsMatch(t, "^BEGIN\b", RegexOptions.IgnoreCase) AndAlso Regex.IsMatch(t, "\bEND$", RegexOptions.IgnoreCase) Then
-            Dim lastIf As Boolean? = Nothing
-            For Each s In SqlRewriter.SplitTop(t.Substring(5, t.Length - 8), TokKind.Semi)
-                lastIf = RunStatement(s, vars, w, doneToken, procName, lastIf)
-            Next
-        Else
-            RunStatement(t, vars, w, doneToken, procName, Nothing)
-        End If
-    End Sub
-
-    ''' <summary>SELECT @a = expr, @b = expr [FROM ...]: the variables take the values of the last row.</summary>
-    Private Sub SelectAssign(toks As List(Of Tok), selectAt As Integer, vars As Dictionary(Of String, Object))
-        Dim d = 0, j = selectAt + 1
-        While j < toks.Count
-            If toks(j).Kind = TokKind.LParen Then d += 1
-            If toks(j).Kind = TokKind.RParen Then d -= 1
-            If d = 0 AndAlso (toks(j).Is_("FROM") OrElse toks(j).Is_("WHERE") OrElse toks(j).Is_("ORDER") OrElse toks(j).Is_("GROUP")) Then Exit While
-            j += 1
-        End While
-        Dim names As New List(Of String), exprs As New List(Of String)
-        For Each item In SqlRewriter.SplitTop(SqlRewriter.Join(toks.GetRange(selectAt + 1, j - selectAt - 1)), TokKind.Comma)
-            Dim m = Regex.Match(item, "^(@\w+)\s*=\s*(.*)$", RegexOptions.Singleline)
-            names.Add(m.Groups(1).Value) : exprs.Add(m.Groups(2).Value)
-        Next
-        Dim sql = "SELECT " & String.Join(", ", exprs) & " " & SqlRewriter.Join(toks.Skip(j))
-        Using cmd = Command(sql, vars), rd = cmd.ExecuteReader()
-            While rd.Read()
-                For k = 0 To names.Count - 1 : vars(names(k)) = rd.GetValue(k) : Next
-            End While
-        End Using
     End Sub
 
     Private Function RewriteCached(sql As String) As String

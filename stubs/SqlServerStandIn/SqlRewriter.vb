@@ -133,25 +133,14 @@ Public Class SqlRewriter
         Return toks.Count - 1
     End Function
 
-    ''' <summary>BEGIN (not BEGIN TRAN) or CASE: a block closed by END.</summary>
-    Public Shared Function IsBlockStart(toks As List(Of Tok), k As Integer) As Boolean
-        If toks(k).Is_("CASE") Then Return True
-        If Not toks(k).Is_("BEGIN") Then Return False
-        Dim n = NextTok(toks, k + 1)
-        Return n >= toks.Count OrElse Not (toks(n).Is_("TRAN") OrElse toks(n).Is_("TRANSACTION"))
-    End Function
-
-    ''' <summary>Splits at top-level separators (commas, or ';' outside BEGIN/CASE ... END).</summary>
+    ''' <summary>Splits at separators (commas or ';') outside parentheses.</summary>
     Public Shared Function SplitTop(text As String, sep As TokKind) As List(Of String)
         Dim toks = Lex(text), r As New List(Of String), cur As New List(Of Tok)
-        Dim d = 0, blk = 0
-        For k = 0 To toks.Count - 1
-            Dim t = toks(k)
+        Dim d = 0
+        For Each t In toks
             If t.Kind = TokKind.LParen Then d += 1
             If t.Kind = TokKind.RParen Then d -= 1
-            If IsBlockStart(toks, k) Then blk += 1
-            If t.Is_("END") AndAlso blk > 0 Then blk -= 1
-            If t.Kind = sep AndAlso d = 0 AndAlso blk = 0 Then
+            If t.Kind = sep AndAlso d = 0 Then
                 r.Add(Join(cur).Trim()) : cur.Clear()
             Else
                 cur.Add(t)
@@ -172,7 +161,7 @@ Public Class SqlRewriter
         Return Join(toks)
     End Function
 
-    ''' <summary>N'' prefixes, dbo., functions (user and T-SQL built-ins), WITH (NOLOCK), @@ variables.</summary>
+    ''' <summary>N'' prefixes, dbo., (MAX), functions (user-defined and ISNULL, LEN, GETDATE).</summary>
     Private Function FirstPass(toks As List(Of Tok)) As String
         Dim sb As New StringBuilder()
         Dim i = 0
@@ -189,13 +178,6 @@ Public Class SqlRewriter
             If t.Is_("MAX") AndAlso i > 0 AndAlso toks(i - 1).Kind = TokKind.LParen AndAlso i + 1 < toks.Count AndAlso toks(i + 1).Kind = TokKind.RParen Then
                 sb.Append("2147483647") : i += 1 : Continue While ' NVARCHAR(MAX): SQLite wants a number
             End If
-            If t.Kind = TokKind.Var Then
-                If t.Text.Equals("@@IDENTITY", StringComparison.OrdinalIgnoreCase) Then sb.Append("last_insert_rowid()") : i += 1 : Continue While
-                If t.Text.Equals("@@ROWCOUNT", StringComparison.OrdinalIgnoreCase) Then sb.Append("changes()") : i += 1 : Continue While
-            End If
-            If t.Is_("WITH") AndAlso nextIsParen AndAlso toks(NextTok(toks, nx + 1)).Is_("NOLOCK") Then
-                i = Closing(toks, nx) + 1 : Continue While
-            End If
             If t.Kind = TokKind.Ident AndAlso nextIsParen Then
                 Dim fn As SqlFunction = Nothing
                 If Functions.TryGetValue(t.Text.Trim("["c, "]"c), fn) Then
@@ -208,8 +190,8 @@ Public Class SqlRewriter
                 Select Case name
                     Case "ISNULL" : sb.Append("IFNULL") : i += 1 : Continue While
                     Case "LEN" : sb.Append("LENGTH") : i += 1 : Continue While
-                    Case "GETDATE", "SYSDATETIME", "SCOPE_IDENTITY"
-                        sb.Append(If(name = "SCOPE_IDENTITY", "last_insert_rowid()", "(" & NowExpr & ")"))
+                    Case "GETDATE"
+                        sb.Append("(" & NowExpr & ")")
                         i = Closing(toks, nx) + 1 : Continue While
                 End Select
             End If
