@@ -40,6 +40,8 @@ Public Class ScriptRunner
     Private ReadOnly rewriteCache As New Dictionary(Of String, String)
     Private loaded As Boolean
     Private rowVersion As Long = 2000
+    ''' <summary>STANDIN_TRACE=1 prints every statement and its SQLite form to stderr.</summary>
+    Private Shared ReadOnly Trace As Boolean = Environment.GetEnvironmentVariable("STANDIN_TRACE") = "1"
 
     Public Sub New(scriptsFolder As String)
         dbFile = Path.Combine(Path.GetTempPath(), "standin-" & Guid.NewGuid().ToString("N") & ".db")
@@ -47,7 +49,7 @@ Public Class ScriptRunner
         conn.Open()
         conn.CreateFunction("rv_next", Function() NextRowVersion(), False)
         NonQuery("PRAGMA journal_mode=MEMORY; PRAGMA synchronous=OFF;")
-        Rewriter.ColumnType = AddressOf ColumnTypeByName
+        Rewriter.ColumnType = Function(n) If(typeHints.ContainsKey(n), typeHints(n), ColumnTypeByName(n))
         If scriptsFolder IsNot Nothing Then LoadScripts(scriptsFolder)
         loaded = True
     End Sub
@@ -194,10 +196,10 @@ Public Class ScriptRunner
 #End Region
 
 #Region " Column types"
-    Private Function TableNames() As List(Of String)
+    Private Function TableNames(Optional withViews As Boolean = False) As List(Of String)
         Dim r As New List(Of String)
         Using cmd = conn.CreateCommand()
-            cmd.CommandText = "SELECT name FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite_%'"
+            cmd.CommandText = "SELECT name FROM sqlite_master WHERE type IN ('table', '" & If(withViews, "view", "table") & "') AND name NOT LIKE 'sqlite_%' ORDER BY type"
             Using rd = cmd.ExecuteReader()
                 While rd.Read() : r.Add(rd.GetString(0)) : End While
             End Using
@@ -227,10 +229,13 @@ Public Class ScriptRunner
     Private Function ColumnTypeByName(name As String) As String
         If columnTypes Is Nothing Then
             columnTypes = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-            For Each t In TableNames()
-                For Each kv In TableColumns(t)
-                    If Not columnTypes.ContainsKey(kv.Key) Then columnTypes(kv.Key) = kv.Value
-                Next
+            For Each t In TableNames(True) ' tables first, then views
+                Try
+                    For Each kv In TableColumns(t)
+                        If Not columnTypes.ContainsKey(kv.Key) AndAlso kv.Value <> "" Then columnTypes(kv.Key) = kv.Value
+                    Next
+                Catch ex As SqliteException ' a view that does not compile
+                End Try
             Next
         End If
         Dim r As String = Nothing
@@ -266,6 +271,7 @@ Public Class ScriptRunner
     ''' <summary>Result column type: table column read directly, --#TYPE hint, same-named table column, else values.</summary>
     Private Function ResultColumn(name As String, baseTable As String, baseColumn As String, rows As List(Of Object()), ord As Integer) As ColumnInfo
         Dim c As ColumnInfo = Nothing
+        If name.Length > 128 Then name = ""     ' an unaliased expression: SQL Server sends no name
         If Not String.IsNullOrEmpty(baseTable) AndAlso Not String.IsNullOrEmpty(baseColumn) Then
             Dim typ As String = Nothing
             If TableColumns(baseTable).TryGetValue(baseColumn, typ) Then c = ParseType(name, typ)
@@ -354,7 +360,7 @@ Public Class ScriptRunner
     End Function
 
     Private Shared ReadOnly StmtStarts As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
-        "SET", "SELECT", "INSERT", "UPDATE", "DELETE", "RAISERROR", "THROW", "RETURN", "DECLARE", "BEGIN", "IF", "WITH", "PRINT", "EXEC", "EXECUTE"}
+        "SET", "SELECT", "INSERT", "UPDATE", "DELETE", "RAISERROR", "RETURN", "DECLARE", "BEGIN", "IF", "WITH", "PRINT", "EXEC", "EXECUTE"}
 
     ''' <summary>Runs one statement. Returns whether an IF took its THEN branch (for a following ELSE), else Nothing.</summary>
     Private Function RunStatement(s As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer, procName As String, lastIf As Boolean?) As Boolean?
@@ -383,7 +389,7 @@ Public Class ScriptRunner
                 For j = thenStart To toks.Count - 1
                     If toks(j).Kind = TokKind.LParen Then d += 1
                     If toks(j).Kind = TokKind.RParen Then d -= 1
-                    If toks(j).Is_("BEGIN") OrElse toks(j).Is_("CASE") Then blk += 1
+                    If SqlRewriter.IsBlockStart(toks, j) Then blk += 1
                     If toks(j).Is_("END") Then blk -= 1
                     If d = 0 AndAlso blk = 0 AndAlso toks(j).Is_("ELSE") AndAlso Not toks(thenStart).Is_("IF") Then elseAt = j : Exit For
                 Next
@@ -412,13 +418,10 @@ Public Class ScriptRunner
                 If toks(v).Kind <> TokKind.Var Then Return Nothing ' SET NOCOUNT ON and the like
                 Dim eq = SqlRewriter.NextTok(toks, v + 1)
                 vars(toks(v).Text) = Scalar("SELECT " & rest(eq + 1), vars)
-            Case "RAISERROR", "THROW"
+            Case "RAISERROR"
                 Dim argText = rest(i + 1)
                 If argText.StartsWith("(") Then argText = argText.Substring(1, argText.LastIndexOf(")"c) - 1)
                 Dim args = SqlRewriter.SplitTop(argText, TokKind.Comma)
-                If first = "THROW" Then
-                    Throw New SqlError(ToStr(Scalar("SELECT " & args(1), vars)), CInt(Scalar("SELECT " & args(0), vars)), 16, procName)
-                End If
                 Dim msg = ToStr(Scalar("SELECT " & args(0), vars))
                 Dim sev = If(args.Count > 1, CInt(Scalar("SELECT " & args(1), vars)), 16)
                 If args.Count > 3 Then ' %s / %d with arguments
@@ -484,6 +487,7 @@ Public Class ScriptRunner
         Dim r As String = Nothing
         If rewriteCache.TryGetValue(sql, r) Then Return r
         r = Rewriter.Rewrite(sql)
+        If Trace Then Console.Error.WriteLine("[stand-in] " & sql.Trim() & Environment.NewLine & "       -> " & r.Trim())
         If loaded AndAlso rewriteCache.Count < 5000 Then rewriteCache(sql) = r
         Return r
     End Function
