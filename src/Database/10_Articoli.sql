@@ -134,7 +134,8 @@ GO
 --   HasDiBa: the article has a bill of materials.
 --   UltimoCodiceCassa: its newest POS code of type EAN (1), PLU negozio (3), altro (4), EAN cartone (5), negozio out (6).
 --   DataUltimaVenditaCasse: the last POS sale of any of its codes, 1900-01-01 if none.
---   QtaGiacenza / QtaMisuraGiacenza: the stock of all stores (store counters).
+--   QtaGiacenza / QtaMisuraGiacenza: the stock of all stores from the movements, by the rule of
+--     ufnComputeQtaGiacenzaArticolo (2 in; 1, 5, 7, 8, 11 out; 4 and 6 by their sign).
 CREATE VIEW viewArticolo AS
 SELECT Articolo.*,
   IFNULL(RepartoCassa.Codice, '') AS CodRepartoCassa, IFNULL(RepartoCassa.Descrizione, '') AS DescrRepartoCassa,
@@ -154,8 +155,12 @@ SELECT Articolo.*,
   IFNULL((SELECT MAX(vcv.DataUltimaVendita) FROM Articolo_CodiciCassa vcv WHERE vcv.IDArt = Articolo.IDArt),
          '1900-01-01 00:00:00.000') AS DataUltimaVenditaCasse,
   (IFNULL(Articolo.TabacchiCodArt, '') <> '') AS FLTabacchi,
-  IFNULL((SELECT SUM(vgc.QtaGiacenza) FROM Articolo_PuntoVendita_Contatori vgc WHERE vgc.IDArt = Articolo.IDArt), 0) AS QtaGiacenza,
-  IFNULL((SELECT SUM(vgm.QtaMisuraGiacenza) FROM Articolo_PuntoVendita_Contatori vgm WHERE vgm.IDArt = Articolo.IDArt), 0) AS QtaMisuraGiacenza
+  IFNULL((SELECT SUM(CASE WHEN vgq.CodTipo IN (2, 4, 6) THEN vgq.Quantita
+                          WHEN vgq.CodTipo IN (1, 5, 7, 8, 11) THEN -ABS(vgq.Quantita) ELSE 0 END)
+          FROM Articolo_PuntoVendita_Movimenti vgq WHERE vgq.IDArt = Articolo.IDArt), 0) AS QtaGiacenza,
+  IFNULL((SELECT SUM(CASE WHEN vgm.CodTipo IN (2, 4, 6) THEN vgm.QtaMisura
+                          WHEN vgm.CodTipo IN (1, 5, 7, 8, 11) THEN -ABS(vgm.QtaMisura) ELSE 0 END)
+          FROM Articolo_PuntoVendita_Movimenti vgm WHERE vgm.IDArt = Articolo.IDArt), 0) AS QtaMisuraGiacenza
 FROM Articolo
 LEFT JOIN RepartoCassa ON RepartoCassa.IDRepartoCassa = Articolo.IDRepartoCassa
 LEFT JOIN Categoria ON Categoria.IDCategoria = Articolo.IDCategoria
