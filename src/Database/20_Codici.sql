@@ -43,8 +43,8 @@ SELECT cc.IDArtCodCassa, IFNULL(cc.IDArt, -1) AS IDArt, cc.Codice, cc.CodTipo, c
        tcc.Descrizione AS DescrTipo, scc.Descrizione AS DescrStato
 FROM Articolo_CodiciCassa cc
 LEFT JOIN Articolo a ON a.IDArt = cc.IDArt
-LEFT JOIN ArtCodiceCassa_Tipo tcc ON tcc.Codice = cc.CodTipo
-LEFT JOIN ArtCodiceCassa_Stato scc ON scc.Codice = cc.CodStato
+LEFT JOIN Articolo_CodiciCassa_Tipi tcc ON tcc.Codice = cc.CodTipo
+LEFT JOIN Articolo_CodiciCassa_Stati scc ON scc.Codice = cc.CodStato
 GO
 
 -- I codici cassa degli articoli toccati dalle righe di offerta variate (viewArticolo_VariazioniOfferte)
@@ -152,8 +152,8 @@ CREATE VIEW viewArticolo_CodiciBilancia AS
 SELECT cb.*, tcb.Descrizione AS DescrTipo, scb.Descrizione AS DescrStato,
        bb.Numero || ' - ' || bb.Descrizione AS DescrBancoBilancia
 FROM Articolo_CodiciBilancia cb
-LEFT JOIN ArtCodiceBilancia_Tipo tcb ON tcb.Codice = cb.CodTipo
-LEFT JOIN ArtCodiceBilancia_Stato scb ON scb.Codice = cb.CodStato
+LEFT JOIN Articolo_CodiciBilancia_Tipi tcb ON tcb.Codice = cb.CodTipo
+LEFT JOIN Articolo_CodiciBilancia_Stati scb ON scb.Codice = cb.CodStato
 LEFT JOIN BancoBilancia bb ON bb.IDBancoBilancia = cb.IDBancoBilancia
 GO
 
