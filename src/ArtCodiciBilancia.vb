@@ -461,6 +461,7 @@ Public Class ArtCodiciBilancia
         Item.SetDefault()
 
         Item.ID = ItemRow("IDArtCodBilancia")
+        Item.IDArt = ItemRow("IDart")
         Item.IDArtCodCassa = ItemRow("IDArtCodCassa")
         ' The row holds the numeric value, which is cast back to the enum.
         Item.Stato = CType(ItemRow("CodStato"), ArtCodiceBilancia_Stato)

@@ -261,7 +261,7 @@ Public Class CodiciTests
             Dim DT = Cas.ItemListOfferta(81, OffertaDettaglio_CodTipoEntitaAnag.Art)
             Assert.Equal(1, DT.Rows.Count)
             Assert.Equal({"IDOffertaDettaglio", "IDArtCodCassa"}, DT.PrimaryKey.Select(Function(C) C.ColumnName).ToArray())
-            Assert.Equal("OF-S-1", DT.Rows.Find(New Object() {811, CodS.ID})("Codice"))
+            Assert.Equal("OF-S-1", DT.Rows.Find(New Object() {811, CodS.ID})("Codice").ToString)
             DT = Cas.ItemListOfferta(81, OffertaDettaglio_CodTipoEntitaAnag.GruppoArt)
             Assert.Equal({"OF-G1-1", "OF-G1-2", "OF-G2-1", "OF-G2-T"}, DT.Rows.Cast(Of DataRow).Select(Function(R) R("Codice").ToString).OrderBy(Function(C) C).ToArray())
             Assert.True(DT.Rows.Cast(Of DataRow).All(Function(R) CInt(R("IDOffertaDettaglio")) = 812))
@@ -302,8 +302,8 @@ Public Class CodiciTests
             Dim Riga = DT.NewRow()
             ArtCodiciCassa.Item2DataRow(Item, Riga, Tipi, Stati)
             DT.Rows.Add(Riga)
-            Assert.Equal("EAN", Riga("DescrTipo"))
-            Assert.Equal("Attivo", Riga("DescrStato"))
+            Assert.Equal("EAN", Riga("DescrTipo").ToString)
+            Assert.Equal("Attivo", Riga("DescrStato").ToString)
 
             Dim Torna = ArtCodiciCassa.DataRow2Item(Riga)
             Assert.Equal(5, Torna.ID)
@@ -318,8 +318,8 @@ Public Class CodiciTests
             Item.CodStato = ArtCodiceCassa_Stato.NonDefinito
             Item.CodTipo = ArtCodiceCassa_Tipo.Altro
             ArtCodiciCassa.Item2DataRow(Item, Riga, Tipi, Stati)
-            Assert.Equal("Altro", Riga("DescrTipo"))
-            Assert.Equal(String.Empty, Riga("DescrStato"))
+            Assert.Equal("Altro", Riga("DescrTipo").ToString)
+            Assert.Equal(String.Empty, Riga("DescrStato").ToString)
         End Using
     End Sub
 #End Region
@@ -402,9 +402,9 @@ Public Class CodiciTests
             Dim Riga = DT.NewRow()
             ArtCodiciBilancia.Item2DataRow(Item, Riga, Lookup(1S, "Peso"), Lookup(2S, "Da inviare"), Banchi)
             DT.Rows.Add(Riga)
-            Assert.Equal("Peso", Riga("DescrTipo"))
-            Assert.Equal("Da inviare", Riga("DescrStato"))
-            Assert.Equal("3 - Carni", Riga("DescrBancoBilancia"))
+            Assert.Equal("Peso", Riga("DescrTipo").ToString)
+            Assert.Equal("Da inviare", Riga("DescrStato").ToString)
+            Assert.Equal("3 - Carni", Riga("DescrBancoBilancia").ToString)
 
             Dim Torna = ArtCodiciBilancia.DataRow2Item(Riga)
             Assert.Equal(8, Torna.ID)
