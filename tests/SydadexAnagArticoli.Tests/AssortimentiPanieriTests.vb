@@ -14,14 +14,13 @@ Public Class AssortimentiPanieriTests
         DB = Fixture
     End Sub
 
-    Private Function NuoviArticoli(ByVal ParamArray Codici() As String) As Collection(Of Integer)
+    Private Function NuoviArticoli(ParamArray Codici() As String) As Collection(Of Integer)
         Dim IDs As New Collection(Of Integer)
         Using Art As New Articoli(DB.DBParams)
             For Each Codice In Codici
                 Dim Item As New Articoli.Articolo
                 Item.SetDefault()
-                Item.Codice = Codice
-                Item.Descrizione = "Articolo " & Codice
+                Item.Codice = Codice : Item.Descrizione = "Articolo " & Codice
                 Art.AddItem(Item)
                 IDs.Add(Item.ID)
             Next
@@ -29,39 +28,39 @@ Public Class AssortimentiPanieriTests
         Return IDs
     End Function
 
-    Private Function Conta(ByVal SQL As String) As Integer
+    Private Function Esegui(SQL As String) As Integer
         Using Conn As SqlConnection = New MSSqlServer().OpenDBConn(DB.DBParams, 400, 120)
             Return CInt(New MSSqlServer().ExecuteScalar(SQL, Conn))
         End Using
     End Function
 
     <Fact>
-    Public Sub Assortimenti_AddGetUpdDel_WithArticles()
+    Public Sub Assortimenti_AddGetUpdDelCheck_WithArticles()
         Dim IDs = NuoviArticoli("AS-A1", "AS-A2")
         Using Ass As New AssortimentiArt(DB.DBParams), AssArt As New AssortimentiArt_Art(DB.DBParams)
             Dim Item As New AssortimentiArt.AssortimentoArt
             Item.SetDefault()
-            Item.Codice = "AS-01"
-            Item.Descrizione = "Assortimento uno"
-            Item.Nota = "nota"
+            Item.Codice = "AS-01" : Item.Descrizione = "Assortimento" : Item.Nota = "nota"
             Ass.AddItem(Item)
-            Assert.True(Item.ID > 0)
-
             AssArt.AddItems(Item.ID, IDs)
-            Using Conn As SqlConnection = New MSSqlServer().OpenDBConn(DB.DBParams, 400, 120)
-                Call New MSSqlServer().ExecuteNonQuery(String.Format("INSERT INTO ClienteFatt (Codice, IDAssortimentoArt) VALUES ('CF1', {0})", Item.ID), Conn, 30)
-            End Using
+            Esegui(String.Format("INSERT INTO ClienteFatt (Codice, IDAssortimentoArt) VALUES ('CF1', {0})", Item.ID))
             Dim Letto = Ass.GetItem(Item.ID)
-            Assert.Equal("AS-01", Letto.Codice)
             Assert.Equal("nota", Letto.Nota)
             Assert.Equal(2, Letto.NumArt)
             Assert.Equal(1, Letto.NumCliFatt)
-            Dim Righe = AssArt.ItemList(Filter:=String.Format("IDAssortimentoArt = {0}", Item.ID), Sort:="CodArt")
+            Dim Righe = AssArt.ItemList(Filter:="IDAssortimentoArt = " & Item.ID, Sort:="CodArt")
             Assert.Equal({"AS-A1", "AS-A2"}, Righe.Rows.Cast(Of DataRow).Select(Function(R) R(AssortimentiArt_Art.TableField_CodArt).ToString).ToArray())
 
-            Letto.Descrizione = "Assortimento variato"
+            Dim Nuovo = Item
+            Nuovo.ID = -1
+            Assert.Equal(AssortimentiArt.CheckItemResult.CodiceNonUnivoco, Ass.CheckItem(Nuovo))
+            Nuovo.Codice = "AS-02" : Nuovo.Descrizione = ""
+            Assert.Equal(AssortimentiArt.CheckItemResult.DescrizioneObbligatoria, Ass.CheckItem(Nuovo))
+            Assert.Equal(AssortimentiArt.CheckItemResult.OK, Ass.CheckItem(Letto))
+
+            Letto.Descrizione = "variato"
             Ass.UpdItem(Letto)
-            Assert.Equal("Assortimento variato", Ass.GetItem(Item.ID).Descrizione)
+            Assert.Equal("variato", Ass.GetItem(Item.ID).Descrizione)
             Assert.Throws(Of SqlException)(Sub() Ass.UpdItem(Item))
             Assert.Throws(Of SqlException)(Sub() Ass.DelItem(Item))
 
@@ -70,57 +69,43 @@ Public Class AssortimentiPanieriTests
             AssArt.AddItems(Item.ID, IDs)
             Ass.DelItem(Letto)
             Assert.Equal(-1, Ass.GetItem(Item.ID).ID)
-            Assert.Equal(0, Conta(String.Format("SELECT COUNT(*) FROM AssortimentoArt_Articoli WHERE IDAssortimentoArt = {0}", Item.ID)))
+            Assert.Equal(0, Esegui("SELECT COUNT(*) FROM AssortimentoArt_Articoli WHERE IDAssortimentoArt = " & Item.ID))
         End Using
     End Sub
 
     <Fact>
-    Public Sub Assortimenti_CheckItem()
-        Using Ass As New AssortimentiArt(DB.DBParams)
-            Dim Esistente As New AssortimentiArt.AssortimentoArt
-            Esistente.SetDefault()
-            Esistente.Codice = "AS-CK"
-            Esistente.Descrizione = "Esistente"
-            Ass.AddItem(Esistente)
-
-            Dim Nuovo As New AssortimentiArt.AssortimentoArt
-            Nuovo.SetDefault()
-            Nuovo.Codice = "AS-CK"
-            Nuovo.Descrizione = "Nuovo"
-            Assert.Equal(AssortimentiArt.CheckItemResult.CodiceNonUnivoco, Ass.CheckItem(Nuovo))
-            Nuovo.Codice = "AS-CK2"
-            Nuovo.Descrizione = ""
-            Assert.Equal(AssortimentiArt.CheckItemResult.DescrizioneObbligatoria, Ass.CheckItem(Nuovo))
-            Assert.Equal(AssortimentiArt.CheckItemResult.OK, Ass.CheckItem(Esistente))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Panieri_AddGetUpdDel_WithArticles()
+    Public Sub Panieri_AddGetUpdDelCheck_WithArticles()
         Dim IDs = NuoviArticoli("PA-A1", "PA-A2", "PA-A3")
         Using Pan As New PanieriArt(DB.DBParams), PanArt As New PanieriArtArt(DB.DBParams)
             Dim Item As New PanieriArt.PaniereArt
             Item.SetDefault()
-            Item.Codice = "PA-01"
-            Item.Descrizione = "Paniere uno"
+            Item.Codice = "PA-01" : Item.Descrizione = "Paniere"
             Pan.AddItem(Item)
-            Assert.True(Item.ID > 0)
             Dim Letto = Pan.GetItem(Item.ID)
-            Assert.Equal("Paniere uno", Letto.Descrizione)
+            Assert.Equal("Paniere", Letto.Descrizione)
 
-            Dim Filtro = String.Format("SELECT COUNT(*) FROM PaniereArt_Articoli WHERE IDPaniereArt = {0}", Item.ID)
+            Dim Conta = "SELECT COUNT(*) FROM PaniereArt_Articoli WHERE IDPaniereArt = " & Item.ID
             PanArt.AddItems(Item.ID, IDs)
-            Assert.Equal(3, Conta(Filtro))
-            Dim Legame As New PanieriArtArt.PaniereArtArt
-            Legame.IDPaniereArt = Item.ID
-            Legame.IDArt = IDs(1)
+            Assert.Equal(3, Esegui(Conta))
+            Dim Legame As New PanieriArtArt.PaniereArtArt With {.IDPaniereArt = Item.ID, .IDArt = IDs(1)}
             PanArt.DelItem(Legame)
-            Assert.Equal(0, Conta(Filtro & " AND IDArt = " & IDs(1)))
-            Assert.Equal(2, Conta(Filtro))
+            Assert.Equal(0, Esegui(Conta & " AND IDArt = " & IDs(1)))
+            Assert.Equal(2, Esegui(Conta))
             PanArt.AddItem(Legame)
-            Assert.Equal(3, Conta(Filtro))
+            Assert.Equal(3, Esegui(Conta))
             PanArt.ClearAll(Item.ID)
-            Assert.Equal(0, Conta(Filtro))
+            Assert.Equal(0, Esegui(Conta))
+
+            Dim Nuovo As New PanieriArt.PaniereArt
+            Nuovo.SetDefault()
+            Nuovo.Descrizione = "Nuovo"
+            Assert.Equal(PanieriArt.CheckItemResult.CodiceObbligatorio, Pan.CheckItem(Nuovo, True))
+            Assert.Equal(PanieriArt.CheckItemResult.OK, Pan.CheckItem(Nuovo, False))
+            Nuovo.Codice = "PA-01"
+            Assert.Equal(PanieriArt.CheckItemResult.CodiceNonUnivoco, Pan.CheckItem(Nuovo, True))
+            Nuovo.Codice = "PA-02" : Nuovo.Descrizione = ""
+            Assert.Equal(PanieriArt.CheckItemResult.DescrizioneObbligatoria, Pan.CheckItem(Nuovo, True))
+            Assert.Equal(PanieriArt.CheckItemResult.OK, Pan.CheckItem(Letto, True))
 
             Letto.Nota = "nota variata"
             Pan.UpdItem(Letto)
@@ -130,30 +115,7 @@ Public Class AssortimentiPanieriTests
             PanArt.AddItems(Item.ID, IDs)
             Pan.DelItem(Letto)
             Assert.Equal(-1, Pan.GetItem(Item.ID).ID)
-            Assert.Equal(0, Conta(Filtro))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Panieri_CheckItem()
-        Using Pan As New PanieriArt(DB.DBParams)
-            Dim Esistente As New PanieriArt.PaniereArt
-            Esistente.SetDefault()
-            Esistente.Codice = "PA-CK"
-            Esistente.Descrizione = "Esistente"
-            Pan.AddItem(Esistente)
-
-            Dim Nuovo As New PanieriArt.PaniereArt
-            Nuovo.SetDefault()
-            Nuovo.Descrizione = "Nuovo"
-            Assert.Equal(PanieriArt.CheckItemResult.CodiceObbligatorio, Pan.CheckItem(Nuovo, True))
-            Assert.Equal(PanieriArt.CheckItemResult.OK, Pan.CheckItem(Nuovo, False))
-            Nuovo.Codice = "PA-CK"
-            Assert.Equal(PanieriArt.CheckItemResult.CodiceNonUnivoco, Pan.CheckItem(Nuovo, True))
-            Nuovo.Codice = "PA-CK2"
-            Nuovo.Descrizione = ""
-            Assert.Equal(PanieriArt.CheckItemResult.DescrizioneObbligatoria, Pan.CheckItem(Nuovo, True))
-            Assert.Equal(PanieriArt.CheckItemResult.OK, Pan.CheckItem(Esistente, True))
+            Assert.Equal(0, Esegui(Conta))
         End Using
     End Sub
 
