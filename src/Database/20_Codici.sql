@@ -17,6 +17,7 @@ CREATE TABLE Articolo_CodiciCassa (
     NumEtichetteStandard TINYINT NOT NULL DEFAULT 1,
     NumEtichetteOfferta TINYINT NOT NULL DEFAULT 0,
     NumEtichetteStampare TINYINT NOT NULL DEFAULT 0,
+    IDLayoutEtichettaStampare INT NOT NULL DEFAULT -1,
     DataUltimaVendita DATETIME NULL,
     IDRaccoltaFid INT NOT NULL DEFAULT -1,
     IDCategoriaTessFid INT NOT NULL DEFAULT -1,
