@@ -358,7 +358,7 @@ Public Class ArtCodiciCassa
             ' "20000017" becomes "2000001", then 2000002, and a fresh check digit is appended
             ' below.
             EANCodice = EANCodice.Remove(EANCodice.Length - 1, 1)
-            EANCodice = (Long.Parse(EANCodice) + 1).ToString
+            EANCodice = (Long.Parse(EANCodice) + 1).ToString.PadLeft(EANCodice.Length, "0"c)
         End If
         EANCheckDigit = eBarCode.ComputeEANCheckDigit(EANCodice)
         EANCodice &= EANCheckDigit

@@ -197,6 +197,11 @@ Public Class CodiciTests
         Assert.Equal(IDArt, Cas.GetItemIDArt("29000029"))
         Assert.Equal(Esito.CodiceValido, Cas.CheckItem(Cas.GetItem("29000029")))
 
+        ' restricted-circulation EAN-8 codes may start with 0: the leading zeros stay
+        Cas.AutoGenEAN(IDArt, "0", 8)
+        Cas.AutoGenEAN(IDArt, "0", 8)
+        Assert.Equal(IDArt, Cas.GetItemIDArt("00000024"))
+
         Assert.Throws(Of ArgumentException)(Sub() Cas.AutoGenEAN(IDArt, "2A", 8))
         Assert.Throws(Of ArgumentException)(Sub() Cas.AutoGenEAN(IDArt, "29", 12))
     End Sub
