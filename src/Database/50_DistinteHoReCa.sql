@@ -27,23 +27,8 @@ LEFT JOIN Articolo A ON A.IDArt = DB.IDArt
 GO
 
 -- =====================================================================================================
--- Componenti di distinta base: anagrafica componenti, tipi, righe della distinta
+-- Componenti di distinta base (anagrafica ComponentiDiBa e tipi ComponentiDiBa_Tipi in 00_Sistema.sql)
 -- =====================================================================================================
-CREATE TABLE CompDistintaBase_Tipo (
-  CodTipo SMALLINT PRIMARY KEY,
-  DescrTipo NVARCHAR(50) NOT NULL DEFAULT ''
-)
-GO
-CREATE TABLE CompDistintaBase (
-  IDCompDistintaBase INT IDENTITY PRIMARY KEY,
-  Codice NVARCHAR(20) NOT NULL DEFAULT '',
-  Descrizione NVARCHAR(100) NOT NULL DEFAULT '',
-  CodTipo SMALLINT NOT NULL DEFAULT 0,
-  PercScarto DECIMAL(18,4) NOT NULL DEFAULT 0,
-  IDUnitaMisuraRif INT NOT NULL DEFAULT -1,
-  TimeStampCol ROWVERSION
-)
-GO
 CREATE TABLE Articolo_DistintaBase_Componenti (
   IDArtDistinaBaseComp BIGINT IDENTITY PRIMARY KEY,
   IDArtDistintaBase INT NOT NULL,
@@ -62,12 +47,12 @@ GO
 CREATE VIEW viewArticolo_DistintaBase_Componenti AS
 SELECT C.IDArtDistinaBaseComp, C.IDArtDistintaBase, C.IDCompDistintaBase, C.NumRiga, C.IDUnitaMisura, C.Quantita,
   C.Costo, C.FLFisso, C.Nota, C.TimeStampCol,
-  IFNULL(M.Descrizione, '') AS Descrizione, IFNULL(M.CodTipo, 0) AS CodTipo, IFNULL(T.DescrTipo, '') AS DescrTipo,
+  IFNULL(M.Descrizione, '') AS Descrizione, IFNULL(M.CodTipo, 0) AS CodTipo, IFNULL(T.Descrizione, '') AS DescrTipo,
   IFNULL(M.PercScarto, 0) AS PercScarto, IFNULL(M.IDUnitaMisuraRif, -1) AS IDUnitaMisuraRif,
   IFNULL(U.Sigla, '') AS SiglaUM
 FROM Articolo_DistintaBase_Componenti C
-LEFT JOIN CompDistintaBase M ON M.IDCompDistintaBase = C.IDCompDistintaBase
-LEFT JOIN CompDistintaBase_Tipo T ON T.CodTipo = M.CodTipo
+LEFT JOIN ComponentiDiBa M ON M.IDCompDistintaBase = C.IDCompDistintaBase
+LEFT JOIN ComponentiDiBa_Tipi T ON T.Codice = M.CodTipo
 LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = C.IDUnitaMisura
 GO
 
@@ -159,9 +144,10 @@ CREATE VIEW viewArticolo_PuntoVendita_HoReCaArtComposto AS
 SELECT H.IDPV, H.IDArt, H.CodSottoMenu, H.NumRiga, H.CodTipoEntitaAnag, H.IDEntitaAnag, H.TimeStampCol,
   CASE WHEN H.CodTipoEntitaAnag IN (1, 2) THEN IFNULL(A.Codice, '') ELSE '' END AS CodArt,
   CASE WHEN H.CodTipoEntitaAnag IN (1, 2) THEN IFNULL(A.Descrizione, '') ELSE '' END AS DescrArt,
-  CASE H.CodTipoEntitaAnag WHEN 1 THEN 'Articolo' WHEN 2 THEN 'Variante' WHEN 3 THEN 'Scala coperto' ELSE '' END AS DescrTipoEntitaAnag
+  IFNULL(T.Descrizione, '') AS DescrTipoEntitaAnag
 FROM Articolo_PuntoVendita_HoReCaArtComposto H
 LEFT JOIN Articolo A ON A.IDArt = H.IDEntitaAnag
+LEFT JOIN HoReCa_TipiEntitaAnag T ON T.Codice = H.CodTipoEntitaAnag
 GO
 
 -- =====================================================================================================
@@ -182,13 +168,8 @@ LEFT JOIN Articolo A ON A.IDArt = I.IDArt
 GO
 
 -- =====================================================================================================
--- Informazioni etichetta prodotto: codici informazione e valori per articolo
+-- Informazioni etichetta prodotto: valori per articolo (codici in InfoEtichettaProdotto, 00_Sistema.sql)
 -- =====================================================================================================
-CREATE TABLE InfoEtichettaProdotto (
-  Codice SMALLINT PRIMARY KEY,
-  Descrizione NVARCHAR(100) NOT NULL DEFAULT ''
-)
-GO
 CREATE TABLE Articolo_InfornazioniEtichettaProdotto (
   IDArt INT NOT NULL,
   Codice SMALLINT NOT NULL,
