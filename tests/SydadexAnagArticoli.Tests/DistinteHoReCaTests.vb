@@ -74,14 +74,14 @@ Public Class DistinteHoReCaTests
             Dim Lista = DiBa.ItemList(Filter:="IDArt = 11")
             Assert.Equal(1, Lista.Rows.Count)
             Dim Riga = Lista.Rows.Find(Item.ID)
-            Assert.Equal("DB11", Riga("CodArt"))
-            Assert.Equal("Pane casereccio", Riga("DescrArt"))
+            Assert.Equal("DB11", CStr(Riga("CodArt")))
+            Assert.Equal("Pane casereccio", CStr(Riga("DescrArt")))
             Dim DaRiga = DiBa.DataRow2Item(Riga)
             Assert.Equal(3D, DaRiga.Quantita)
             Assert.Equal("DB-PANE", DaRiga.Codice)
             DaRiga.Descrizione = "Impasto integrale"
             DiBa.Item2DataRow(DaRiga, Riga)
-            Assert.Equal("Impasto integrale", Riga("Descrizione"))
+            Assert.Equal("Impasto integrale", CStr(Riga("Descrizione")))
 
             DiBa.DelItem(Letto)
             Assert.Equal(-1, DiBa.GetItem(Item.ID).ID)
@@ -174,7 +174,7 @@ Public Class DistinteHoReCaTests
 
             Dim Lista = Comp.ItemList(Filter:=Filtro)
             Dim Riga = Lista.Rows.Find(Letto.ID)
-            Assert.Equal("kg", Riga("SiglaUM"))
+            Assert.Equal("kg", CStr(Riga("SiglaUM")))
             Dim DaRiga = Comp.DataRow2Item(Riga)
             Assert.Equal(1D, DaRiga.Quantita)
             Assert.Equal("setacciata", DaRiga.Nota)
@@ -188,8 +188,8 @@ Public Class DistinteHoReCaTests
             Assert.Equal(0, Schema.Rows.Count)
             Dim Nuova = Schema.NewRow()
             Comp.Item2DataRow(Letto, Nuova, UM)
-            Assert.Equal("kg", Nuova("SiglaUM"))
-            Assert.Equal("Farina", Nuova("Descrizione"))
+            Assert.Equal("kg", CStr(Nuova("SiglaUM")))
+            Assert.Equal("Farina", CStr(Nuova("Descrizione")))
 
             Assert.Throws(Of SqlException)(Sub() Comp.DelItem(Righe(1)))
             Comp.DelItem(Letto)
@@ -249,7 +249,7 @@ Public Class DistinteHoReCaTests
             Assert.Equal("pz", DaRiga.SiglaUM)
             DaRiga.NumRiga = 8
             ArtDiBaVend.Item2DataRow(DaRiga, Riga)
-            Assert.Equal(8, Riga("NumRiga"))
+            Assert.Equal(8, CInt(Riga("NumRiga")))
 
             Vend.DelItem(Letto)
             Assert.Equal(-1L, Vend.GetItem(Item.ID).ID)
@@ -355,8 +355,8 @@ Public Class DistinteHoReCaTests
             Dim Lista = Menu.ItemList(Filter:=Filtro, Sort:="CodSottoMenu, NumRiga")
             Assert.Equal(3, Lista.Rows.Count)
             Dim Riga = Lista.Rows.Find(New Object() {62, 91, 1, 2})
-            Assert.Equal("BIBITA", Riga("CodArt"))
-            Assert.Equal("Articolo", Riga("DescrTipoEntitaAnag"))
+            Assert.Equal("BIBITA", CStr(Riga("CodArt")))
+            Assert.Equal("Articolo", CStr(Riga("DescrTipoEntitaAnag")))
             Dim DaRiga = Menu.DataRow2Item(Riga)
             Assert.Equal(93, DaRiga.IDEntitaAnag)
 
@@ -370,8 +370,9 @@ Public Class DistinteHoReCaTests
             TipiVar.Columns.Add("Descrizione", GetType(String))
             TipiVar.Rows.Add(1, "Standard")
             Letto.CodTipoVariante = Articoli.HoReCaTipoVar.Standard
-            Menu.Item2DataRow(Letto, Riga, Tipi, TipiVar)
-            Assert.Equal("Variante - Standard", Riga("DescrTipoEntitaAnag"))
+            Dim RigaVar = Lista.Rows.Find(New Object() {62, 91, 2, 1})
+            Menu.Item2DataRow(Letto, RigaVar, Tipi, TipiVar)
+            Assert.Equal("Variante - Standard", CStr(RigaVar("DescrTipoEntitaAnag")))
 
             Menu.ClearAllRows(62, 91)
             Assert.Equal(0, Menu.Count(Filtro))
@@ -406,7 +407,7 @@ Public Class DistinteHoReCaTests
             Assert.Throws(Of SqlException)(Sub() Img.DelItem(Vecchio))
 
             Dim Lista = Img.ItemList(Filter:="IDArt = 101")
-            Assert.Equal("IMG101", Lista.Rows.Find(Item.ID)("CodArt"))
+            Assert.Equal("IMG101", CStr(Lista.Rows.Find(Item.ID)("CodArt")))
 
             Img.DelItem(Letto)
             Assert.Equal(-1L, Img.GetItem(Item.ID).ID)
@@ -429,7 +430,7 @@ Public Class DistinteHoReCaTests
             Assert.Equal(8, CType(Item.TimeStamp, Byte()).Length)
 
             Dim Lista = Info.ItemList(Filter:="IDArt = 111")
-            Assert.Equal("Ingredienti", Lista.Rows.Find(New Object() {111, 1})("Descrizione"))
+            Assert.Equal("Ingredienti", CStr(Lista.Rows.Find(New Object() {111, 1})("Descrizione")))
 
             ' the caller edits the list and saves the whole table again
             Lista.Rows.Find(New Object() {111, 1})("ValoreInfo1") = "farina, acqua, sale"
@@ -437,8 +438,8 @@ Public Class DistinteHoReCaTests
             Info.AddItems(Lista, -1)
             Dim Salvata = Info.ItemList(Filter:="IDArt = 111", Sort:="Codice")
             Assert.Equal(2, Salvata.Rows.Count)
-            Assert.Equal("farina, acqua, sale", Salvata.Rows(0)("ValoreInfo1"))
-            Assert.Equal("glutine", Salvata.Rows(1)("ValoreInfo1"))
+            Assert.Equal("farina, acqua, sale", CStr(Salvata.Rows(0)("ValoreInfo1")))
+            Assert.Equal("glutine", CStr(Salvata.Rows(1)("ValoreInfo1")))
 
             ' copied to another article
             Info.AddItems(Salvata, 112)
