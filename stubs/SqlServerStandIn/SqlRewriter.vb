@@ -133,16 +133,14 @@ Public Class SqlRewriter
         Return toks.Count - 1
     End Function
 
-    ''' <summary>Splits at top-level separators (commas, or ';' outside BEGIN/CASE ... END).</summary>
+    ''' <summary>Splits at separators (commas or ';') outside parentheses.</summary>
     Public Shared Function SplitTop(text As String, sep As TokKind) As List(Of String)
         Dim toks = Lex(text), r As New List(Of String), cur As New List(Of Tok)
-        Dim d = 0, blk = 0
+        Dim d = 0
         For Each t In toks
             If t.Kind = TokKind.LParen Then d += 1
             If t.Kind = TokKind.RParen Then d -= 1
-            If t.Is_("BEGIN") OrElse t.Is_("CASE") Then blk += 1
-            If t.Is_("END") AndAlso blk > 0 Then blk -= 1
-            If t.Kind = sep AndAlso d = 0 AndAlso blk = 0 Then
+            If t.Kind = sep AndAlso d = 0 Then
                 r.Add(Join(cur).Trim()) : cur.Clear()
             Else
                 cur.Add(t)
@@ -163,7 +161,7 @@ Public Class SqlRewriter
         Return Join(toks)
     End Function
 
-    ''' <summary>N'' prefixes, dbo., functions (user and T-SQL built-ins), WITH (NOLOCK), @@ variables.</summary>
+    ''' <summary>N'' prefixes, dbo., (MAX), functions (user-defined and ISNULL, LEN, GETDATE).</summary>
     Private Function FirstPass(toks As List(Of Tok)) As String
         Dim sb As New StringBuilder()
         Dim i = 0
@@ -180,13 +178,6 @@ Public Class SqlRewriter
             If t.Is_("MAX") AndAlso i > 0 AndAlso toks(i - 1).Kind = TokKind.LParen AndAlso i + 1 < toks.Count AndAlso toks(i + 1).Kind = TokKind.RParen Then
                 sb.Append("2147483647") : i += 1 : Continue While ' NVARCHAR(MAX): SQLite wants a number
             End If
-            If t.Kind = TokKind.Var Then
-                If t.Text.Equals("@@IDENTITY", StringComparison.OrdinalIgnoreCase) Then sb.Append("last_insert_rowid()") : i += 1 : Continue While
-                If t.Text.Equals("@@ROWCOUNT", StringComparison.OrdinalIgnoreCase) Then sb.Append("changes()") : i += 1 : Continue While
-            End If
-            If t.Is_("WITH") AndAlso nextIsParen AndAlso toks(NextTok(toks, nx + 1)).Is_("NOLOCK") Then
-                i = Closing(toks, nx) + 1 : Continue While
-            End If
             If t.Kind = TokKind.Ident AndAlso nextIsParen Then
                 Dim fn As SqlFunction = Nothing
                 If Functions.TryGetValue(t.Text.Trim("["c, "]"c), fn) Then
@@ -199,8 +190,8 @@ Public Class SqlRewriter
                 Select Case name
                     Case "ISNULL" : sb.Append("IFNULL") : i += 1 : Continue While
                     Case "LEN" : sb.Append("LENGTH") : i += 1 : Continue While
-                    Case "GETDATE", "SYSDATETIME", "SCOPE_IDENTITY"
-                        sb.Append(If(name = "SCOPE_IDENTITY", "last_insert_rowid()", "(" & NowExpr & ")"))
+                    Case "GETDATE"
+                        sb.Append("(" & NowExpr & ")")
                         i = Closing(toks, nx) + 1 : Continue While
                 End Select
             End If
@@ -302,13 +293,15 @@ Public Class SqlRewriter
 #Region " CREATE TABLE"
     Private Shared ReadOnly IdentityRx As New Regex("(\[?\w+\]?)\s+(BIGINT|INT|INTEGER|SMALLINT|TINYINT)\s+(NOT\s+NULL\s+)?IDENTITY\s*(\(\s*\d+\s*,\s*\d+\s*\))?", RegexOptions.IgnoreCase)
 
-    ''' <summary>IDENTITY columns become SQLite rowid keys; BIGINT ones are remembered by name.</summary>
+    ''' <summary>IDENTITY columns become SQLite rowid keys (BIGINT ones remembered by name); text columns COLLATE NOCASE.</summary>
     Public Shared Function TableDdl(sql As String, bigIdentity As HashSet(Of String)) As String
         sql = IdentityRx.Replace(sql, Function(m)
                                           If m.Groups(2).Value.ToUpperInvariant() = "BIGINT" Then bigIdentity.Add(m.Groups(1).Value.Trim("["c, "]"c))
                                           Return m.Groups(1).Value & " INTEGER " & m.Groups(3).Value
                                       End Function)
-        Return Regex.Replace(sql, "\b(NON)?CLUSTERED\b", "", RegexOptions.IgnoreCase)
+        sql = Regex.Replace(sql, "\b(NON)?CLUSTERED\b", "", RegexOptions.IgnoreCase)
+        ' text compares, sorts and unique keys ignore case, as with SQL Server's usual collation
+        Return Regex.Replace(sql, "\b(N?VARCHAR|N?CHAR)\s*\(\s*(\d+|MAX)\s*\)(?!\s*COLLATE)", "$0 COLLATE NOCASE", RegexOptions.IgnoreCase)
     End Function
 #End Region
 End Class
