@@ -197,6 +197,7 @@ Public Class ArticoliForn
             ItemRes.IDArt = CInt(SQLReader("IDArt"))
             ItemRes.CodArtForn = SQLReader("CodArtForn").ToString
             ItemRes.Descrizione = SQLReader("Descrizione").ToString
+            ItemRes.NumRigaListino = CInt(SQLReader("NumRigaListino"))
             ItemRes.PezziCartone = CInt(SQLReader("PezziCartone"))
             ItemRes.PalletNumImballiStrato = CShort(SQLReader("PalletNumImballiStrato"))
             ItemRes.PalletNumImballi = CShort(SQLReader("PalletNumImballi"))
