@@ -2,10 +2,13 @@
 -- and the supplier price lists (ArtFornPrezziListino).
 -- Uses from 00_Sistema.sql: Fornitore, Fornitore_Depositi, Articolo, PuntoVendita, ClusterPrezzi,
 -- DocAcqTestata, DocAcqRighe.
--- CodTipo of the price lists: 1 = Listino, 2 = SellIn (Enumerati.ArtFornPrezzoListino_Tipo).
+-- CodTipo of the price lists: 1 = Listino, 2 = SellIn (Enumerati.ArtFornPrezzoListino_Tipo), described in
+-- Fornitore_Articoli_PrezziListino_Tipi.
 
 --#TYPE PrezzoNetto DECIMAL(18,4)
---#TYPE DescrTipo NVARCHAR(20)
+
+INSERT OR IGNORE INTO Fornitore_Articoli_PrezziListino_Tipi (Codice, Descrizione) VALUES (1, 'Listino'), (2, 'Sell-in')
+GO
 
 -- ============================================================================================
 -- Fornitore_Articoli: the supplier's own code of an article
@@ -169,7 +172,7 @@ CREATE TABLE Fornitore_Articoli_PrezziListino (
     IDArtFornPrezzoListino BIGINT IDENTITY PRIMARY KEY,
     IDArtForn BIGINT NOT NULL,
     IDClusterPrezzi INT NOT NULL,
-    CodTipo TINYINT NOT NULL,
+    CodTipo SMALLINT NOT NULL,
     Prezzo DECIMAL(18,4) NOT NULL DEFAULT 0,
     DataInizioValidita DATETIME NOT NULL,
     DataFineValidita DATETIME NOT NULL DEFAULT '1900-01-01 00:00:00.000',
@@ -194,7 +197,7 @@ SELECT pl.IDArtFornPrezzoListino, pl.IDArtForn, pl.IDClusterPrezzi, pl.CodTipo, 
        cp.Codice AS CodClusterPrezzi, cp.Descrizione AS DescrClusterPrezzi,
        fa.IDArt, a.Codice AS CodArt, a.Descrizione AS DescrArt,
        fa.IDFornitore, f.Codice AS CodForn, f.Descrizione AS DescrForn,
-       CASE pl.CodTipo WHEN 1 THEN 'Listino' WHEN 2 THEN 'Sell-in' ELSE '' END AS DescrTipo,
+       tp.Descrizione AS DescrTipo,
        fa.CodArtForn,
        ROUND(((pl.Prezzo * (WITH RECURSIVE scp_s(f, rest) AS (
                                 SELECT 1.0, REPLACE(IFNULL(pl.ScontoPerc, ''), ' ', '') || '+'
@@ -207,13 +210,14 @@ SELECT pl.IDArtFornPrezzoListino, pl.IDArtForn, pl.IDClusterPrezzi, pl.CodTipo, 
 FROM Fornitore_Articoli_PrezziListino pl
 INNER JOIN Fornitore_Articoli fa ON fa.IDArtForn = pl.IDArtForn
 LEFT JOIN ClusterPrezzi cp ON cp.IDClusterPrezzi = pl.IDClusterPrezzi
+LEFT JOIN Fornitore_Articoli_PrezziListino_Tipi tp ON tp.Codice = pl.CodTipo
 LEFT JOIN Articolo a ON a.IDArt = fa.IDArt
 LEFT JOIN Fornitore f ON f.IDFornitore = fa.IDFornitore
 GO
 
 -- Dates are kept without a time part: GetItemID matches them with =.
 CREATE PROCEDURE uspInsArtFornPrezzoListino
-    @IDArtForn BIGINT, @IDClusterPrezzi INT, @CodTipo TINYINT, @Prezzo DECIMAL(18,4),
+    @IDArtForn BIGINT, @IDClusterPrezzi INT, @CodTipo SMALLINT, @Prezzo DECIMAL(18,4),
     @DataInizioValidita DATETIME, @DataFineValidita DATETIME, @CostoAggVal DECIMAL(18,4),
     @CostoAggPerc DECIMAL(18,4), @ScontoVal DECIMAL(18,4), @ScontoPerc NVARCHAR(50), @Nota NVARCHAR(MAX),
     @TimeStampCol ROWVERSION OUTPUT, @IDArtFornPrezzoListino BIGINT OUTPUT
@@ -228,7 +232,7 @@ SET @TimeStampCol = (SELECT TimeStampCol FROM Fornitore_Articoli_PrezziListino W
 GO
 
 CREATE PROCEDURE uspUpdArtFornPrezzoListino
-    @IDArtFornPrezzoListino BIGINT, @IDArtForn BIGINT, @IDClusterPrezzi INT, @CodTipo TINYINT, @Prezzo DECIMAL(18,4),
+    @IDArtFornPrezzoListino BIGINT, @IDArtForn BIGINT, @IDClusterPrezzi INT, @CodTipo SMALLINT, @Prezzo DECIMAL(18,4),
     @DataInizioValidita DATETIME, @DataFineValidita DATETIME, @CostoAggVal DECIMAL(18,4),
     @CostoAggPerc DECIMAL(18,4), @ScontoVal DECIMAL(18,4), @ScontoPerc NVARCHAR(50), @Nota NVARCHAR(MAX),
     @OriginalTimeStampCol ROWVERSION, @TimeStampCol ROWVERSION OUTPUT

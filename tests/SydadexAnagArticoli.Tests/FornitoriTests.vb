@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports Sydadex.Anag.Articoli
 Imports Sydadex.Base.Enumerati
 Imports Sydadex.DB.SqlServer
 Imports Xunit
@@ -14,6 +15,7 @@ Public Class FornitoriTests
 
     Public Sub New(ByVal Fx As StandInFixture)
         _Fx = Fx
+        Assert.DoesNotContain(_Fx.LoadErrors, Function(e) e.StartsWith("30_Fornitori.sql"))
         ' The wider system: store 3 in price cluster 7, store 4 in cluster 8, articles 10 and 11.
         If CInt(Scalar("SELECT COUNT(*) FROM PuntoVendita WHERE IDPV = 3")) = 0 Then
             Exec("INSERT INTO ClusterPrezzi (IDClusterPrezzi, Codice, Descrizione) VALUES (7, 'C7', 'Cluster 7')")
@@ -123,12 +125,16 @@ Public Class FornitoriTests
     <Fact>
     Public Sub ArticoliForn_GetLastItemID_NewestLink_OrderableStoreFirst()
         AddFornitore(111) : AddFornitore(112)
-        Dim Old As Long = AddArtForn(111, 11, "L1")
-        Dim Newer As Long = AddArtForn(111, 11, "L2")
-        Dim Other As Long = AddArtForn(112, 11, "M1")
+        Dim Old As Long = AddArtForn(111, 12, "L1")
+        Dim Newer As Long = AddArtForn(111, 12, "L2")
+        Dim Other As Long = AddArtForn(112, 12, "M1")
+        ' Inserted in the same millisecond: give them distinct insertion times.
+        Exec(String.Format("UPDATE Fornitore_Articoli SET DataInserimento = '2024-01-01 10:00:00.000' WHERE IDArtForn = {0}", Old))
+        Exec(String.Format("UPDATE Fornitore_Articoli SET DataInserimento = '2024-01-02 10:00:00.000' WHERE IDArtForn = {0}", Newer))
+        Exec(String.Format("UPDATE Fornitore_Articoli SET DataInserimento = '2024-01-03 10:00:00.000' WHERE IDArtForn = {0}", Other))
         Using AF As New ArticoliForn(_Fx.DBParams)
-            Assert.Equal(Other, AF.GetLastItemID(11))
-            Assert.Equal(Newer, AF.GetLastItemID(3, 111, 11))
+            Assert.Equal(Other, AF.GetLastItemID(12))
+            Assert.Equal(Newer, AF.GetLastItemID(3, 111, 12))
             Assert.Equal(-1L, AF.GetLastItemID(3, 111, 999))
             Assert.Equal(-1L, AF.GetLastItemID(999))
         End Using
@@ -136,8 +142,8 @@ Public Class FornitoriTests
             PV.SetInfoOrdinabilità(Old, 3, True)
         End Using
         Using AF As New ArticoliForn(_Fx.DBParams)
-            Assert.Equal(Old, AF.GetLastItemID(3, 111, 11))
-            Assert.Equal(Newer, AF.GetLastItemID(4, 111, 11))
+            Assert.Equal(Old, AF.GetLastItemID(3, 111, 12))
+            Assert.Equal(Newer, AF.GetLastItemID(4, 111, 12))
         End Using
     End Sub
 
