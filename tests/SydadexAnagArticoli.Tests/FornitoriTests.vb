@@ -18,12 +18,9 @@ Public Class FornitoriTests
         Assert.DoesNotContain(_Fx.LoadErrors, Function(e) e.StartsWith("30_Fornitori.sql"))
         ' The wider system: store 3 in price cluster 7, store 4 in cluster 8, articles 10 and 11.
         If CInt(Scalar("SELECT COUNT(*) FROM PuntoVendita WHERE IDPV = 3")) = 0 Then
-            Exec("INSERT INTO ClusterPrezzi (IDClusterPrezzi, Codice, Descrizione) VALUES (7, 'C7', 'Cluster 7')")
-            Exec("INSERT INTO ClusterPrezzi (IDClusterPrezzi, Codice, Descrizione) VALUES (8, 'C8', 'Cluster 8')")
-            Exec("INSERT INTO PuntoVendita (IDPV, Codice, Descrizione, IDClusterPrezzi) VALUES (3, 'PV3', 'Negozio 3', 7)")
-            Exec("INSERT INTO PuntoVendita (IDPV, Codice, Descrizione, IDClusterPrezzi) VALUES (4, 'PV4', 'Negozio 4', 8)")
-            Exec("INSERT INTO Articolo (IDArt, Codice, Descrizione) VALUES (10, 'A10', 'Articolo 10')")
-            Exec("INSERT INTO Articolo (IDArt, Codice, Descrizione) VALUES (11, 'A11', 'Articolo 11')")
+            Exec("INSERT INTO ClusterPrezzi (IDClusterPrezzi, Codice, Descrizione) VALUES (7, 'C7', 'Cluster 7'), (8, 'C8', 'Cluster 8')")
+            Exec("INSERT INTO PuntoVendita (IDPV, Codice, Descrizione, IDClusterPrezzi) VALUES (3, 'PV3', 'Negozio 3', 7), (4, 'PV4', 'Negozio 4', 8)")
+            Exec("INSERT INTO Articolo (IDArt, Codice, Descrizione) VALUES (10, 'A10', 'Articolo 10'), (11, 'A11', 'Articolo 11')")
         End If
     End Sub
 
