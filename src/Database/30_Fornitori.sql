@@ -123,7 +123,7 @@ GO
 CREATE VIEW viewFornitore_PuntoVendita_Articoli AS
 SELECT fpa.IDArtFornPV, fpa.IDArtForn, fpa.IDPV, fpa.FLOrdinabile, fpa.DataNPO, fpa.IDDepositoForn, fpa.TimeStampCol,
        d.Codice AS CodDepositoForn, d.Descrizione AS DescrDepositoForn,
-       fa.CodArtForn, fa.IDArt, fa.IDFornitore,
+       fa.CodArtForn,
        a.Codice AS CodArt, a.Descrizione AS DescrArt,
        f.Codice AS CodForn, f.Descrizione AS DescrForn,
        pv.Codice AS CodPV, pv.Descrizione AS DescrPV
