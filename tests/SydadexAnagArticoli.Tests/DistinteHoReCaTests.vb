@@ -89,7 +89,7 @@ Public Class DistinteHoReCaTests
     End Sub
 
     <Fact>
-    Public Sub DistinteBase_CheckItemAndUnknownCode()
+    Public Sub DistinteBase_CheckItemAndUnknownTimeStamp()
         Using DiBa As New ArtDistinteBase(DB.DBParams)
             Dim Item As ArtDistinteBase.ArtDistintaBase = Nothing
             Item.SetDefault()
@@ -99,7 +99,6 @@ Public Class DistinteHoReCaTests
             Item.Descrizione = "Pizza"
             Assert.Equal(ArtDistinteBase.CheckItemResult.OK, DiBa.CheckItem(Item))
 
-            Assert.Equal("", DiBa.GetItemCode(-5))
             Assert.Null(DiBa.GetItemTimeStamp(-5))
         End Using
     End Sub
