@@ -15,7 +15,6 @@ Public Class FornitoriTests
 
     Public Sub New(ByVal Fx As StandInFixture)
         _Fx = Fx
-        Assert.DoesNotContain(_Fx.LoadErrors, Function(e) e.StartsWith("30_Fornitori.sql"))
         ' The wider system: store 3 in price cluster 7, store 4 in cluster 8, articles 10 and 11.
         If CInt(Scalar("SELECT COUNT(*) FROM PuntoVendita WHERE IDPV = 3")) = 0 Then
             Exec("INSERT INTO ClusterPrezzi (IDClusterPrezzi, Codice, Descrizione) VALUES (7, 'C7', 'Cluster 7'), (8, 'C8', 'Cluster 8')")

@@ -14,17 +14,11 @@ Public Class StandInFixture
 
     Public Sub New()
         Server = New StandInServer(IO.Path.Combine(SolutionFolder(), "src", "Database"))
+        If Server.LoadErrors.Count > 0 Then Throw New InvalidOperationException(String.Join(Environment.NewLine, Server.LoadErrors))
         Server.Start(0)
         DBParams = New MSSqlServer.DBParams With {.Server = "127.0.0.1," & Server.Port, .Database = "SydadexAnag",
                                                   .UserID = "sa", .Password = "standin"}
     End Sub
-
-    ''' <summary>Script errors met while the database was built ("file: message").</summary>
-    Public ReadOnly Property LoadErrors As List(Of String)
-        Get
-            Return Server.LoadErrors
-        End Get
-    End Property
 
     ''' <summary>The folder holding the .sln, found by walking up from the test's base directory.</summary>
     Private Shared Function SolutionFolder() As String
