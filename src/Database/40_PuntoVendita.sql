@@ -252,6 +252,7 @@ CREATE TABLE Articolo_StoricoLotti (
     CodBilancia NVARCHAR(20) NULL,
     FLConservazioneATM BIT NOT NULL DEFAULT 0,
     Nota NVARCHAR(MAX) NULL,
+    NumEtichetteStampare INT NOT NULL DEFAULT 0,
     TimeStampCol ROWVERSION
 )
 GO
@@ -338,6 +339,9 @@ SELECT q.IDArt, q.IDArtCodCassa, q.Codice, a.Descrizione,
        q.FLEtichettaCodiceCassa, q.FLEtichettaProdotto,
        -1 AS IDOffertaDettaglio, -1 AS IDArtCodBilancia,
        q.PrezzoVendIvato,
+       CASE WHEN q.FLEtichettaProdotto = 1
+            THEN IFNULL((SELECT ql.IDLotto FROM Articolo_StoricoLotti ql WHERE ql.IDArt = q.IDArt AND ql.NumEtichetteStampare > 0), -1)
+            ELSE -1 END AS IDLotto,
        trim(CASE WHEN substr(a.CodCausaleEtichetteStampare, 1, 1) = '1' THEN 'Nuovo ' ELSE '' END ||
             CASE WHEN substr(a.CodCausaleEtichetteStampare, 2, 1) = '1' THEN 'Verificato ' ELSE '' END ||
             CASE WHEN substr(a.CodCausaleEtichetteStampare, 3, 1) = '1' THEN 'Descrizione ' ELSE '' END ||
@@ -396,18 +400,20 @@ GO
 CREATE PROCEDURE uspSetFlagStampaEtichetteProdotto
   @IDArt INT, @NumEtichette INT
 AS
+UPDATE Articolo_StoricoLotti SET NumEtichetteStampare = 0 WHERE IDArt = @IDArt AND NumEtichetteStampare <> 0;
 UPDATE Articolo SET NumEtichetteProdottoStampare = @NumEtichette, IDLayoutEtichettaProdottoStampare = IDLayoutEtichettaProdotto
  WHERE IDArt = @IDArt;
 GO
 
--- A lot's labels are product labels of its article, with the lot layout; the lot printed is kept on the article.
+-- A lot's labels are product labels of its article, with the lot layout; the lot to print is the one of the
+-- article's lots that holds the number of labels (IDLotto in the queue view).
 CREATE PROCEDURE uspSetFlagStampaEtichetteProdottoLotto
   @IDArt INT, @NumEtichette INT, @IDLotto BIGINT
 AS
 IF NOT EXISTS (SELECT 1 FROM Articolo_StoricoLotti WHERE IDLotto = @IDLotto AND IDArt = @IDArt) RAISERROR('Lotto non trovato per l''articolo', 16, 1);
+UPDATE Articolo_StoricoLotti SET NumEtichetteStampare = CASE WHEN IDLotto = @IDLotto THEN @NumEtichette ELSE 0 END WHERE IDArt = @IDArt;
 UPDATE Articolo SET NumEtichetteProdottoStampare = @NumEtichette,
-       IDLayoutEtichettaProdottoStampare = CASE WHEN IDLayoutEtichettaLotto <> -1 THEN IDLayoutEtichettaLotto ELSE IDLayoutEtichettaProdotto END,
-       IDLottoEtichettaProdottoStampare = @IDLotto
+       IDLayoutEtichettaProdottoStampare = CASE WHEN IDLayoutEtichettaLotto <> -1 THEN IDLayoutEtichettaLotto ELSE IDLayoutEtichettaProdotto END
  WHERE IDArt = @IDArt;
 GO
 
