@@ -93,7 +93,7 @@ Public Class PuntoVenditaTests
             Dim Lista = APV.ItemList(Nothing, "IDPV = " & IDPV)
             Assert.Equal(1, Lista.Rows.Count)
             Assert.Equal("IDArtPV", Lista.PrimaryKey(0).ColumnName)
-            Assert.Equal(Scalar("SELECT Codice FROM PuntoVendita WHERE IDPV = " & IDPV), Lista.Rows(0)("CodPV"))
+            Assert.Equal(CStr(Scalar("SELECT Codice FROM PuntoVendita WHERE IDPV = " & IDPV)), CStr(Lista.Rows(0)("CodPV")))
 
             APV.DelItem(Letto)
             Assert.Equal(-1L, APV.GetItemID(IDArt, IDPV))
@@ -125,7 +125,7 @@ Public Class PuntoVenditaTests
         Exec("INSERT INTO ClusterPrezzi (Codice, Descrizione) VALUES ('CLA', 'A')")
         Dim IDCluster = CInt(Scalar("SELECT MAX(IDClusterPrezzi) FROM ClusterPrezzi"))
         Dim IDPV = NuovoPV(IDCluster), IDArt = NuovoArt()
-        For Each Riga In {"'2024-01-10 00:00:00.000', 1.11111", "'2024-02-10 09:30:00.000', 2.22255", "'2024-03-10 00:00:00.000', 3.5"}
+        For Each Riga In {"'2024-01-10 00:00:00.000', 1, 1.11111", "'2024-02-10 09:30:00.000', 1, 2.22255", "'2024-03-10 00:00:00.000', 1, 3.5"}
             Exec(String.Format("INSERT INTO Articolo_StoricoPrezziAcq (IDClusterPrezzi, IDArt, Data, CodCausale, PrezzoAcq) VALUES ({0}, {1}, {2})",
                                IDCluster, IDArt, Riga))
         Next
@@ -205,11 +205,11 @@ Public Class PuntoVenditaTests
             Dim Lista = Mov.ItemList(Nothing, "IDPV = " & IDPV & " AND IDArt = " & IDArt, "Data")
             Assert.Equal(5, Lista.Rows.Count)
             Assert.Equal(4, Lista.PrimaryKey.Length)
-            Assert.Equal(20D, Lista.Rows(0)("QtaEntrata"))
-            Assert.Equal(3D, Lista.Rows(1)("QtaUscita"))
-            Assert.Equal(-2D, Lista.Rows(2)("QtaUscita"))
-            Assert.Equal(1.5D, Lista.Rows(3)("QtaEntrata"))
-            Assert.Equal(0D, Lista.Rows(4)("QtaEntrata") + Lista.Rows(4)("QtaUscita"))
+            Assert.Equal(20D, CDec(Lista.Rows(0)("QtaEntrata")))
+            Assert.Equal(3D, CDec(Lista.Rows(1)("QtaUscita")))
+            Assert.Equal(-2D, CDec(Lista.Rows(2)("QtaUscita")))
+            Assert.Equal(1.5D, CDec(Lista.Rows(3)("QtaEntrata")))
+            Assert.Equal(0D, CDec(Lista.Rows(4)("QtaEntrata")) + CDec(Lista.Rows(4)("QtaUscita")))
         End Using
         ' the store's settings show today's stock from the same calculation
         Using APV As New ArticoliPuntoVendita(F.DBParams)
@@ -281,16 +281,16 @@ Public Class PuntoVenditaTests
             Assert.Equal(Giorno, Letto.Data)
             Assert.Equal(Today, Letto.DataIns)
             Assert.False(Letto.Esaurito)
-            Assert.Equal(Scalar("SELECT Codice FROM Articolo WHERE IDArt = " & IDArt), Letto.CodArt)
+            Assert.Equal(CStr(Scalar("SELECT Codice FROM Articolo WHERE IDArt = " & IDArt)), Letto.CodArt)
             Assert.Equal("Negozio", Letto.DescrPV)
 
             DS.SetExportFlag(It.ID)
-            Assert.Equal(1L, CLng(Scalar("SELECT FLEsportato FROM Articolo_DateScadenza WHERE IDArtDataScadenza = " & It.ID)))
+            Assert.True(CBool(Scalar("SELECT FLEsportato FROM Articolo_DateScadenza WHERE IDArtDataScadenza = " & It.ID)))
             DS.SetEsauritoFlag(It.ID, #6/1/2024 2:30:15 PM#)
             Letto = DS.GetItem(It.ID)
             Assert.True(Letto.Esaurito)
             Assert.Equal(#6/1/2024 2:30:15 PM#, Letto.DataEsaurito)
-            Assert.Equal(0L, CLng(Scalar("SELECT FLEsportato FROM Articolo_DateScadenza WHERE IDArtDataScadenza = " & It.ID)))
+            Assert.False(CBool(Scalar("SELECT FLEsportato FROM Articolo_DateScadenza WHERE IDArtDataScadenza = " & It.ID)))
 
             ' the row changed since It was written
             Assert.Throws(Of SqlException)(Sub() DS.UpdItem(It))
@@ -302,8 +302,8 @@ Public Class PuntoVenditaTests
             Dim Tab = DS.ItemList(Nothing, "IDArtDataScadenza = " & It.ID)
             Dim Riga = Tab.NewRow()
             ArtDateScadenza.Item2DataRow(Letto, Riga)
-            Assert.Equal(Letto.Data, Riga("Data"))
-            Assert.Equal(Letto.DescrPV, Riga("DescrPV"))
+            Assert.Equal(Letto.Data, CDate(Riga("Data")))
+            Assert.Equal(Letto.DescrPV, CStr(Riga("DescrPV")))
             Assert.True(CBool(Riga("FLEsaurito")))
 
             DS.DelItem(Letto)
@@ -369,7 +369,7 @@ Public Class PuntoVenditaTests
             Assert.Equal(CShort(3), Letto.DocCodTipoDocAcq)
             Assert.Equal("DDT-7", Letto.DocNumero)
             Assert.Equal(#7/1/2024#, Letto.DocData)
-            Assert.Equal(Scalar("SELECT Codice FROM PuntoVendita WHERE IDPV = " & IDPV), Letto.DocCodPV)
+            Assert.Equal(CStr(Scalar("SELECT Codice FROM PuntoVendita WHERE IDPV = " & IDPV)), Letto.DocCodPV)
 
             Letto.Nota = "cambiata"
             SL.UpdItem(Letto)
@@ -405,7 +405,7 @@ Public Class PuntoVenditaTests
             SL.AddItem(T)
             Assert.Equal(T.ID, SL.GetItemID("LT2", IDArt, ArtStoricoLotti_TipoDoc.DocTraf, IDDoc))
             Dim Letto = SL.GetItem(T.ID)
-            Assert.Equal(Scalar("SELECT Codice FROM PuntoVendita WHERE IDPV = " & IDPV2), Letto.DocCodPV2)
+            Assert.Equal(CStr(Scalar("SELECT Codice FROM PuntoVendita WHERE IDPV = " & IDPV2)), Letto.DocCodPV2)
             Assert.Equal("TR-1", Letto.DocNumero)
             Assert.Equal(CShort(-1), Letto.DocCodTipoDocAcq)
         End Using
@@ -433,10 +433,10 @@ Public Class PuntoVenditaTests
             Assert.Single(Righe)
             Assert.Equal(2, CInt(Righe(0)("NumEtichetteStampare")))
             Assert.Equal(IDLayout, CInt(Righe(0)("IDLayoutEtichettaStampare")))
-            Assert.Equal("LS", Righe(0)("CodLayoutEtichettaStampare"))
-            Assert.Equal("10000101000000000000", Righe(0)("CodCausaleEtichetteStampare"))
-            Assert.Equal("Nuovo Prezzo+ Assortimento", Righe(0)("DescrCausaleEtichetteStampare"))
-            Assert.Equal("T1", Righe(0)("EtichetteCodTerm"))
+            Assert.Equal("LS", CStr(Righe(0)("CodLayoutEtichettaStampare")))
+            Assert.Equal("10000101000000000000", CStr(Righe(0)("CodCausaleEtichetteStampare")))
+            Assert.Equal("Nuovo Prezzo+ Assortimento", CStr(Righe(0)("DescrCausaleEtichetteStampare")))
+            Assert.Equal("T1", CStr(Righe(0)("EtichetteCodTerm")))
             Assert.True(CInt(Righe(0)("OrdEtichetteFlussoTerm")) > 0)
 
             E.UpdNumEtichetteStampare(IDArt, 7)
@@ -458,7 +458,7 @@ Public Class PuntoVenditaTests
             Righe = Coda(E, IDArt)
             Assert.Single(Righe)
             Assert.True(CBool(Righe(0)("FLEtichettaProdotto")))
-            Assert.Equal("00000000000000000000", ArtCol(IDArt, "CodCausaleEtichetteStampare"))
+            Assert.Equal("00000000000000000000", CStr(ArtCol(IDArt, "CodCausaleEtichetteStampare")))
             E.ResetFlagStampaEtichetteProdotto(IDArt)
             Assert.Empty(Coda(E, IDArt))
 
