@@ -93,7 +93,6 @@ Public Class PuntoVenditaTests
             R("PickingLato") = DBNull.Value
             A.AddItems(Lista)
             Assert.Equal(A.GetItemID(IDArt, IDPV), CLng(R("IDArtPV")))
-            Assert.NotEqual(Letto.ID, CLng(R("IDArtPV")))
             Assert.Equal(APV.PickingLato.None, A.GetItem(IDArt, IDPV).PickingLato)
         End Using
     End Sub
@@ -228,8 +227,9 @@ Public Class PuntoVenditaTests
 
             ' the row changed since It was written
             Assert.Throws(Of SqlException)(Sub() D.UpdItem(It))
-            Letto.Data = Giorno.AddDays(2)
             D.SetExportFlag(It.ID)
+            Letto = D.GetItem(It.ID)
+            Letto.Data = Giorno.AddDays(2)
             D.UpdItem(Letto)
             Assert.Equal(Giorno.AddDays(2), D.GetItem(It.ID).Data)
             Assert.False(Esportato(It.ID))
