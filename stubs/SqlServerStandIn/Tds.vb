@@ -151,7 +151,8 @@ Public Class TdsWriter
         For Each c In cols
             I32(0) : U16(1) ' user type, flags: nullable
             TypeInfo(c)
-            BVarChar(c.Name)
+            ' an expression column without alias: SQL Server names it "" (a B_VARCHAR name holds 255 chars at most)
+            BVarChar(If(c.Name IsNot Nothing AndAlso c.Name.Length > 128, "", c.Name))
         Next
     End Sub
 
