@@ -23,3 +23,24 @@ CREATE TABLE Articolo_PrezzoVendCluster (
     TimeStampCol ROWVERSION
 )
 GO
+
+-- added by pv (ufnGetUltimoPrezzoAcq reads it), as in the owner's branch
+CREATE TABLE Articolo_StoricoPrezziAcq (
+    IDClusterPrezzi INT NOT NULL,
+    IDArt INT NOT NULL,
+    Data DATETIME NOT NULL,
+    IDFornitore INT NOT NULL DEFAULT -1,
+    CodArtForn NVARCHAR(50) NOT NULL DEFAULT '',
+    CodCausale TINYINT NOT NULL,
+    PrezzoAcq DECIMAL(18,4) NOT NULL DEFAULT 0,
+    CostoAggVal DECIMAL(18,4) NOT NULL DEFAULT 0,
+    CostoAggPerc DECIMAL(18,4) NOT NULL DEFAULT 0,
+    ScontoVal DECIMAL(18,4) NOT NULL DEFAULT 0,
+    ScontoPerc NVARCHAR(50) NOT NULL DEFAULT '',
+    ScontoMerce NVARCHAR(50) NOT NULL DEFAULT '',
+    Ventilazioni DECIMAL(18,4) NOT NULL DEFAULT 0,
+    PrezzoAcqNetto DECIMAL(18,4) NOT NULL DEFAULT 0,
+    TimeStampCol ROWVERSION,
+    PRIMARY KEY (IDClusterPrezzi, IDArt, Data)
+)
+GO
