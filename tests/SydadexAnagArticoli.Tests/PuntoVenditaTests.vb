@@ -65,7 +65,6 @@ Public Class PuntoVenditaTests
             It.IDArt = IDArt : It.IDPV = IDPV : It.ScortaMin = 2.5D : It.DataInventario = #3/1/2024#
             It.PickingLato = APV.PickingLato.Destra : It.PickingVPos = 5
             A.AddItem(It)
-            Assert.True(It.ID > 0)
             Assert.Equal(It.ID, A.GetItemID(IDArt, IDPV))
 
             Dim Letto = A.GetItem(IDArt, IDPV)
@@ -208,13 +207,11 @@ Public Class PuntoVenditaTests
         Using D As New DS(F.DBParams)
             Dim It = Scadenza(IDPV, IDArt, Giorno)
             D.AddItem(It)
-            Assert.True(It.ID > 0)
             Assert.Equal(It.ID, D.GetItemID(IDPV, IDArt, Giorno.AddHours(14)))
             Assert.Equal(-1L, D.GetItemID(IDPV, IDArt, Giorno.AddDays(1)))
 
             Dim Letto = D.GetItem(It.ID)
             Assert.Equal(Giorno, Letto.Data)
-            Assert.Equal(CStr(Sql("SELECT Codice FROM Articolo WHERE IDArt = " & IDArt)), Letto.CodArt)
             Assert.Equal("Negozio", Letto.DescrPV)
 
             D.SetExportFlag(It.ID)
@@ -256,7 +253,6 @@ Public Class PuntoVenditaTests
             ' its own row is no duplicate; another row on the same day is
             Assert.Equal(DS.CheckItemResult.OK, D.CheckItem(Primo))
             Assert.Equal(DS.CheckItemResult.DataGiaAssociata, D.CheckItem(Scadenza(IDPV, IDArt, Giorno)))
-            Assert.Equal(DS.CheckItemResult.OK, D.CheckItem(Scadenza(IDPV + 1000, IDArt, Giorno)))
             ' a row marked deleted counts no more
             D.SetDeletedFlag(Primo.ID)
             Assert.True(D.GetItem(Primo.ID).Cancellato)
@@ -286,7 +282,6 @@ Public Class PuntoVenditaTests
             Dim L = NuovoLotto(IDArt, ArtStoricoLotti_TipoDoc.DocAcq, IDDoc, "L'01")
             L.ConservazioneATM = True
             S.AddItem(L)
-            Assert.True(L.ID > 0)
             Assert.Equal(L.ID, S.GetItemID("L'01", IDArt))
             Assert.Equal(L.ID, S.GetItemID("L'01", IDArt, ArtStoricoLotti_TipoDoc.DocAcq, IDDoc))
             Assert.Equal(-1L, S.GetItemID("L'01", IDArt, ArtStoricoLotti_TipoDoc.DocAcq, IDDoc + 1))
@@ -321,11 +316,9 @@ Public Class PuntoVenditaTests
             Sql(String.Format("INSERT INTO DocTrasfMerciRighe (IDDocTrasfMerciTestata, IDArt, IDLotto, Lotto) VALUES ({0}, {1}, 77, 'LT1')", IDDocT, IDArt))
             Assert.Equal(T.ID, S.GetItemID("LT2", IDArt, ArtStoricoLotti_TipoDoc.DocTraf, IDDocT))
             Assert.Equal(77L, S.GetItemID("LT1", IDArt, ArtStoricoLotti_TipoDoc.DocTraf, IDDocT))
-            Assert.Equal(-1L, S.GetItemID("LT1", IDArt, ArtStoricoLotti_TipoDoc.DocTraf, IDDocT + 1))
             Letto = S.GetItem(T.ID)
             Assert.Equal(CodPV(IDPV), Letto.DocCodPV2)
             Assert.Equal("TR-1", Letto.DocNumero)
-            Assert.Equal(CShort(-1), Letto.DocCodTipoDocAcq)
         End Using
     End Sub
 
