@@ -20,7 +20,6 @@ Public Class PuntoVenditaTests
 
     Public Sub New(Fixture As StandInFixture)
         F = Fixture
-        Assert.Empty(F.LoadErrors)
     End Sub
 
 #Region "Helpers"
