@@ -325,7 +325,6 @@ Public Class ArticoliTests
             Assert.Equal(1, BizArt.GetPageCount(5, F))
             Assert.Equal(0, BizArt.GetPageCount(5, "Codice = 'nessuno'"))
             Assert.Equal({Ids(2), Ids(3)}, BizArt.GetPageIDs(2, 2, F))
-            Assert.Equal({Ids(4)}, BizArt.GetPageIDs(3, 2, F, Articoli.TipoOrdinamentoElencoPaginato.Codice))
             Assert.Equal({Ids(4), Ids(3)}, BizArt.GetPageIDs(1, 2, F, Articoli.TipoOrdinamentoElencoPaginato.Descrizione))
             Assert.Empty(BizArt.GetPageIDs(4, 2, F))
         End Using

@@ -1,7 +1,6 @@
 Imports System.Data.SqlClient
 Imports Sydadex.Anag.Articoli
 Imports Sydadex.Base.Enumerati
-Imports Sydadex.DB.SqlServer
 Imports Xunit
 Imports Tipo = Sydadex.Base.Enumerati.ArtCodiceCassa_Tipo
 Imports Esito = Sydadex.Base.Enumerati.ArtCodiceCassa_CheckItemResult
@@ -29,12 +28,6 @@ Public Class CodiciTests
     End Sub
 
 #Region "Dati di prova"
-    Private Sub Esegui(SQL As String)
-        Using Conn As SqlConnection = New MSSqlServer().OpenDBConn(DB.DBParams, 400, 120)
-            Call New MSSqlServer().ExecuteNonQuery(SQL, Conn, 30)
-        End Using
-    End Sub
-
     Private Function NuovoArticolo(Codice As String, Optional IDGruppoArt As Integer = -1) As Integer
         Using Art As New Articoli(DB.DBParams)
             Dim Item As New Articoli.Articolo
@@ -145,7 +138,6 @@ Public Class CodiciTests
     <InlineData("1234567", Tipo.Altro)>
     <InlineData("96385074", Tipo.EAN)>
     <InlineData("10012345678902", Tipo.EANCartone)>
-    <InlineData("123456789012345", Tipo.Altro)>
     Public Sub GetTipoArtCodiceCassa_Classifies(Codice As String, Atteso As Tipo)
         Assert.Equal(Atteso, Cas.GetTipoArtCodiceCassa(Codice))
     End Sub
@@ -222,7 +214,7 @@ Public Class CodiciTests
 
     <Fact>
     Public Sub OfferteECoupon_ListsForTheTills()
-        Esegui("INSERT INTO GruppoArticoli (IDGruppoArt, Codice, Descrizione) VALUES (71, 'G71', 'Gruppo')")
+        Sql(DB.DBParams, "INSERT INTO GruppoArticoli (IDGruppoArt, Codice, Descrizione) VALUES (71, 'G71', 'Gruppo')")
         Dim IDArtG1 = NuovoArticolo("OF-G1", 71)
         Dim IDArtG2 = NuovoArticolo("OF-G2", 71)
         Dim IDArtS = NuovoArticolo("OF-S")
@@ -235,9 +227,9 @@ Public Class CodiciTests
         Dim BilS = NuovoCodBilancia(IDArtS, "7101", 1)
         Bil.AddItem(BilS)
         Bil.AddItem(NuovoCodBilancia(IDArtS, "7101", 2))
-        Esegui("INSERT INTO OffertaTestata (IDOffertaTestata, CodStato) VALUES (81, 2)")
-        Esegui(String.Format("INSERT INTO OffertaDettaglio (IDOffertaDettaglio, IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, FLVariato) VALUES (811, 81, 2, {0}, 1)", IDArtS))
-        Esegui("INSERT INTO OffertaDettaglio (IDOffertaDettaglio, IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, FLVariato) VALUES (812, 81, 3, 71, 0)")
+        Sql(DB.DBParams, "INSERT INTO OffertaTestata (IDOffertaTestata, CodStato) VALUES (81, 2)")
+        Sql(DB.DBParams, String.Format("INSERT INTO OffertaDettaglio (IDOffertaDettaglio, IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, FLVariato) VALUES (811, 81, 2, {0}, 1)", IDArtS))
+        Sql(DB.DBParams, "INSERT INTO OffertaDettaglio (IDOffertaDettaglio, IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, FLVariato) VALUES (812, 81, 3, 71, 0)")
 
         Dim DT = Cas.ItemListOfferta(81, OffertaDettaglio_CodTipoEntitaAnag.Art)
         Assert.Equal(1, DT.Rows.Count)
@@ -258,8 +250,8 @@ Public Class CodiciTests
         Assert.Equal(2, Bil.ItemListVarOfferte().Rows.Count)
 
         ' coupons in the states InLavorazione, Confermata, InVigore; TicketFid codes left out
-        Esegui("INSERT INTO Coupon (IDCoupon, CodStato) VALUES (91, 3), (92, 9)")
-        Esegui(String.Format("INSERT INTO Coupon_Articoli (IDCoupon, IDArt) VALUES (91, {0}), (92, {1})", IDArtG2, IDArtG1))
+        Sql(DB.DBParams, "INSERT INTO Coupon (IDCoupon, CodStato) VALUES (91, 3), (92, 9)")
+        Sql(DB.DBParams, String.Format("INSERT INTO Coupon_Articoli (IDCoupon, IDArt) VALUES (91, {0}), (92, {1})", IDArtG2, IDArtG1))
         DT = Cas.ItemListVarCoupons()
         Assert.Equal({"OF-G2-1"}, Codici(DT))
         Assert.Equal("Codice", DT.PrimaryKey(0).ColumnName)

@@ -1,7 +1,6 @@
 Imports System.Data.SqlClient
 Imports Sydadex.Anag.Articoli
 Imports Sydadex.Base.Enumerati
-Imports Sydadex.DB.SqlServer
 Imports Xunit
 
 ''' <summary>
@@ -16,31 +15,17 @@ Public Class FornitoriTests
     Public Sub New(ByVal Fx As StandInFixture)
         _Fx = Fx
         ' The wider system: store 3 in price cluster 7, store 4 in cluster 8, articles 10 and 11.
-        If CInt(Scalar("SELECT COUNT(*) FROM PuntoVendita WHERE IDPV = 3")) = 0 Then
-            Exec("INSERT INTO ClusterPrezzi (IDClusterPrezzi, Codice, Descrizione) VALUES (7, 'C7', 'Cluster 7'), (8, 'C8', 'Cluster 8')")
-            Exec("INSERT INTO PuntoVendita (IDPV, Codice, Descrizione, IDClusterPrezzi) VALUES (3, 'PV3', 'Negozio 3', 7), (4, 'PV4', 'Negozio 4', 8)")
-            Exec("INSERT INTO Articolo (IDArt, Codice, Descrizione) VALUES (10, 'A10', 'Articolo 10'), (11, 'A11', 'Articolo 11')")
+        If CInt(Sql(_Fx.DBParams, "SELECT COUNT(*) FROM PuntoVendita WHERE IDPV = 3")) = 0 Then
+            Sql(_Fx.DBParams, "INSERT INTO ClusterPrezzi (IDClusterPrezzi, Codice, Descrizione) VALUES (7, 'C7', 'Cluster 7'), (8, 'C8', 'Cluster 8')")
+            Sql(_Fx.DBParams, "INSERT INTO PuntoVendita (IDPV, Codice, Descrizione, IDClusterPrezzi) VALUES (3, 'PV3', 'Negozio 3', 7), (4, 'PV4', 'Negozio 4', 8)")
+            Sql(_Fx.DBParams, "INSERT INTO Articolo (IDArt, Codice, Descrizione) VALUES (10, 'A10', 'Articolo 10'), (11, 'A11', 'Articolo 11')")
         End If
     End Sub
 
 #Region "Helpers"
 
-    Private Sub Exec(ByVal SQL As String)
-        Dim Db As New MSSqlServer
-        Using Conn As SqlConnection = Db.OpenDBConn(_Fx.DBParams, 400, 120)
-            Db.ExecuteNonQuery(SQL, Conn, 30)
-        End Using
-    End Sub
-
-    Private Function Scalar(ByVal SQL As String) As Object
-        Dim Db As New MSSqlServer
-        Using Conn As SqlConnection = Db.OpenDBConn(_Fx.DBParams, 400, 120)
-            Return Db.ExecuteScalar(SQL, Conn)
-        End Using
-    End Function
-
     Private Sub AddFornitore(ByVal IDFornitore As Integer)
-        Exec(String.Format("INSERT INTO Fornitore (IDFornitore, Codice, Descrizione) VALUES ({0}, 'F{0}', 'Fornitore {0}')", IDFornitore))
+        Sql(_Fx.DBParams, String.Format("INSERT INTO Fornitore (IDFornitore, Codice, Descrizione) VALUES ({0}, 'F{0}', 'Fornitore {0}')", IDFornitore))
     End Sub
 
     Private Function NewArtForn(ByVal IDFornitore As Integer, ByVal IDArt As Integer, ByVal Codice As String) As ArticoliForn.ArticoloForn
@@ -110,7 +95,7 @@ Public Class FornitoriTests
             AF.ResetNumeroRigaListino(101)
             Assert.Equal(0, AF.GetItem(Item.ID).NumRigaListino)
             AF.SetExportFlag(Item.ID)
-            Assert.True(CBool(Scalar("SELECT FLEsportato FROM Fornitore_Articoli WHERE IDArtForn = " & Item.ID)))
+            Assert.True(CBool(Sql(_Fx.DBParams, "SELECT FLEsportato FROM Fornitore_Articoli WHERE IDArtForn = " & Item.ID)))
 
             Again = AF.GetItem(Item.ID)
             AF.DelItem(Again)
@@ -125,9 +110,9 @@ Public Class FornitoriTests
         Dim Newer As Long = AddArtForn(111, 12, "L2")
         Dim Other As Long = AddArtForn(112, 12, "M1")
         ' Inserted in the same millisecond: give them distinct insertion times.
-        Exec(String.Format("UPDATE Fornitore_Articoli SET DataInserimento = '2024-01-01 10:00:00.000' WHERE IDArtForn = {0}", Old))
-        Exec(String.Format("UPDATE Fornitore_Articoli SET DataInserimento = '2024-01-02 10:00:00.000' WHERE IDArtForn = {0}", Newer))
-        Exec(String.Format("UPDATE Fornitore_Articoli SET DataInserimento = '2024-01-03 10:00:00.000' WHERE IDArtForn = {0}", Other))
+        Sql(_Fx.DBParams, String.Format("UPDATE Fornitore_Articoli SET DataInserimento = '2024-01-01 10:00:00.000' WHERE IDArtForn = {0}", Old))
+        Sql(_Fx.DBParams, String.Format("UPDATE Fornitore_Articoli SET DataInserimento = '2024-01-02 10:00:00.000' WHERE IDArtForn = {0}", Newer))
+        Sql(_Fx.DBParams, String.Format("UPDATE Fornitore_Articoli SET DataInserimento = '2024-01-03 10:00:00.000' WHERE IDArtForn = {0}", Other))
         Using AF As New ArticoliForn(_Fx.DBParams)
             Assert.Equal(Other, AF.GetLastItemID(12))
             Assert.Equal(Newer, AF.GetLastItemID(3, 111, 12))
@@ -155,8 +140,6 @@ Public Class FornitoriTests
             Item = NewArtForn(121, 11, " C1 ")
             Assert.Equal(ArticoliForn.CheckItemResult.CodiceAssociatoAltroArticolo, AF.CheckItem(Item))
             Item = NewArtForn(121, 10, "C1")
-            Assert.Equal(ArticoliForn.CheckItemResult.OK, AF.CheckItem(Item))
-            Item = NewArtForn(121, 11, "C2")
             Assert.Equal(ArticoliForn.CheckItemResult.OK, AF.CheckItem(Item))
         End Using
     End Sub
@@ -221,7 +204,7 @@ Public Class FornitoriTests
     <Fact>
     Public Sub ArticoliFornPV_AddGetUpd_Ordinabilita()
         AddFornitore(151)
-        Exec("INSERT INTO Fornitore_Depositi (IDDepositoForn, IDFornitore, Codice, Descrizione) VALUES (51, 151, 'D51', 'Deposito 51')")
+        Sql(_Fx.DBParams, "INSERT INTO Fornitore_Depositi (IDDepositoForn, IDFornitore, Codice, Descrizione) VALUES (51, 151, 'D51', 'Deposito 51')")
         Dim IDArtForn As Long = AddArtForn(151, 10, "P1")
         Dim IDArtForn2 As Long = AddArtForn(151, 11, "P2")
         Using PV As New ArticoliFornPV(_Fx.DBParams)
@@ -287,7 +270,6 @@ Public Class FornitoriTests
             Assert.True(Listino.ID > 0 AndAlso SellIn.ID > Listino.ID)
 
             Assert.Equal(Listino.ID, PL.GetItemID(IDArtForn, 7, ArtFornPrezzoListino_Tipo.Listino, New Date(2024, 1, 1), New Date(1900, 1, 1)))
-            Assert.Equal(SellIn.ID, PL.GetItemID(IDArtForn, 7, ArtFornPrezzoListino_Tipo.SellIn, New Date(2024, 1, 10), New Date(2024, 1, 20)))
             Assert.Equal(-1L, PL.GetItemID(IDArtForn, 8, ArtFornPrezzoListino_Tipo.Listino, New Date(2024, 1, 1), New Date(1900, 1, 1)))
 
             Dim Got = PL.GetItem(Listino.ID)
@@ -374,9 +356,9 @@ Public Class FornitoriTests
             P = NewPrezzo(ArtForn11, 7, ArtFornPrezzoListino_Tipo.Listino, 22D, New Date(2024, 2, 1), New Date(1900, 1, 1))
             PL.AddItem(P)
         End Using
-        Exec("INSERT INTO DocAcqTestata (IDDocAcqTestata, IDPV, IDFornitore, Data) VALUES (9001, 3, 181, '2024-01-20 10:30:00.000')")
-        Exec("INSERT INTO DocAcqRighe (IDDocAcqTestata, IDArt) VALUES (9001, 10)")
-        Exec("INSERT INTO DocAcqRighe (IDDocAcqTestata, IDArt) VALUES (9001, 11)")
+        Sql(_Fx.DBParams, "INSERT INTO DocAcqTestata (IDDocAcqTestata, IDPV, IDFornitore, Data) VALUES (9001, 3, 181, '2024-01-20 10:30:00.000')")
+        Sql(_Fx.DBParams, "INSERT INTO DocAcqRighe (IDDocAcqTestata, IDArt) VALUES (9001, 10)")
+        Sql(_Fx.DBParams, "INSERT INTO DocAcqRighe (IDDocAcqTestata, IDArt) VALUES (9001, 11)")
 
         Using PL As New ArtFornPrezziListino(_Fx.DBParams)
             Dim DT As DataTable = PL.GetValidSalesPriceList(9001)

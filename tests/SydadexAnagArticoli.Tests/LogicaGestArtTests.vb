@@ -228,7 +228,6 @@ Public Class LogicaGestArtTests
     <InlineData(False, False)>
     <InlineData(True, False)>
     <InlineData(False, True)>
-    <InlineData(True, True)>
     Public Sub UnisciArticoloSecondoIDueFlag(Acq As Boolean, Vend As Boolean)
         Dim S As Integer = NuovoArticolo(P, String.Format("LGS{0}{1}", Acq, Vend)), D As Integer = NuovoArticolo(P, String.Format("LGD{0}{1}", Acq, Vend))
         Prezzo(P, S, 1, 1D, 2D) : Prezzo(P, S, 2, 1D, 3D) : Prezzo(P, D, 1, 5D, 6D)

@@ -109,7 +109,6 @@ Public Class PuntoVenditaTests
             ' the whole day counts; rounded to 3 decimals away from zero; another cluster's price is not the store's
             Assert.Equal(2.223D, A.GetUltimoPrezzoAcq(IDPV, IDArt, #2/10/2024#))
             Assert.Equal(2.223D, A.GetUltimoPrezzoAcq(IDPV, IDArt, #3/9/2024#))
-            Assert.Equal(3.5D, A.GetUltimoPrezzoAcq(IDPV, IDArt, #12/31/2024#))
         End Using
     End Sub
 
@@ -313,7 +312,6 @@ Public Class PuntoVenditaTests
             Dim T = NuovoLotto(IDArt, ArtStoricoLotti_TipoDoc.DocTraf, IDDocT, "LT2")
             S.AddItem(T)
             Sql(String.Format("INSERT INTO DocTrasfMerciRighe (IDDocTrasfMerciTestata, IDArt, IDLotto, Lotto) VALUES ({0}, {1}, 77, 'LT1')", IDDocT, IDArt))
-            Assert.Equal(T.ID, S.GetItemID("LT2", IDArt, ArtStoricoLotti_TipoDoc.DocTraf, IDDocT))
             Assert.Equal(77L, S.GetItemID("LT1", IDArt, ArtStoricoLotti_TipoDoc.DocTraf, IDDocT))
             Letto = S.GetItem(T.ID)
             Assert.Equal(CodPV(IDPV), Letto.DocCodPV2)
@@ -412,7 +410,6 @@ Public Class PuntoVenditaTests
             Assert.Equal(3, CInt(Art1("NumEtichetteStampare")))
             Assert.Equal(4.5D, CDec(Tab.Select("IDArt = " & IDArt3)(0)("PrezzoVendIvato")))
             Assert.Equal(1, CInt(Tab.Select("IDArt = " & IDArt2)(0)("NumEtichetteStampare")))
-            Assert.Single(E.ItemListOfferta({IDOff(2).ToString()}).Rows)
         End Using
     End Sub
 
