@@ -19,20 +19,12 @@ CREATE TABLE Categoria (
 GO
 CREATE TABLE Classe (
   IDClasse INT IDENTITY PRIMARY KEY,
-  IDCategoria INT NOT NULL DEFAULT -1,
   Codice NVARCHAR(20) NOT NULL DEFAULT '',
   Descrizione NVARCHAR(100) NOT NULL DEFAULT ''
 )
 GO
 CREATE TABLE SottoClasse (
   IDSottoClasse INT IDENTITY PRIMARY KEY,
-  IDClasse INT NOT NULL DEFAULT -1,
-  Codice NVARCHAR(20) NOT NULL DEFAULT '',
-  Descrizione NVARCHAR(100) NOT NULL DEFAULT ''
-)
-GO
-CREATE TABLE GruppoArticoli (
-  IDGruppoArt INT IDENTITY PRIMARY KEY,
   Codice NVARCHAR(20) NOT NULL DEFAULT '',
   Descrizione NVARCHAR(100) NOT NULL DEFAULT ''
 )
@@ -40,14 +32,11 @@ GO
 CREATE TABLE UnitaMisura (
   IDUnitaMisura INT IDENTITY PRIMARY KEY,
   Codice NVARCHAR(20) NOT NULL DEFAULT '',
-  Sigla NVARCHAR(10) NOT NULL DEFAULT '',
-  Descrizione NVARCHAR(100) NOT NULL DEFAULT ''
+  Sigla NVARCHAR(10) NOT NULL DEFAULT ''
 )
 GO
 CREATE TABLE AliquotaIVA (
   IDAliquotaIVA INT IDENTITY PRIMARY KEY,
-  Codice NVARCHAR(20) NOT NULL DEFAULT '',
-  Descrizione NVARCHAR(100) NOT NULL DEFAULT '',
   Aliquota DECIMAL(18,4) NOT NULL DEFAULT 0
 )
 GO
@@ -60,20 +49,17 @@ GO
 -- production department / warehouse / operator (Articolo.IDRepProd, production documents)
 CREATE TABLE RepartoProduzione (
   IDRepartoProd INT IDENTITY PRIMARY KEY,
-  Codice NVARCHAR(20) NOT NULL DEFAULT '',
-  Descrizione NVARCHAR(100) NOT NULL DEFAULT ''
+  Codice NVARCHAR(20) NOT NULL DEFAULT ''
 )
 GO
 CREATE TABLE MagazzinoProduzione (
   IDMagazzinoProd INT IDENTITY PRIMARY KEY,
-  Codice NVARCHAR(20) NOT NULL DEFAULT '',
-  Descrizione NVARCHAR(100) NOT NULL DEFAULT ''
+  Codice NVARCHAR(20) NOT NULL DEFAULT ''
 )
 GO
 CREATE TABLE OperatoreProduzione (
   IDOperatoreProd INT IDENTITY PRIMARY KEY,
-  Codice NVARCHAR(20) NOT NULL DEFAULT '',
-  Descrizione NVARCHAR(100) NOT NULL DEFAULT ''
+  Codice NVARCHAR(20) NOT NULL DEFAULT ''
 )
 GO
 -- label layouts (IDLayoutEtichetta* of articles and codes)
@@ -109,7 +95,6 @@ CREATE TABLE Fornitore (
 GO
 CREATE TABLE Fornitore_Depositi (
   IDDepositoForn INT IDENTITY PRIMARY KEY,
-  IDFornitore INT NOT NULL DEFAULT -1,
   Codice NVARCHAR(20) NOT NULL DEFAULT '',
   Descrizione NVARCHAR(100) NOT NULL DEFAULT ''
 )
@@ -117,8 +102,6 @@ GO
 -- billing customers (their assortment: viewAssortimentoArt.NumCliFatt)
 CREATE TABLE ClienteFatt (
   IDClienteFatt INT IDENTITY PRIMARY KEY,
-  Codice NVARCHAR(20) NOT NULL DEFAULT '',
-  Descrizione NVARCHAR(100) NOT NULL DEFAULT '',
   IDAssortimentoArt INT NOT NULL DEFAULT -1
 )
 GO
@@ -182,7 +165,6 @@ CREATE TABLE OffertaTestata (
   IDOffertaTestata INT IDENTITY PRIMARY KEY,
   IDClusterPrezzi INT NOT NULL DEFAULT -1,
   CodStato SMALLINT NOT NULL DEFAULT 0,
-  Descrizione NVARCHAR(100) NOT NULL DEFAULT '',
   DataInizio DATETIME NOT NULL DEFAULT '1900-01-01 00:00:00.000',
   DataFine DATETIME NOT NULL DEFAULT '1900-01-01 00:00:00.000'
 )
@@ -215,8 +197,7 @@ WHERE OffertaDettaglio.CodTipoEntitaAnag = 3
 GO
 CREATE TABLE Coupon (
   IDCoupon INT IDENTITY PRIMARY KEY,
-  CodStato SMALLINT NOT NULL DEFAULT 0,
-  Descrizione NVARCHAR(100) NOT NULL DEFAULT ''
+  CodStato SMALLINT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE Coupon_Articoli (
@@ -226,8 +207,7 @@ CREATE TABLE Coupon_Articoli (
 )
 GO
 CREATE VIEW viewCoupon_Articoli AS
-SELECT Coupon_Articoli.IDCoupon, Coupon_Articoli.IDArt, Coupon.CodStato
-FROM Coupon_Articoli INNER JOIN Coupon ON Coupon.IDCoupon = Coupon_Articoli.IDCoupon
+SELECT IDCoupon, IDArt FROM Coupon_Articoli
 GO
 
 -- ---------------------------------------------------------------- documents (purchase, goods transfer, production)
@@ -245,7 +225,6 @@ CREATE TABLE DocAcqRighe (
   IDDocAcqTestata BIGINT NOT NULL,
   IDArt INT NOT NULL,
   CodArtForn NVARCHAR(50) NOT NULL DEFAULT '',
-  Quantita DECIMAL(18,4) NOT NULL DEFAULT 0,
   PrezzoAcq DECIMAL(18,4) NOT NULL DEFAULT 0
 )
 GO
@@ -262,15 +241,11 @@ CREATE TABLE DocTrasfMerciRighe (
   IDDocTrasfMerciTestata BIGINT NOT NULL,
   IDArt INT NOT NULL,
   IDLotto BIGINT NULL,
-  Lotto NVARCHAR(50) NOT NULL DEFAULT '',
-  Quantita DECIMAL(18,4) NOT NULL DEFAULT 0
+  Lotto NVARCHAR(50) NOT NULL DEFAULT ''
 )
 GO
 CREATE VIEW viewDocTrasfMerciRighe AS
-SELECT DocTrasfMerciRighe.IDDocTrasfMerciRiga, DocTrasfMerciRighe.IDDocTrasfMerciTestata, DocTrasfMerciRighe.IDArt,
-       DocTrasfMerciRighe.IDLotto, DocTrasfMerciRighe.Lotto, DocTrasfMerciRighe.Quantita,
-       DocTrasfMerciTestata.IDPV, DocTrasfMerciTestata.IDPV2, DocTrasfMerciTestata.Data
-FROM DocTrasfMerciRighe INNER JOIN DocTrasfMerciTestata ON DocTrasfMerciTestata.IDDocTrasfMerciTestata = DocTrasfMerciRighe.IDDocTrasfMerciTestata
+SELECT IDDocTrasfMerciTestata, IDArt, IDLotto, Lotto FROM DocTrasfMerciRighe
 GO
 CREATE TABLE DocProdTestata (
   IDDocProdTestata BIGINT IDENTITY PRIMARY KEY,

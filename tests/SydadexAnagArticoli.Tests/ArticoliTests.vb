@@ -69,7 +69,7 @@ Public Class ArticoliTests
         Using BizArt As Articoli = Biz()
             Dim Item As Art = NewArt("CRUD1")
             Item.IDRepartoCassa = AddLookup("RepartoCassa", "Codice, Descrizione", "'R1', 'Alimentari'", "IDRepartoCassa")
-            Item.IDAliquotaIVA = AddLookup("AliquotaIVA", "Codice, Aliquota", "'22', 22", "IDAliquotaIVA")
+            Item.IDAliquotaIVA = AddLookup("AliquotaIVA", "Aliquota", "22", "IDAliquotaIVA")
             Item.IDUnitaMisuraConf = AddLookup("UnitaMisura", "Codice, Sigla", "'PZ', 'pz'", "IDUnitaMisura")
             Item.QtaConf = 1.25D
             Item.PrefissoLotto = "LT"
@@ -216,7 +216,7 @@ Public Class ArticoliTests
     Public Sub Lookups_VatLastSaleAndBomPairing()
         Using BizArt As Articoli = Biz()
             Dim A As Art = NewArt("LK10")
-            A.IDAliquotaIVA = AddLookup("AliquotaIVA", "Codice, Aliquota", "'10', 10", "IDAliquotaIVA")
+            A.IDAliquotaIVA = AddLookup("AliquotaIVA", "Aliquota", "10", "IDAliquotaIVA")
             BizArt.AddItem(A)
             Assert.Equal(10D, BizArt.GetAliquotaIVA(A.ID))
             Assert.Equal(#1/1/1900#, BizArt.GetDataUltimaVenditaCasse(A.ID))

@@ -43,7 +43,7 @@ Public Class AssortimentiPanieriTests
             Item.Codice = "AS-01" : Item.Descrizione = "Assortimento" : Item.Nota = "nota"
             Ass.AddItem(Item)
             AssArt.AddItems(Item.ID, IDs)
-            Esegui(String.Format("INSERT INTO ClienteFatt (Codice, IDAssortimentoArt) VALUES ('CF1', {0})", Item.ID))
+            Esegui(String.Format("INSERT INTO ClienteFatt (IDAssortimentoArt) VALUES ({0})", Item.ID))
             Dim Letto = Ass.GetItem(Item.ID)
             Assert.Equal("nota", Letto.Nota)
             Assert.Equal(2, Letto.NumArt)

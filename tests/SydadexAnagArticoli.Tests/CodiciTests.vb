@@ -222,7 +222,6 @@ Public Class CodiciTests
 
     <Fact>
     Public Sub OfferteECoupon_ListsForTheTills()
-        Esegui("INSERT INTO GruppoArticoli (IDGruppoArt, Codice, Descrizione) VALUES (71, 'G71', 'Gruppo')")
         Dim IDArtG1 = NuovoArticolo("OF-G1", 71)
         Dim IDArtG2 = NuovoArticolo("OF-G2", 71)
         Dim IDArtS = NuovoArticolo("OF-S")

@@ -221,7 +221,7 @@ Public Class FornitoriTests
     <Fact>
     Public Sub ArticoliFornPV_AddGetUpd_Ordinabilita()
         AddFornitore(151)
-        Exec("INSERT INTO Fornitore_Depositi (IDDepositoForn, IDFornitore, Codice, Descrizione) VALUES (51, 151, 'D51', 'Deposito 51')")
+        Exec("INSERT INTO Fornitore_Depositi (IDDepositoForn, Codice, Descrizione) VALUES (51, 'D51', 'Deposito 51')")
         Dim IDArtForn As Long = AddArtForn(151, 10, "P1")
         Dim IDArtForn2 As Long = AddArtForn(151, 11, "P2")
         Using PV As New ArticoliFornPV(_Fx.DBParams)

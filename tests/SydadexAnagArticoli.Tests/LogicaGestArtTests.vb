@@ -86,8 +86,7 @@ Public Class LogicaGestArtTests
 
     <Fact>
     Public Sub PrezziDelGruppoCopiatiEPropagati()
-        Sql(P, "INSERT INTO GruppoArticoli (Codice) VALUES ('GLG')")
-        Dim G As Integer = CInt(Sql(P, "SELECT MAX(IDGruppoArt) FROM GruppoArticoli"))
+        Dim G As Integer = 72
         Dim Capo As Integer = NuovoArticolo(P, "LG05", G), Altro As Integer = Chiuso(NuovoArticolo(P, "LG06", G))
         Prezzo(P, Capo, 1, 1D, 2D) : Prezzo(P, Altro, 1, 1.6D, 0D)
         Dim Logica As New LogicaGestArt(P)

@@ -18,7 +18,7 @@ Friend Module DatiPrezzi
     Friend Sub Prepara(P As MSSqlServer.DBParams)
         SyncLock GetType(DatiPrezzi)
             If CInt(Sql(P, "SELECT COUNT(*) FROM ClusterPrezzi")) > 0 Then Return
-            Sql(P, "INSERT INTO AliquotaIVA (Codice, Aliquota) VALUES ('22', 22)")
+            Sql(P, "INSERT INTO AliquotaIVA (Aliquota) VALUES (22)")
             Sql(P, "INSERT INTO ClusterPrezzi (Codice, Descrizione) VALUES ('C1', 'Sede'), ('C2', 'Filiali')")
             Sql(P, "INSERT INTO PuntoVendita (Codice, IDClusterPrezzi) VALUES ('PV1', 1)")
             Sql(P, "INSERT INTO Fornitore (Codice, Descrizione) VALUES ('F1', 'Fornitore Uno')")
@@ -142,8 +142,7 @@ Public Class PrezziTests
 
     <Fact>
     Public Sub PrezziDelleOfferteArticoloGruppoEVariazioni()
-        Sql(P, "INSERT INTO GruppoArticoli (Codice) VALUES ('GOF')")
-        Dim IDGruppo As Integer = CInt(Sql(P, "SELECT MAX(IDGruppoArt) FROM GruppoArticoli"))
+        Dim IDGruppo As Integer = 73
         Dim A As Integer = NuovoArticolo(P, "PZ06"), G1 As Integer = NuovoArticolo(P, "PZ07", IDGruppo), G2 As Integer = NuovoArticolo(P, "PZ08", IDGruppo)
         For Each ID In {A, G1, G2}
             Prezzo(P, ID, 1, 1D, 2D) : Prezzo(P, ID, 2, 1D, 2D)

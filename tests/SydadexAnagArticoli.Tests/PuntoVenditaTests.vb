@@ -392,12 +392,12 @@ Public Class PuntoVenditaTests
 
     <Fact>
     Public Sub Etichette_ItemListOfferta()
-        Dim IDGruppo = CInt(Sql("INSERT INTO GruppoArticoli (Codice) VALUES ('GO')", "GruppoArticoli", "IDGruppoArt"))
+        Dim IDGruppo = 74
         Dim IDArt1 = NuovoArt(", NumEtichetteOfferta", ", 3")
         Dim IDArt2 = NuovoArt(", IDGruppoArt", ", " & IDGruppo), IDArt3 = NuovoArt(", IDGruppoArt", ", " & IDGruppo)
         Dim IDOff(2) As Integer
         For i = 0 To 2
-            IDOff(i) = CInt(Sql("INSERT INTO OffertaTestata (Descrizione) VALUES ('Offerta')", "OffertaTestata", "IDOffertaTestata"))
+            IDOff(i) = CInt(Sql("INSERT INTO OffertaTestata (CodStato) VALUES (0)", "OffertaTestata", "IDOffertaTestata"))
         Next
         For Each Riga In {IDOff(0) & ", 2, " & IDArt1 & ", 1.99", IDOff(1) & ", 3, " & IDGruppo & ", 4.5", IDOff(2) & ", 2, " & IDArt1 & ", 9"}
             Sql("INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, PrezzoVendIvato) VALUES (" & Riga & ")")
