@@ -7,7 +7,6 @@ Module Program
             Return 2
         End If
         Using srv As New StandInServer(IO.Path.GetFullPath(args(1)))
-            For Each e In srv.LoadErrors : Console.Error.WriteLine("script error: " & e) : Next
             srv.Start(CInt(args(0)))
             Console.WriteLine("SqlServerStandIn listening on 127.0.0.1:" & srv.Port & " (Ctrl+C or end of input to stop)")
             Dim done As New Threading.ManualResetEvent(False)

@@ -97,7 +97,7 @@ Public Class ScriptRunner
         For Each t In TableNames()
             For Each kv In TableColumns(t)
                 Dim u = kv.Value.ToUpperInvariant()
-                If u = "ROWVERSION" OrElse u = "TIMESTAMP" Then
+                If u = "ROWVERSION" Then
                     For Each ev In {"INSERT", "UPDATE"}
                         NonQuery(String.Format("CREATE TRIGGER ""rv_{0}_{1}_{2}"" AFTER {0} ON ""{1}"" BEGIN UPDATE ""{1}"" SET ""{2}"" = rv_next() WHERE rowid = NEW.rowid; END", ev, t, kv.Key))
                     Next
@@ -239,18 +239,14 @@ Public Class ScriptRunner
         If n > 8000 Then n = -1
         Select Case m.Groups(1).Value
             Case "INT", "INTEGER" : c.SqlType = "INT"
-            Case "BIGINT", "SMALLINT", "TINYINT", "BIT", "FLOAT", "DATETIME" : c.SqlType = m.Groups(1).Value
-            Case "REAL", "DOUBLE" : c.SqlType = "FLOAT"
-            Case "DATE", "SMALLDATETIME", "DATETIME2" : c.SqlType = "DATETIME"
-            Case "DECIMAL", "NUMERIC"
+            Case "BIGINT", "SMALLINT", "TINYINT", "BIT", "DATETIME" : c.SqlType = m.Groups(1).Value
+            Case "REAL" : c.SqlType = "FLOAT"
+            Case "DECIMAL"
                 c.SqlType = "DECIMAL" : c.Precision = If(n > 0, n, 18) : c.Scale = If(m.Groups(3).Success, CInt(m.Groups(3).Value), 0)
-            Case "MONEY" : c.SqlType = "DECIMAL" : c.Precision = 19 : c.Scale = 4
-            Case "NVARCHAR", "VARCHAR", "NCHAR", "CHAR", "TEXT", "NTEXT"
-                c.SqlType = "NVARCHAR" : c.Length = If(n <> 0, n, If(m.Groups(1).Value.EndsWith("TEXT"), -1, 4000))
-            Case "UNIQUEIDENTIFIER" : c.SqlType = "NVARCHAR" : c.Length = 36
-            Case "VARBINARY", "BLOB", "IMAGE" : c.SqlType = "VARBINARY" : c.Length = If(n <> 0, n, -1)
-            Case "BINARY" : c.SqlType = "BINARY" : c.Length = If(n > 0, n, 8)
-            Case "ROWVERSION", "TIMESTAMP" : c.SqlType = "BINARY" : c.Length = 8
+            Case "NVARCHAR" : c.SqlType = "NVARCHAR" : c.Length = If(n <> 0, n, 4000)
+            Case "TEXT" : c.SqlType = "NVARCHAR" : c.Length = -1
+            Case "BLOB" : c.SqlType = "VARBINARY" : c.Length = -1
+            Case "ROWVERSION" : c.SqlType = "BINARY" : c.Length = 8
             Case Else : Return Nothing
         End Select
         Return c
@@ -488,7 +484,6 @@ Public Class ScriptRunner
         If TypeOf v Is Boolean Then Return If(CBool(v), 1L, 0L)
         If TypeOf v Is DateTime Then Return CDate(v).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
         If TypeOf v Is Decimal Then Return CDbl(v)
-        If TypeOf v Is Guid Then Return v.ToString()
         If TypeOf v Is Integer OrElse TypeOf v Is Short OrElse TypeOf v Is Byte Then Return Convert.ToInt64(v)
         Return v
     End Function
@@ -504,7 +499,7 @@ Public Class ScriptRunner
                     If TypeOf v Is String OrElse TypeOf v Is Double OrElse TypeOf v Is Decimal Then Return Convert.ToInt64(Convert.ToDecimal(v, Globalization.CultureInfo.InvariantCulture))
                 Case "BIT"
                     Return If(TdsWriter.ToBool(v), 1L, 0L)
-                Case "DECIMAL", "FLOAT"
+                Case "DECIMAL"
                     If TypeOf v Is String OrElse TypeOf v Is Decimal Then Return CDbl(TdsWriter.ToDecimal(v))
                 Case "DATETIME"
                     Return ToSqlite(TdsWriter.ToDate(v))

@@ -44,7 +44,7 @@ Public Class SqlRewriter
     Public ColumnType As Func(Of String, String) = Function(n) Nothing
 
     Public Const NowExpr = "strftime('%Y-%m-%d %H:%M:%f','now','localtime')"
-    Private Shared ReadOnly DateLit As New Regex("^'\s?(\d{4})(\d{2})(\d{2})(?:\s+(\d{2}):(\d{2})(?::(\d{2})(\.\d+)?)?)?'$")
+    Private Shared ReadOnly DateLit As New Regex("^'\s?(\d{4})(\d{2})(\d{2})(?:\s+(\d{2}):(\d{2}):(\d{2}))?'$")
 
 #Region " Lexer"
     Public Shared Function Lex(sql As String) As List(Of Tok)
@@ -221,7 +221,7 @@ Public Class SqlRewriter
 
     Public Shared Function IsDateType(typeName As String) As Boolean
         Dim u = If(typeName, "").Trim().ToUpperInvariant()
-        Return u.StartsWith("DATE") OrElse u.StartsWith("SMALLDATETIME")
+        Return u.StartsWith("DATE")
     End Function
 
     ''' <summary>'yyyyMMdd[ HH:mm:ss]' -> 'yyyy-MM-dd HH:mm:ss.fff'; any other text unchanged.</summary>
@@ -229,8 +229,7 @@ Public Class SqlRewriter
         Dim m = DateLit.Match(lit)
         If Not m.Success Then Return lit
         Dim g = Function(k As Integer, d As String) If(m.Groups(k).Success, m.Groups(k).Value, d)
-        Dim frac = If(m.Groups(7).Success, (m.Groups(7).Value & "000").Substring(0, 4), ".000")
-        Return String.Format("'{0}-{1}-{2} {3}:{4}:{5}{6}'", g(1, ""), g(2, ""), g(3, ""), g(4, "00"), g(5, "00"), g(6, "00"), frac)
+        Return String.Format("'{0}-{1}-{2} {3}:{4}:{5}.000'", g(1, ""), g(2, ""), g(3, ""), g(4, "00"), g(5, "00"), g(6, "00"))
     End Function
 
     Private Shared ReadOnly CompareOps As New HashSet(Of String) From {"=", "<>", "!=", "<", ">", "<=", ">="}
@@ -243,35 +242,27 @@ Public Class SqlRewriter
             Dim p = PrevTok(toks, i - 1), nx = NextTok(toks, i + 1)
             If p >= 0 AndAlso toks(p).Kind = TokKind.Op AndAlso CompareOps.Contains(toks(p).Text) Then
                 operand = PrevTok(toks, p - 1)
-            ElseIf p >= 0 AndAlso toks(p).Is_("BETWEEN") Then
-                operand = PrevTok(toks, p - 1)
-            ElseIf p >= 0 AndAlso toks(p).Is_("AND") Then
-                Dim q = PrevTok(toks, p - 1)
-                Dim b = If(q >= 0, PrevTok(toks, q - 1), -1)
-                If b >= 0 AndAlso toks(b).Is_("BETWEEN") Then operand = PrevTok(toks, b - 1)
             End If
             If operand < 0 AndAlso nx < toks.Count Then
                 If (toks(nx).Kind = TokKind.Op AndAlso CompareOps.Contains(toks(nx).Text)) OrElse toks(nx).Is_("BETWEEN") Then operand = NextTok(toks, nx + 1)
             End If
             If operand < 0 OrElse operand >= toks.Count OrElse toks(operand).Kind <> TokKind.Ident Then Continue For
-            If operand + 2 < toks.Count AndAlso operand > i AndAlso toks(operand + 1).Text = "." Then operand += 2
             If IsDateType(ColumnType(toks(operand).Text.Trim("["c, "]"c, """"c))) Then
                 toks(i) = New Tok(TokKind.Str, DateText(toks(i).Text))
             End If
         Next
     End Sub
 
-    ''' <summary>SELECT [DISTINCT] TOP n ... -> SELECT ... LIMIT n at the end of that SELECT's scope.</summary>
+    ''' <summary>SELECT TOP n ... -> SELECT ... LIMIT n at the end of that SELECT's scope.</summary>
     Private Sub TopToLimit(toks As List(Of Tok))
         Dim i = 0
         While i < toks.Count
             If toks(i).Is_("TOP") Then
                 Dim p = PrevTok(toks, i - 1)
-                If p >= 0 AndAlso (toks(p).Is_("SELECT") OrElse toks(p).Is_("DISTINCT") OrElse toks(p).Is_("ALL")) Then
+                If p >= 0 AndAlso toks(p).Is_("SELECT") Then
                     Dim a = NextTok(toks, i + 1)
-                    Dim e = If(a < toks.Count AndAlso toks(a).Kind = TokKind.LParen, Closing(toks, a), a)
-                    Dim n = Join(toks.GetRange(a, e - a + 1))
-                    toks.RemoveRange(i, e - i + 1)
+                    Dim n = toks(a).Text
+                    toks.RemoveRange(i, a - i + 1)
                     Dim d = 0, j = i
                     While j < toks.Count
                         If toks(j).Kind = TokKind.LParen Then d += 1
@@ -291,17 +282,16 @@ Public Class SqlRewriter
 #End Region
 
 #Region " CREATE TABLE"
-    Private Shared ReadOnly IdentityRx As New Regex("(\[?\w+\]?)\s+(BIGINT|INT|INTEGER|SMALLINT|TINYINT)\s+(NOT\s+NULL\s+)?IDENTITY\s*(\(\s*\d+\s*,\s*\d+\s*\))?", RegexOptions.IgnoreCase)
+    Private Shared ReadOnly IdentityRx As New Regex("(\w+)\s+(BIGINT|INT)\s+IDENTITY", RegexOptions.IgnoreCase)
 
     ''' <summary>IDENTITY columns become SQLite rowid keys (BIGINT ones remembered by name); text columns COLLATE NOCASE.</summary>
     Public Shared Function TableDdl(sql As String, bigIdentity As HashSet(Of String)) As String
         sql = IdentityRx.Replace(sql, Function(m)
-                                          If m.Groups(2).Value.ToUpperInvariant() = "BIGINT" Then bigIdentity.Add(m.Groups(1).Value.Trim("["c, "]"c))
-                                          Return m.Groups(1).Value & " INTEGER " & m.Groups(3).Value
+                                          If m.Groups(2).Value.ToUpperInvariant() = "BIGINT" Then bigIdentity.Add(m.Groups(1).Value)
+                                          Return m.Groups(1).Value & " INTEGER"
                                       End Function)
-        sql = Regex.Replace(sql, "\b(NON)?CLUSTERED\b", "", RegexOptions.IgnoreCase)
         ' text compares, sorts and unique keys ignore case, as with SQL Server's usual collation
-        Return Regex.Replace(sql, "\b(N?VARCHAR|N?CHAR)\s*\(\s*(\d+|MAX)\s*\)(?!\s*COLLATE)", "$0 COLLATE NOCASE", RegexOptions.IgnoreCase)
+        Return Regex.Replace(sql, "\bNVARCHAR\s*\(\s*(\d+|MAX)\s*\)", "$0 COLLATE NOCASE", RegexOptions.IgnoreCase)
     End Function
 #End Region
 End Class

@@ -151,7 +151,7 @@ Public Class StandInServer
             Dim vars As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
             Dim status = 0
             SyncLock db.SyncRoot
-                If procName = "#10" OrElse procName.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
+                If procName = "#10" Then ' sp_executesql, which SqlClient calls by its id
                     For Each p In params.Skip(2) : vars(ParamName(p)) = p.Value : Next
                     db.RunText(CStr(params(0).Value), vars, w, True)
                 Else
@@ -194,16 +194,13 @@ Public Class StandInServer
         Select Case p.TypeId
             Case &H26 : c.SqlType = If(ti(1) = 8, "BIGINT", If(ti(1) = 2, "SMALLINT", If(ti(1) = 1, "TINYINT", "INT")))
             Case &H68 : c.SqlType = "BIT"
-            Case &H6D : c.SqlType = "FLOAT"
-            Case &H6F, &H28, &H2A : c.SqlType = "DATETIME"
-            Case &H6C, &H6A : c.SqlType = "DECIMAL" : c.Precision = ti(2) : c.Scale = ti(3)
+            Case &H6F : c.SqlType = "DATETIME"
+            Case &H6C : c.SqlType = "DECIMAL" : c.Precision = ti(2) : c.Scale = ti(3)
             Case &HA5, &HAD
                 c.SqlType = If(p.TypeId = &HAD, "BINARY", "VARBINARY") : Dim n = BitConverter.ToUInt16(ti, 1) : c.Length = If(n = &HFFFF, -1, n)
-            Case &HE7, &HEF, &HA7, &HAF
+            Case Else ' &HE7 NVARCHAR
                 c.SqlType = "NVARCHAR" : Dim n = BitConverter.ToUInt16(ti, 1)
-                c.Length = If(n = &HFFFF, -1, Math.Max(If(p.TypeId = &HE7 OrElse p.TypeId = &HEF, n \ 2, n), 1))
-            Case Else
-                c.SqlType = "NVARCHAR" : c.Length = -1
+                c.Length = If(n = &HFFFF, -1, Math.Max(n \ 2, 1))
         End Select
         Return c
     End Function

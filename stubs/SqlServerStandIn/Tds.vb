@@ -350,14 +350,11 @@ Public Class TdsReader
         p.TypeId = t
         Dim maxLen = 0, scale = 0, isPlp = False
         Select Case t
-            Case &H26, &H68, &H6D, &H6F, &H24 ' INTN BITN FLTN DATETIMN GUID
+            Case &H26, &H68, &H6F ' INTN BITN DATETIMN
                 maxLen = U8()
-            Case &H6A, &H6C ' DECIMALN NUMERICN
+            Case &H6C ' NUMERICN (a Decimal)
                 maxLen = U8() : U8() : scale = U8()
-            Case &H28 ' DATE
-            Case &H2A ' DATETIME2
-                scale = U8()
-            Case &HE7, &HEF, &HA7, &HAF ' NVARCHAR NCHAR VARCHAR CHAR
+            Case &HE7 ' NVARCHAR
                 maxLen = U16() : Take(5) : isPlp = (maxLen = &HFFFF)
             Case &HA5, &HAD ' VARBINARY BINARY
                 maxLen = U16() : isPlp = (maxLen = &HFFFF)
@@ -371,7 +368,7 @@ Public Class TdsReader
     End Function
 
     Private Function ReadValue(t As Byte, maxLen As Integer, scale As Integer, isPlp As Boolean) As Object
-        If t = &HA5 OrElse t = &HAD OrElse t = &HE7 OrElse t = &HEF OrElse t = &HA7 OrElse t = &HAF Then
+        If t = &HA5 OrElse t = &HAD OrElse t = &HE7 Then
             Dim data As Byte()
             If isPlp Then
                 Dim total = I64()
@@ -388,8 +385,7 @@ Public Class TdsReader
                 If n = &HFFFF Then Return DBNull.Value
                 data = Take(n)
             End If
-            If t = &HE7 OrElse t = &HEF Then Return Encoding.Unicode.GetString(data)
-            If t = &HA7 OrElse t = &HAF Then Return Encoding.Latin1.GetString(data)
+            If t = &HE7 Then Return Encoding.Unicode.GetString(data)
             Return data
         End If
         Dim len = U8()
@@ -404,27 +400,14 @@ Public Class TdsReader
                     Case Else : Return BitConverter.ToInt64(v, 0)
                 End Select
             Case &H68 : Return v(0) <> 0
-            Case &H6D : Return If(len = 4, CDbl(BitConverter.ToSingle(v, 0)), BitConverter.ToDouble(v, 0))
-            Case &H6C, &H6A
+            Case &H6C
                 Dim mag(len - 1) As Byte
                 Buffer.BlockCopy(v, 1, mag, 0, len - 1)
                 Dim bi = New BigInteger(mag) ' trailing zero byte keeps it positive
                 Dim d = CDec(bi) / CDec(Math.Pow(10, scale))
                 Return If(v(0) = 0, -d, d)
             Case &H6F
-                If len = 4 Then Return BaseDate.AddDays(BitConverter.ToUInt16(v, 0)).AddMinutes(BitConverter.ToUInt16(v, 2))
                 Return BaseDate.AddDays(BitConverter.ToInt32(v, 0)).AddTicks(CLng(Math.Round(BitConverter.ToUInt32(v, 4) * 10000000.0 / 300.0)))
-            Case &H24 : Return New Guid(v)
-            Case &H28 : Return New DateTime(1, 1, 1).AddDays(v(0) Or (CInt(v(1)) << 8) Or (CInt(v(2)) << 16))
-            Case &H2A
-                Dim tlen = If(scale <= 2, 3, If(scale <= 4, 4, 5))
-                Dim ticks As Long = 0
-                For i = tlen - 1 To 0 Step -1
-                    ticks = (ticks << 8) Or v(i)
-                Next
-                ticks = ticks * CLng(Math.Pow(10, 7 - scale))
-                Dim days = v(tlen) Or (CInt(v(tlen + 1)) << 8) Or (CInt(v(tlen + 2)) << 16)
-                Return New DateTime(1, 1, 1).AddDays(days).AddTicks(ticks)
         End Select
         Return v
     End Function
