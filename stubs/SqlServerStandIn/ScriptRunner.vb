@@ -108,10 +108,8 @@ Public Class ScriptRunner
 
     Private Sub RunScriptBatch(batch As String)
         Dim toks = SqlRewriter.Lex(batch).Where(Function(t) t.Kind <> TokKind.Space).ToList()
-        Dim k = 0
-        If toks(0).Is_("CREATE") OrElse toks(0).Is_("ALTER") Then k = 1
-        If toks(k).Is_("OR") Then k += 2
-        If k > 0 AndAlso (toks(k).Is_("PROCEDURE") OrElse toks(k).Is_("PROC")) Then
+        Dim k = If(toks(0).Is_("CREATE"), 1, 0)
+        If k > 0 AndAlso toks(k).Is_("PROCEDURE") Then
             DefineProc(batch)
         ElseIf k > 0 AndAlso toks(k).Is_("FUNCTION") Then
             DefineFunction(batch)
@@ -127,13 +125,8 @@ Public Class ScriptRunner
         Dim toks = SqlRewriter.Lex(batch)
         Dim i = SqlRewriter.NextTok(toks, 0)
         i = SqlRewriter.NextTok(toks, i + 1) ' CREATE PROCEDURE|FUNCTION
-        If toks(i).Is_("OR") Then i = SqlRewriter.NextTok(toks, SqlRewriter.NextTok(toks, i + 1) + 1)
         i = SqlRewriter.NextTok(toks, i + 1)
-        name = toks(i).Text.Trim("["c, "]"c)
-        Dim nx = SqlRewriter.NextTok(toks, i + 1)
-        If name.Equals("dbo", StringComparison.OrdinalIgnoreCase) AndAlso toks(nx).Text = "." Then
-            i = SqlRewriter.NextTok(toks, nx + 1) : name = toks(i).Text.Trim("["c, "]"c)
-        End If
+        name = toks(i).Text
         Dim d = 0, j = i + 1
         While j < toks.Count
             If toks(j).Kind = TokKind.LParen Then d += 1
@@ -151,7 +144,7 @@ Public Class ScriptRunner
         If text.StartsWith("(") AndAlso text.EndsWith(")") Then text = text.Substring(1, text.Length - 2)
         For Each p In SqlRewriter.SplitTop(text, TokKind.Comma)
             If p = "" Then Continue For
-            Dim m = Regex.Match(p, "^(@\w+)\s+(?:AS\s+)?(\w+(?:\s*\([^)]*\))?)\s*(?:=\s*(.*?))?\s*(OUTPUT|OUT)?\s*(READONLY)?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim m = Regex.Match(p, "^(@\w+)\s+(\w+(?:\s*\([^)]*\))?)\s*(?:=\s*(.*?))?\s*(OUTPUT)?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If Not m.Success Then Throw New SqlError("Cannot parse parameter: " & p)
             r.Add(New ProcParam With {.Name = m.Groups(1).Value, .TypeName = m.Groups(2).Value,
                   .DefaultExpr = If(m.Groups(3).Success AndAlso m.Groups(3).Value <> "", m.Groups(3).Value, Nothing), .IsOutput = m.Groups(4).Success})
@@ -366,13 +359,12 @@ Public Class ScriptRunner
                 If Truth(Scalar("SELECT CASE WHEN (" & cond & ") THEN 1 ELSE 0 END", vars)) Then RunStatement(rest(j), vars, w, doneToken, procName)
             Case "DECLARE"
                 For Each part In SqlRewriter.SplitTop(rest(i + 1), TokKind.Comma)
-                    Dim m = Regex.Match(part, "^(@\w+)\s+(?:AS\s+)?(\w+(?:\s*\([^)]*\))?)\s*(?:=\s*(.*))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                    Dim m = Regex.Match(part, "^(@\w+)\s+(\w+(?:\s*\([^)]*\))?)\s*(?:=\s*(.*))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
                     If Not m.Success Then Throw New SqlError("Cannot parse DECLARE: " & part, 102, 15, procName)
                     vars(m.Groups(1).Value) = If(m.Groups(3).Success, Coerce(Scalar("SELECT " & m.Groups(3).Value, vars), m.Groups(2).Value), DBNull.Value)
                 Next
             Case "SET"
                 Dim v = SqlRewriter.NextTok(toks, i + 1)
-                If toks(v).Kind <> TokKind.Var Then Return ' SET NOCOUNT ON and the like
                 Dim eq = SqlRewriter.NextTok(toks, v + 1)
                 vars(toks(v).Text) = Scalar("SELECT " & rest(eq + 1), vars)
             Case "RAISERROR"
@@ -380,9 +372,7 @@ Public Class ScriptRunner
                 If argText.StartsWith("(") Then argText = argText.Substring(1, argText.LastIndexOf(")"c) - 1)
                 Dim args = SqlRewriter.SplitTop(argText, TokKind.Comma)
                 Dim msg = ToStr(Scalar("SELECT " & args(0), vars))
-                Dim sev = If(args.Count > 1, CInt(Scalar("SELECT " & args(1), vars)), 16)
-                If sev > 10 Then Throw New SqlError(msg, 50000, sev, procName)
-                w.Message(&HAB, 50000, 1, sev, msg, procName, 1)
+                Throw New SqlError(msg, 50000, CInt(Scalar("SELECT " & args(1), vars)), procName)
             Case "RETURN"
                 Dim e = rest(i + 1)
                 Throw New ReturnSignal With {.Status = If(e = "", 0, CInt(Scalar("SELECT " & e, vars)))}

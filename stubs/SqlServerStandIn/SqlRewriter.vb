@@ -172,7 +172,7 @@ Public Class SqlRewriter
             If t.Kind = TokKind.Ident AndAlso (t.Text = "N" OrElse t.Text = "n") AndAlso i + 1 < toks.Count AndAlso toks(i + 1).Kind = TokKind.Str Then
                 i += 1 : Continue While
             End If
-            If (t.Is_("dbo") OrElse t.Is_("[dbo]")) AndAlso i + 1 < toks.Count AndAlso toks(i + 1).Text = "." Then
+            If t.Is_("dbo") AndAlso i + 1 < toks.Count AndAlso toks(i + 1).Text = "." Then
                 i += 2 : Continue While
             End If
             If t.Is_("MAX") AndAlso i > 0 AndAlso toks(i - 1).Kind = TokKind.LParen AndAlso i + 1 < toks.Count AndAlso toks(i + 1).Kind = TokKind.RParen Then

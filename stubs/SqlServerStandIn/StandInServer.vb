@@ -155,10 +155,8 @@ Public Class StandInServer
                     For Each p In params.Skip(2) : vars(ParamName(p)) = p.Value : Next
                     db.RunText(CStr(params(0).Value), vars, w, True)
                 Else
-                    Dim name = procName
-                    If name.StartsWith("dbo.", StringComparison.OrdinalIgnoreCase) Then name = name.Substring(4)
                     Dim sp As StoredProc = Nothing
-                    If Not db.Procs.TryGetValue(name.Trim("["c, "]"c), sp) Then
+                    If Not db.Procs.TryGetValue(procName, sp) Then
                         Throw New SqlError(String.Format("Could not find stored procedure '{0}'.", procName), 2812, 16)
                     End If
                     For Each p In params : vars(ParamName(p)) = p.Value : Next
