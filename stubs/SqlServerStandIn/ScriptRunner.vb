@@ -97,7 +97,7 @@ Public Class ScriptRunner
         For Each t In TableNames()
             For Each kv In TableColumns(t)
                 Dim u = kv.Value.ToUpperInvariant()
-                If u = "ROWVERSION" OrElse u = "TIMESTAMP" Then
+                If u = "ROWVERSION" Then
                     For Each ev In {"INSERT", "UPDATE"}
                         NonQuery(String.Format("CREATE TRIGGER ""rv_{0}_{1}_{2}"" AFTER {0} ON ""{1}"" BEGIN UPDATE ""{1}"" SET ""{2}"" = rv_next() WHERE rowid = NEW.rowid; END", ev, t, kv.Key))
                     Next
@@ -108,10 +108,8 @@ Public Class ScriptRunner
 
     Private Sub RunScriptBatch(batch As String)
         Dim toks = SqlRewriter.Lex(batch).Where(Function(t) t.Kind <> TokKind.Space).ToList()
-        Dim k = 0
-        If toks(0).Is_("CREATE") OrElse toks(0).Is_("ALTER") Then k = 1
-        If toks(k).Is_("OR") Then k += 2
-        If k > 0 AndAlso (toks(k).Is_("PROCEDURE") OrElse toks(k).Is_("PROC")) Then
+        Dim k = If(toks(0).Is_("CREATE"), 1, 0)
+        If k > 0 AndAlso toks(k).Is_("PROCEDURE") Then
             DefineProc(batch)
         ElseIf k > 0 AndAlso toks(k).Is_("FUNCTION") Then
             DefineFunction(batch)
@@ -127,13 +125,8 @@ Public Class ScriptRunner
         Dim toks = SqlRewriter.Lex(batch)
         Dim i = SqlRewriter.NextTok(toks, 0)
         i = SqlRewriter.NextTok(toks, i + 1) ' CREATE PROCEDURE|FUNCTION
-        If toks(i).Is_("OR") Then i = SqlRewriter.NextTok(toks, SqlRewriter.NextTok(toks, i + 1) + 1)
         i = SqlRewriter.NextTok(toks, i + 1)
-        name = toks(i).Text.Trim("["c, "]"c)
-        Dim nx = SqlRewriter.NextTok(toks, i + 1)
-        If name.Equals("dbo", StringComparison.OrdinalIgnoreCase) AndAlso toks(nx).Text = "." Then
-            i = SqlRewriter.NextTok(toks, nx + 1) : name = toks(i).Text.Trim("["c, "]"c)
-        End If
+        name = toks(i).Text
         Dim d = 0, j = i + 1
         While j < toks.Count
             If toks(j).Kind = TokKind.LParen Then d += 1
@@ -151,7 +144,7 @@ Public Class ScriptRunner
         If text.StartsWith("(") AndAlso text.EndsWith(")") Then text = text.Substring(1, text.Length - 2)
         For Each p In SqlRewriter.SplitTop(text, TokKind.Comma)
             If p = "" Then Continue For
-            Dim m = Regex.Match(p, "^(@\w+)\s+(?:AS\s+)?(\w+(?:\s*\([^)]*\))?)\s*(?:=\s*(.*?))?\s*(OUTPUT|OUT)?\s*(READONLY)?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim m = Regex.Match(p, "^(@\w+)\s+(\w+(?:\s*\([^)]*\))?)\s*(?:=\s*(.*?))?\s*(OUTPUT)?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If Not m.Success Then Throw New SqlError("Cannot parse parameter: " & p)
             r.Add(New ProcParam With {.Name = m.Groups(1).Value, .TypeName = m.Groups(2).Value,
                   .DefaultExpr = If(m.Groups(3).Success AndAlso m.Groups(3).Value <> "", m.Groups(3).Value, Nothing), .IsOutput = m.Groups(4).Success})
@@ -239,18 +232,14 @@ Public Class ScriptRunner
         If n > 8000 Then n = -1
         Select Case m.Groups(1).Value
             Case "INT", "INTEGER" : c.SqlType = "INT"
-            Case "BIGINT", "SMALLINT", "TINYINT", "BIT", "FLOAT", "DATETIME" : c.SqlType = m.Groups(1).Value
-            Case "REAL", "DOUBLE" : c.SqlType = "FLOAT"
-            Case "DATE", "SMALLDATETIME", "DATETIME2" : c.SqlType = "DATETIME"
-            Case "DECIMAL", "NUMERIC"
+            Case "BIGINT", "SMALLINT", "TINYINT", "BIT", "DATETIME" : c.SqlType = m.Groups(1).Value
+            Case "REAL" : c.SqlType = "FLOAT"
+            Case "DECIMAL"
                 c.SqlType = "DECIMAL" : c.Precision = If(n > 0, n, 18) : c.Scale = If(m.Groups(3).Success, CInt(m.Groups(3).Value), 0)
-            Case "MONEY" : c.SqlType = "DECIMAL" : c.Precision = 19 : c.Scale = 4
-            Case "NVARCHAR", "VARCHAR", "NCHAR", "CHAR", "TEXT", "NTEXT"
-                c.SqlType = "NVARCHAR" : c.Length = If(n <> 0, n, If(m.Groups(1).Value.EndsWith("TEXT"), -1, 4000))
-            Case "UNIQUEIDENTIFIER" : c.SqlType = "NVARCHAR" : c.Length = 36
-            Case "VARBINARY", "BLOB", "IMAGE" : c.SqlType = "VARBINARY" : c.Length = If(n <> 0, n, -1)
-            Case "BINARY" : c.SqlType = "BINARY" : c.Length = If(n > 0, n, 8)
-            Case "ROWVERSION", "TIMESTAMP" : c.SqlType = "BINARY" : c.Length = 8
+            Case "NVARCHAR" : c.SqlType = "NVARCHAR" : c.Length = If(n <> 0, n, 4000)
+            Case "TEXT" : c.SqlType = "NVARCHAR" : c.Length = -1
+            Case "BLOB" : c.SqlType = "VARBINARY" : c.Length = -1
+            Case "ROWVERSION" : c.SqlType = "BINARY" : c.Length = 8
             Case Else : Return Nothing
         End Select
         Return c
@@ -370,13 +359,12 @@ Public Class ScriptRunner
                 If Truth(Scalar("SELECT CASE WHEN (" & cond & ") THEN 1 ELSE 0 END", vars)) Then RunStatement(rest(j), vars, w, doneToken, procName)
             Case "DECLARE"
                 For Each part In SqlRewriter.SplitTop(rest(i + 1), TokKind.Comma)
-                    Dim m = Regex.Match(part, "^(@\w+)\s+(?:AS\s+)?(\w+(?:\s*\([^)]*\))?)\s*(?:=\s*(.*))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                    Dim m = Regex.Match(part, "^(@\w+)\s+(\w+(?:\s*\([^)]*\))?)\s*(?:=\s*(.*))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
                     If Not m.Success Then Throw New SqlError("Cannot parse DECLARE: " & part, 102, 15, procName)
                     vars(m.Groups(1).Value) = If(m.Groups(3).Success, Coerce(Scalar("SELECT " & m.Groups(3).Value, vars), m.Groups(2).Value), DBNull.Value)
                 Next
             Case "SET"
                 Dim v = SqlRewriter.NextTok(toks, i + 1)
-                If toks(v).Kind <> TokKind.Var Then Return ' SET NOCOUNT ON and the like
                 Dim eq = SqlRewriter.NextTok(toks, v + 1)
                 vars(toks(v).Text) = Scalar("SELECT " & rest(eq + 1), vars)
             Case "RAISERROR"
@@ -384,9 +372,7 @@ Public Class ScriptRunner
                 If argText.StartsWith("(") Then argText = argText.Substring(1, argText.LastIndexOf(")"c) - 1)
                 Dim args = SqlRewriter.SplitTop(argText, TokKind.Comma)
                 Dim msg = ToStr(Scalar("SELECT " & args(0), vars))
-                Dim sev = If(args.Count > 1, CInt(Scalar("SELECT " & args(1), vars)), 16)
-                If sev > 10 Then Throw New SqlError(msg, 50000, sev, procName)
-                w.Message(&HAB, 50000, 1, sev, msg, procName, 1)
+                Throw New SqlError(msg, 50000, CInt(Scalar("SELECT " & args(1), vars)), procName)
             Case "RETURN"
                 Dim e = rest(i + 1)
                 Throw New ReturnSignal With {.Status = If(e = "", 0, CInt(Scalar("SELECT " & e, vars)))}
@@ -488,7 +474,6 @@ Public Class ScriptRunner
         If TypeOf v Is Boolean Then Return If(CBool(v), 1L, 0L)
         If TypeOf v Is DateTime Then Return CDate(v).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
         If TypeOf v Is Decimal Then Return CDbl(v)
-        If TypeOf v Is Guid Then Return v.ToString()
         If TypeOf v Is Integer OrElse TypeOf v Is Short OrElse TypeOf v Is Byte Then Return Convert.ToInt64(v)
         Return v
     End Function
@@ -504,7 +489,7 @@ Public Class ScriptRunner
                     If TypeOf v Is String OrElse TypeOf v Is Double OrElse TypeOf v Is Decimal Then Return Convert.ToInt64(Convert.ToDecimal(v, Globalization.CultureInfo.InvariantCulture))
                 Case "BIT"
                     Return If(TdsWriter.ToBool(v), 1L, 0L)
-                Case "DECIMAL", "FLOAT"
+                Case "DECIMAL"
                     If TypeOf v Is String OrElse TypeOf v Is Decimal Then Return CDbl(TdsWriter.ToDecimal(v))
                 Case "DATETIME"
                     Return ToSqlite(TdsWriter.ToDate(v))
