@@ -125,8 +125,9 @@ Partial Public Class ArtPrezziVendCluster : Inherits AnagBase
     End Function
 
     ''' <summary>
-    ''' Never returns Nothing. When no row matches, the result carries SetDefault values, so
-    ''' callers must test ID = -1 rather than test for Nothing.
+    ''' Never returns Nothing. When no row matches, the result carries SetDefault values with the
+    ''' pair asked for, so callers must test ID = -1 rather than test for Nothing; AddItem of it
+    ''' creates the row.
     ''' </summary>
     Public Function GetItem(IDArt As Integer,
                             IDClusterPrezzi As Integer) As ArtPrezzoVendCluster
@@ -143,6 +144,8 @@ Partial Public Class ArtPrezziVendCluster : Inherits AnagBase
 
         Dim Item As New ArtPrezzoVendCluster
         Item.SetDefault()
+        Item.IDClusterPrezzi = IDClusterPrezzi
+        Item.IDArt = IDArt
 
         ' The pair is the key, so only the first row is read.
         If dr.Read() Then

@@ -74,7 +74,7 @@ IF NOT EXISTS (SELECT 1 FROM Fornitore_Articoli WHERE IDArtForn = @IDArtForn AND
 UPDATE Fornitore_Articoli
 SET IDFornitore = @IDFornitore, IDArt = @IDArt, CodArtForn = IFNULL(@CodArtForn, ''), Descrizione = IFNULL(@Descrizione, ''),
     NumRigaListino = @NumRigaListino, PezziCartone = @PezziCartone, PalletNumImballiStrato = @PalletNumImballiStrato,
-    PalletNumImballi = @PalletNumImballi, PalletNumStrati = @PalletNumStrati, FLAttivo = @FLAttivo, Nota = IFNULL(@Nota, '')
+    PalletNumImballi = @PalletNumImballi, PalletNumStrati = @PalletNumStrati, FLAttivo = @FLAttivo, Nota = IFNULL(@Nota, ''), FLEsportato = 0
 WHERE IDArtForn = @IDArtForn;
 SET @TimeStampCol = (SELECT TimeStampCol FROM Fornitore_Articoli WHERE IDArtForn = @IDArtForn);
 GO

@@ -206,13 +206,17 @@ LEFT JOIN PuntoVendita pv ON pv.IDPV = d.IDPV
 LEFT JOIN Articolo a ON a.IDArt = d.IDArt
 GO
 
+-- One row per store, article and day: a soft-deleted row of that day is taken back.
 CREATE PROCEDURE uspInsArtDataScadenza
   @IDPV INT, @IDArt INT, @Data DATETIME, @FLEsaurito BIT, @DataEsaurito DATETIME, @DataIns DATETIME,
   @TimeStampCol ROWVERSION OUTPUT, @IDArtDataScadenza BIGINT OUTPUT
 AS
-INSERT INTO Articolo_DateScadenza (IDPV, IDArt, Data, FLEsaurito, DataEsaurito, DataIns)
+SET @IDArtDataScadenza = (SELECT IDArtDataScadenza FROM Articolo_DateScadenza WHERE IDPV = @IDPV AND IDArt = @IDArt AND Data = @Data AND FLCancellato = 1);
+UPDATE Articolo_DateScadenza SET FLEsaurito = @FLEsaurito, DataEsaurito = @DataEsaurito, DataIns = @DataIns, FLCancellato = 0, FLEsportato = 0
+ WHERE IDArtDataScadenza = @IDArtDataScadenza;
+IF @IDArtDataScadenza IS NULL INSERT INTO Articolo_DateScadenza (IDPV, IDArt, Data, FLEsaurito, DataEsaurito, DataIns)
 VALUES (@IDPV, @IDArt, @Data, @FLEsaurito, @DataEsaurito, @DataIns);
-SET @IDArtDataScadenza = last_insert_rowid();
+IF @IDArtDataScadenza IS NULL SET @IDArtDataScadenza = last_insert_rowid();
 SET @TimeStampCol = (SELECT TimeStampCol FROM Articolo_DateScadenza WHERE IDArtDataScadenza = @IDArtDataScadenza);
 GO
 

@@ -54,13 +54,13 @@ SELECT P.*,
        IFNULL(A.AliquotaIVA, 0) AS AliquotaIVA,
        CASE WHEN P.PrezzoAcq = 0 THEN 0 ELSE ROUND((P.PrezzoVend - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico,
        CASE WHEN P.PrezzoVend = 0 THEN 0 ELSE ROUND((P.PrezzoVend - P.PrezzoAcq) * 100.0 / P.PrezzoVend, 2) END AS PercMargine,
-       CASE WHEN P.PrezzoAcq = 0 OR P.PrezzoVend2 = 0 THEN 0 ELSE ROUND((P.PrezzoVend2 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico2,
+       CASE WHEN P.PrezzoAcq = 0 THEN 0 ELSE ROUND((P.PrezzoVend2 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico2,
        CASE WHEN P.PrezzoVend2 = 0 THEN 0 ELSE ROUND((P.PrezzoVend2 - P.PrezzoAcq) * 100.0 / P.PrezzoVend2, 2) END AS PercMargine2,
-       CASE WHEN P.PrezzoAcq = 0 OR P.PrezzoVend3 = 0 THEN 0 ELSE ROUND((P.PrezzoVend3 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico3,
+       CASE WHEN P.PrezzoAcq = 0 THEN 0 ELSE ROUND((P.PrezzoVend3 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico3,
        CASE WHEN P.PrezzoVend3 = 0 THEN 0 ELSE ROUND((P.PrezzoVend3 - P.PrezzoAcq) * 100.0 / P.PrezzoVend3, 2) END AS PercMargine3,
-       CASE WHEN P.PrezzoAcq = 0 OR P.PrezzoVend4 = 0 THEN 0 ELSE ROUND((P.PrezzoVend4 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico4,
+       CASE WHEN P.PrezzoAcq = 0 THEN 0 ELSE ROUND((P.PrezzoVend4 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico4,
        CASE WHEN P.PrezzoVend4 = 0 THEN 0 ELSE ROUND((P.PrezzoVend4 - P.PrezzoAcq) * 100.0 / P.PrezzoVend4, 2) END AS PercMargine4,
-       CASE WHEN P.PrezzoAcq = 0 OR P.PrezzoVend5 = 0 THEN 0 ELSE ROUND((P.PrezzoVend5 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico5,
+       CASE WHEN P.PrezzoAcq = 0 THEN 0 ELSE ROUND((P.PrezzoVend5 - P.PrezzoAcq) * 100.0 / P.PrezzoAcq, 2) END AS PercRicarico5,
        CASE WHEN P.PrezzoVend5 = 0 THEN 0 ELSE ROUND((P.PrezzoVend5 - P.PrezzoAcq) * 100.0 / P.PrezzoVend5, 2) END AS PercMargine5
 FROM Articolo_PrezzoVendCluster P
 LEFT JOIN viewArticolo A ON A.IDArt = P.IDArt

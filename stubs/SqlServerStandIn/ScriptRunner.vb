@@ -48,6 +48,8 @@ Public Class ScriptRunner
         conn = New SqliteConnection("Data Source=" & dbFile & ";Pooling=False")
         conn.Open()
         conn.CreateFunction("rv_next", Function() NextRowVersion(), False)
+        ' SQL Server's usual collation: case and trailing blanks do not count
+        conn.CreateCollation("SQLSERVER", Function(a As String, b As String) String.Compare(a.TrimEnd(" "c), b.TrimEnd(" "c), StringComparison.OrdinalIgnoreCase))
         NonQuery("PRAGMA journal_mode=MEMORY; PRAGMA synchronous=OFF;")
         Rewriter.ColumnType = Function(n) If(typeHints.ContainsKey(n), typeHints(n), ColumnTypeByName(n))
         If scriptsFolder IsNot Nothing Then LoadScripts(scriptsFolder)

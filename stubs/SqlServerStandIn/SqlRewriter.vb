@@ -282,16 +282,19 @@ Public Class SqlRewriter
 #End Region
 
 #Region " CREATE TABLE"
-    Private Shared ReadOnly IdentityRx As New Regex("(\w+)\s+(BIGINT|INT)\s+IDENTITY", RegexOptions.IgnoreCase)
+    Private Shared ReadOnly IdentityRx As New Regex("(\w+)\s+(BIGINT|INT)\s+IDENTITY\s+PRIMARY\s+KEY", RegexOptions.IgnoreCase)
 
-    ''' <summary>IDENTITY columns become SQLite rowid keys (BIGINT ones remembered by name); text columns COLLATE NOCASE.</summary>
+    ''' <summary>
+    ''' IDENTITY keys become SQLite AUTOINCREMENT rowid keys, never reused after a delete (BIGINT ones
+    ''' remembered by name); text columns take the SQLSERVER collation that ScriptRunner registers.
+    ''' </summary>
     Public Shared Function TableDdl(sql As String, bigIdentity As HashSet(Of String)) As String
         sql = IdentityRx.Replace(sql, Function(m)
                                           If m.Groups(2).Value.ToUpperInvariant() = "BIGINT" Then bigIdentity.Add(m.Groups(1).Value)
-                                          Return m.Groups(1).Value & " INTEGER"
+                                          Return m.Groups(1).Value & " INTEGER PRIMARY KEY AUTOINCREMENT"
                                       End Function)
-        ' text compares, sorts and unique keys ignore case, as with SQL Server's usual collation
-        Return Regex.Replace(sql, "\bNVARCHAR\s*\(\s*(\d+|MAX)\s*\)", "$0 COLLATE NOCASE", RegexOptions.IgnoreCase)
+        ' text compares, sorts and unique keys ignore case and trailing blanks, as with SQL Server's usual collation
+        Return Regex.Replace(sql, "\bNVARCHAR\s*\(\s*(\d+|MAX)\s*\)", "$0 COLLATE SQLSERVER", RegexOptions.IgnoreCase)
     End Function
 #End Region
 End Class

@@ -198,6 +198,7 @@ Public Class ArticoliTests
 
             Assert.True(BizArt.ItemExist(A.ID))
             Assert.Equal(A.ID, BizArt.GetItemID("LK1"))
+            Assert.Equal(A.ID, BizArt.GetItemID("lk1 "))     ' case and trailing blanks do not count
             Assert.Equal(-1, BizArt.GetItemID("NOPE"))
             Assert.Equal(-1, BizArt.GetItemID(""))
             Assert.Equal(A.ID, BizArt.Tabacchi_GetItemID("TB9"))

@@ -96,6 +96,10 @@ Public Class CodiciTests
         Assert.Throws(Of SqlException)(Sub() Cas.DelItem(Item))
         Cas.DelItem(Riletto)
         Assert.Equal(-1, Cas.GetItem(Item.ID).ID)
+        ' the newest ID is not given again after a delete
+        Dim Nuovo = NuovoCodCassa(IDArt, "CC-0002", Tipo.Altro)
+        Cas.AddItem(Nuovo)
+        Assert.True(Nuovo.ID > Item.ID)
     End Sub
 
     <Fact>

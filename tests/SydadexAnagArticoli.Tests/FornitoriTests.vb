@@ -96,8 +96,11 @@ Public Class FornitoriTests
             Assert.Equal(0, AF.GetItem(Item.ID).NumRigaListino)
             AF.SetExportFlag(Item.ID)
             Assert.True(CBool(Sql(_Fx.DBParams, "SELECT FLEsportato FROM Fornitore_Articoli WHERE IDArtForn = " & Item.ID)))
-
+            ' a changed code is to be exported again
             Again = AF.GetItem(Item.ID)
+            AF.UpdItem(Again)
+            Assert.False(CBool(Sql(_Fx.DBParams, "SELECT FLEsportato FROM Fornitore_Articoli WHERE IDArtForn = " & Item.ID)))
+
             AF.DelItem(Again)
             Assert.Equal(-1L, AF.GetItem(Item.ID).ID)
         End Using
@@ -131,7 +134,7 @@ Public Class FornitoriTests
     <Fact>
     Public Sub ArticoliForn_CheckItem_Rules()
         AddFornitore(121)
-        AddArtForn(121, 10, "C1")
+        AddArtForn(121, 10, "C1") : AddArtForn(121, 10, "C2 ")
         Using AF As New ArticoliForn(_Fx.DBParams)
             Dim Item As ArticoliForn.ArticoloForn = NewArtForn(-1, 11, "C1")
             Assert.Equal(ArticoliForn.CheckItemResult.FornitoreObbligatorio, AF.CheckItem(Item))
@@ -139,6 +142,8 @@ Public Class FornitoriTests
             Assert.Equal(ArticoliForn.CheckItemResult.CodiceObbligatorio, AF.CheckItem(Item))
             Item = NewArtForn(121, 11, " C1 ")
             Assert.Equal(ArticoliForn.CheckItemResult.CodiceAssociatoAltroArticolo, AF.CheckItem(Item))
+            ' trailing blanks do not count, as in SQL Server
+            Assert.Equal(ArticoliForn.CheckItemResult.CodiceAssociatoAltroArticolo, AF.CheckItem(NewArtForn(121, 11, "C2")))
             Item = NewArtForn(121, 10, "C1")
             Assert.Equal(ArticoliForn.CheckItemResult.OK, AF.CheckItem(Item))
         End Using

@@ -50,11 +50,12 @@ Public Class LogicaGestArtTests
 
     <Fact>
     Public Sub PrezziFuturiDiOggiApplicatiAiCluster()
-        Dim A As Integer = Chiuso(NuovoArticolo(P, "LG01")), B As Integer = Chiuso(NuovoArticolo(P, "LG02"))
+        Dim A As Integer = Chiuso(NuovoArticolo(P, "LG01")), B As Integer = Chiuso(NuovoArticolo(P, "LG02")), C As Integer = NuovoArticolo(P, "LG14")
         Prezzo(P, A, 1, 1D, 2D) : Prezzo(P, B, 2, 1D, 2D)
         Pianifica(A, 1, Today, SPV.Causale.FlussoDati, 3.05D)
         Pianifica(A, 1, Today.AddDays(-1), SPV.Causale.FlussoDati, 9D)
         Pianifica(B, 2, Today, SPV.Causale.FlussoDati, 2.44D, 1.22D)
+        Pianifica(C, 2, Today, SPV.Causale.FlussoDati, 2.44D)
 
         Call New LogicaGestArt(P).CheckApplicazionePrezziVendFuturi(1)
 
@@ -65,6 +66,8 @@ Public Class LogicaGestArtTests
         ' Another cluster, only an alternative price changed: the article is opened.
         Assert.Equal({2.44D, 1.22D, 1D}, {Item(B, 2).PrezzoVendIvato, Item(B, 2).PrezzoVendIvato2, Item(B, 2).PrezzoVend2})
         Assert.Equal(Articolo_CodStato.Aperto, Stato(B))
+        ' An article with no price row in the cluster yet gets one.
+        Assert.Equal({2.44D, 2D}, {Item(C, 2).PrezzoVendIvato, Item(C, 2).PrezzoVend})
     End Sub
 
     <Theory>
@@ -140,7 +143,7 @@ Public Class LogicaGestArtTests
             Assert.Equal({21.045D, 0D}, {Codici.GetItem(IDCodice).Prezzo, Codici.GetItem(IDCodice).ScontoVal})
         End Using
         Dim Salvato = Item(D1, 1)
-        Assert.Equal({2.3D, 3.5075D, 2.806D}, {Salvato.PrezzoAcq, Salvato.PrezzoVendIvato, Salvato.PrezzoVendIvato2})
+        Assert.Equal({2.3D, 3.5075D, 2.806D, 0D}, {Salvato.PrezzoAcq, Salvato.PrezzoVendIvato, Salvato.PrezzoVendIvato2, Salvato.PrezzoVendIvato3})
         Assert.Equal(3.5075D, Item(D1, 2).PrezzoVendIvato)      ' the other cluster had no price
         Assert.Equal(1, Storico("Articolo_StoricoPrezziVend", D1, "CodCausale = 2 AND IDClusterPrezzi = 1"))
         Assert.Equal(1, Storico("Articolo_StoricoPrezziAcq", D1, "IDFornitore = 1 AND CodArtForn = 'FD1' AND PrezzoAcq = 2.3"))
@@ -181,7 +184,7 @@ Public Class LogicaGestArtTests
     <Fact>
     Public Sub SessioneDiCalcoloSuArticoliScelti()
         Dim B1 As Integer = NuovoArticolo(P, "LG11"), B2 As Integer = Chiuso(NuovoArticolo(P, "LG12"))
-        Prezzo(P, B1, 1, 1D, 2D, 2.44D) : Prezzo(P, B1, 2, 1D, 0D, 0D) : Prezzo(P, B2, 1, 1D, 2.5D, 3.05D)
+        Prezzo(P, B1, 1, 1D, 2D, 2.44D) : Prezzo(P, B2, 1, 1D, 2.5D, 3.05D)
         Dim Logica As New LogicaGestArt(P)
 
         Dim DT As DataTable = Logica.GetInfoGestPrzVendArt(1, New Collection(Of Integer) From {B2, B1}).Tables("Articolo_PrezzoVendCluster")
@@ -191,7 +194,7 @@ Public Class LogicaGestArtTests
         Logica.SalvaPrezziVendArt(DT, 1, 1)
 
         Assert.Equal({2.68D, 3.36D}, {Item(B1, 1).PrezzoVendIvato, Item(B2, 1).PrezzoVendIvato})
-        Assert.Equal(2.68D, Item(B1, 2).PrezzoVendIvato)          ' the other cluster had no price
+        Assert.Equal({2.68D, Item(B1, 1).PrezzoVend}, {Item(B1, 2).PrezzoVendIvato, Item(B1, 2).PrezzoVend})    ' the other cluster had no row
         Assert.Equal(1, Storico("Articolo_StoricoPrezziVend", B1, "CodCausale = 1"))
         Assert.Equal(Articolo_CodStato.Aperto, Stato(B2))
         Assert.Equal("01", Etichetta(B2))

@@ -46,7 +46,7 @@ Friend Module DatiPrezzi
             Item.IDArt = IDArt : Item.IDClusterPrezzi = IDCluster
             Item.PrezzoAcq = Acq : Item.PrezzoVend = Vend
             Item.PrezzoVendIvato = If(Ivato < 0, Vend * 1.22D, Ivato)
-            Item.PrezzoVendIvato2 = Ivato2
+            Item.PrezzoVendIvato2 = Ivato2 : Item.PrezzoVend2 = Math.Round(Ivato2 / 1.22D, 4)
             Biz.AddItem(Item)
             Return Biz.GetItem(IDArt, IDCluster)
         End Using
@@ -95,10 +95,12 @@ Public Class PrezziTests
             Assert.NotEqual(Prima, CType(Item.TimeStamp, Byte()))
             Assert.Equal(3.5D, Biz.GetItem(IDArt, 1).PrezzoVendIvato)
 
-            ' A pair with a missing key (GetItem of a missing row) is not stored.
-            Dim Vuoto As PVC.ArtPrezzoVendCluster = Biz.GetItem(IDArt, 2)
-            Biz.AddItem(Vuoto)
-            Assert.Equal(0, CInt(Sql(P, "SELECT COUNT(*) FROM Articolo_PrezzoVendCluster WHERE IDArt < 0")))
+            ' GetItem of a missing row keeps ID -1 and the pair asked for: AddItem of it creates the row.
+            Dim Nuovo As PVC.ArtPrezzoVendCluster = Biz.GetItem(IDArt, 2)
+            Assert.Equal({-1, IDArt, 2}, {CInt(Nuovo.ID), Nuovo.IDArt, Nuovo.IDClusterPrezzi})
+            Nuovo.PrezzoVendIvato = 1.5D
+            Biz.AddItem(Nuovo)
+            Assert.Equal(1.5D, Biz.GetItem(IDArt, 2).PrezzoVendIvato)
         End Using
     End Sub
 

@@ -255,6 +255,12 @@ Public Class PuntoVenditaTests
             D.SetDeletedFlag(Primo.ID)
             Assert.True(D.GetItem(Primo.ID).Cancellato)
             Assert.Equal(DS.CheckItemResult.OK, D.CheckItem(Scadenza(IDPV, IDArt, Giorno)))
+            ' adding the day again takes the deleted row back: one row per store, article and day
+            Dim Secondo = Scadenza(IDPV, IDArt, Giorno)
+            D.AddItem(Secondo)
+            Assert.Equal({Primo.ID, Primo.ID}, {Secondo.ID, D.GetItemID(IDPV, IDArt, Giorno)})
+            Assert.False(D.GetItem(Secondo.ID).Cancellato)
+            Assert.Single(D.ItemList(Nothing, "IDArt = " & IDArt).Rows)
         End Using
     End Sub
 
@@ -350,6 +356,8 @@ Public Class PuntoVenditaTests
             Assert.Equal(-1, CInt(Righe(0)("IDLayoutEtichettaStampare")))
 
             E.SetFlagEtichettaProdotto(IDArt, 3)
+            ' shelf and product rows with the same layout (-1) are both listed
+            Assert.Equal(2, Coda(E, IDArt).Length)
             E.UpdIDLayoutEtichettaProdottoStampare(IDArt, IDLayout)
             Righe = Coda(E, IDArt)
             Assert.True(CBool(Righe(1)("FLEtichettaProdotto")))

@@ -151,7 +151,8 @@ Namespace Global.Sydadex.DB.SqlServer
 
         ''' <summary>
         ''' The rows of a query in a DataTable of no DataSet, with the primary key from KeyFields (a
-        ''' column name, an array of them, or Nothing for no key). Columns stay writable.
+        ''' column name, an array of them, or Nothing for no key) when they identify the rows.
+        ''' Columns stay writable.
         ''' </summary>
         Public Function GetDataTable(ByVal SQL As String, ByVal Conn As SqlConnection, Optional ByVal KeyFields As Object = Nothing,
                                      Optional ByVal Timeout As Integer = TIMEOUT_SEC, Optional ByVal TableName As String = Nothing) As DataTable
@@ -214,7 +215,9 @@ Namespace Global.Sydadex.DB.SqlServer
             End Using
 
             Dim Keys As String() = If(TypeOf KeyFields Is String, New String() {CStr(KeyFields)}, CType(KeyFields, String()))
-            If Keys IsNot Nothing AndAlso Keys.Length > 0 Then
+            ' The key fields become the primary key when they identify the rows: a view may give
+            ' several rows with the same key fields.
+            If Keys IsNot Nothing AndAlso Keys.Length > 0 AndAlso DT.DefaultView.ToTable(True, Keys).Rows.Count = DT.Rows.Count Then
                 DT.PrimaryKey = Array.ConvertAll(Keys, Function(Key) DT.Columns(Key))
             End If
 
