@@ -1,6 +1,5 @@
 -- 00_Sistema.sql: tables and views of the wider system (not classes of this library), in their plainest form,
 -- with only the columns that the library's views, procedures and joins use.
--- Owner: art. Others add a missing table or column in small added lines.
 
 --#TYPE AliquotaIVA DECIMAL(18,4)
 

@@ -1,4 +1,4 @@
--- 10_Articoli.sql: the article master (Articoli.vb). Owner: art.
+-- 10_Articoli.sql: the article master (Articoli.vb).
 -- Table Articolo, views viewArticolo, viewElencoArticoli, viewArticolo_VariazioniOfferte,
 -- procedures uspInsArt, uspUpdArt, uspDelArt, uspResetCodStatoArticolo, uspSetArticleStatus, uspGetIDArtByAllCode,
 -- uspGetListaArticoliLight, function ufnGetIDUltimoAbbinamentoArticoloCombDistintaBase.
@@ -124,8 +124,6 @@ CREATE TABLE Articolo (
 )
 GO
 CREATE UNIQUE INDEX UX_Articolo_Codice ON Articolo (Codice)
-GO
-CREATE INDEX IX_Articolo_TabacchiCodArt ON Articolo (TabacchiCodArt)
 GO
 
 -- ---------------------------------------------------------------- views

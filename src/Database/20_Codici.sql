@@ -30,8 +30,6 @@ CREATE TABLE Articolo_CodiciCassa (
 GO
 CREATE UNIQUE INDEX UX_Articolo_CodiciCassa_Codice ON Articolo_CodiciCassa (Codice)
 GO
-CREATE INDEX IX_Articolo_CodiciCassa_IDArt ON Articolo_CodiciCassa (IDArt)
-GO
 
 CREATE VIEW viewArticolo_CodiciCassa AS
 SELECT cc.IDArtCodCassa, IFNULL(cc.IDArt, -1) AS IDArt, cc.Codice, cc.CodTipo, cc.CodStato, cc.Descrizione,
@@ -145,8 +143,6 @@ CREATE TABLE Articolo_CodiciBilancia (
 )
 GO
 CREATE UNIQUE INDEX UX_Articolo_CodiciBilancia_Codice ON Articolo_CodiciBilancia (Codice, IDBancoBilancia)
-GO
-CREATE INDEX IX_Articolo_CodiciBilancia_IDArt ON Articolo_CodiciBilancia (IDArt)
 GO
 
 CREATE VIEW viewArticolo_CodiciBilancia AS

@@ -33,12 +33,6 @@ CREATE TABLE Fornitore_Articoli (
 )
 GO
 
-CREATE INDEX IX_Fornitore_Articoli_Forn_Cod ON Fornitore_Articoli (IDFornitore, CodArtForn)
-GO
-
-CREATE INDEX IX_Fornitore_Articoli_IDArt ON Fornitore_Articoli (IDArt)
-GO
-
 CREATE VIEW viewFornitore_Articoli AS
 SELECT fa.IDArtForn, fa.IDFornitore, fa.IDArt, fa.CodArtForn, fa.Descrizione, fa.NumRigaListino,
        fa.PezziCartone, fa.PalletNumImballiStrato, fa.PalletNumImballi, fa.PalletNumStrati,
@@ -183,9 +177,6 @@ CREATE TABLE Fornitore_Articoli_PrezziListino (
     Nota NVARCHAR(MAX) NOT NULL DEFAULT '',
     TimeStampCol ROWVERSION
 )
-GO
-
-CREATE INDEX IX_Fornitore_Articoli_PrezziListino ON Fornitore_Articoli_PrezziListino (IDArtForn, IDClusterPrezzi, DataInizioValidita)
 GO
 
 -- PrezzoNetto: Prezzo less the cascade of percentage discounts in ScontoPerc ("10+5" = 10% then 5%),

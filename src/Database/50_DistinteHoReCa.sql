@@ -17,8 +17,6 @@ CREATE TABLE Articolo_DistintaBase (
   TimeStampCol ROWVERSION
 )
 GO
-CREATE INDEX IX_Articolo_DistintaBase_IDArt ON Articolo_DistintaBase (IDArt)
-GO
 CREATE VIEW viewArticolo_DistintaBase AS
 SELECT DB.IDArtDistintaBase, DB.IDArt, DB.Codice, DB.Descrizione, DB.Quantita, DB.Tempo, DB.Nota, DB.TimeStampCol,
   IFNULL(A.Codice, '') AS CodArt, IFNULL(A.Descrizione, '') AS DescrArt, IFNULL(A.CodTipoVendArt, 0) AS CodTipoVendArt
@@ -41,8 +39,6 @@ CREATE TABLE Articolo_DistintaBase_Componenti (
   Nota NVARCHAR(MAX) NULL,
   TimeStampCol ROWVERSION
 )
-GO
-CREATE INDEX IX_Articolo_DistintaBase_Componenti_IDArtDistintaBase ON Articolo_DistintaBase_Componenti (IDArtDistintaBase)
 GO
 CREATE VIEW viewArticolo_DistintaBase_Componenti AS
 SELECT C.IDArtDistinaBaseComp, C.IDArtDistintaBase, C.IDCompDistintaBase, C.NumRiga, C.IDUnitaMisura, C.Quantita,
@@ -69,8 +65,6 @@ CREATE TABLE Articolo_DistintaBaseVend (
   Nota NVARCHAR(MAX) NULL,
   TimeStampCol ROWVERSION
 )
-GO
-CREATE INDEX IX_Articolo_DistintaBaseVend_IDArt ON Articolo_DistintaBaseVend (IDArt)
 GO
 CREATE VIEW viewArticolo_DistintaBaseVend AS
 SELECT V.IDArtDistintaBaseVend, V.IDArt, V.IDArtComponente, V.NumRiga, V.IDUnitaMisura, V.Quantita, V.Nota, V.TimeStampCol,

@@ -37,11 +37,7 @@ Public Class ScriptRunner
     Private ReadOnly bigIdentity As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly tableTypes As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
     Private columnTypes As Dictionary(Of String, String)
-    Private ReadOnly rewriteCache As New Dictionary(Of String, String)
-    Private loaded As Boolean
     Private rowVersion As Long = 2000
-    ''' <summary>STANDIN_TRACE=1 prints every statement and its SQLite form to stderr.</summary>
-    Private Shared ReadOnly Trace As Boolean = Environment.GetEnvironmentVariable("STANDIN_TRACE") = "1"
 
     Public Sub New(scriptsFolder As String)
         dbFile = Path.Combine(Path.GetTempPath(), "standin-" & Guid.NewGuid().ToString("N") & ".db")
@@ -53,7 +49,6 @@ Public Class ScriptRunner
         NonQuery("PRAGMA journal_mode=MEMORY; PRAGMA synchronous=OFF;")
         Rewriter.ColumnType = Function(n) If(typeHints.ContainsKey(n), typeHints(n), ColumnTypeByName(n))
         If scriptsFolder IsNot Nothing Then LoadScripts(scriptsFolder)
-        loaded = True
     End Sub
 
     Private Function NextRowVersion() As Byte()
@@ -383,18 +378,9 @@ Public Class ScriptRunner
         End Select
     End Sub
 
-    Private Function RewriteCached(sql As String) As String
-        Dim r As String = Nothing
-        If rewriteCache.TryGetValue(sql, r) Then Return r
-        r = Rewriter.Rewrite(sql)
-        If Trace Then Console.Error.WriteLine("[stand-in] " & sql.Trim() & Environment.NewLine & "       -> " & r.Trim())
-        If loaded AndAlso rewriteCache.Count < 5000 Then rewriteCache(sql) = r
-        Return r
-    End Function
-
     ''' <summary>A SQLite command with the @variables it names bound.</summary>
     Private Function Command(sql As String, vars As Dictionary(Of String, Object)) As SqliteCommand
-        Dim text = RewriteCached(sql)
+        Dim text = Rewriter.Rewrite(sql)
         Dim cmd = conn.CreateCommand()
         cmd.CommandText = text
         For Each t In SqlRewriter.Lex(text)
@@ -459,7 +445,6 @@ Public Class ScriptRunner
         Dim num = 50000
         If ex.Message.Contains("UNIQUE constraint") Then num = 2627
         If ex.Message.Contains("NOT NULL constraint") Then num = 515
-        If ex.Message.Contains("FOREIGN KEY constraint") Then num = 547
         If ex.Message.Contains("syntax error") OrElse ex.Message.Contains("no such") Then num = 102
         Return New SqlError(ex.Message & " [stand-in SQL: " & Left(sql.Trim(), 400) & "]", num)
     End Function

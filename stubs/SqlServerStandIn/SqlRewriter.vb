@@ -161,7 +161,7 @@ Public Class SqlRewriter
         Return Join(toks)
     End Function
 
-    ''' <summary>N'' prefixes, dbo., (MAX), functions (user-defined and ISNULL, LEN, GETDATE).</summary>
+    ''' <summary>dbo., (MAX), functions (user-defined and LEN, GETDATE).</summary>
     Private Function FirstPass(toks As List(Of Tok)) As String
         Dim sb As New StringBuilder()
         Dim i = 0
@@ -169,9 +169,6 @@ Public Class SqlRewriter
             Dim t = toks(i)
             Dim nx = NextTok(toks, i + 1)
             Dim nextIsParen = nx < toks.Count AndAlso toks(nx).Kind = TokKind.LParen
-            If t.Kind = TokKind.Ident AndAlso (t.Text = "N" OrElse t.Text = "n") AndAlso i + 1 < toks.Count AndAlso toks(i + 1).Kind = TokKind.Str Then
-                i += 1 : Continue While
-            End If
             If t.Is_("dbo") AndAlso i + 1 < toks.Count AndAlso toks(i + 1).Text = "." Then
                 i += 2 : Continue While
             End If
@@ -188,7 +185,6 @@ Public Class SqlRewriter
                 End If
                 Dim name = t.Text.ToUpperInvariant()
                 Select Case name
-                    Case "ISNULL" : sb.Append("IFNULL") : i += 1 : Continue While
                     Case "LEN" : sb.Append("LENGTH") : i += 1 : Continue While
                     Case "GETDATE"
                         sb.Append("(" & NowExpr & ")")

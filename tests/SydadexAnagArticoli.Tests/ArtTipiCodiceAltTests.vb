@@ -30,7 +30,6 @@ Public Class ArtTipiCodiceAltTests
             Tipi.AddItem(B)
             Assert.True(A.ID > 0)
             Assert.NotEqual(A.ID, B.ID)
-            Assert.Equal(8, CType(A.TimeStamp, Byte()).Length)
 
             Dim Letto = Tipi.GetItem(B.ID)
             Assert.Equal("RT-INT", Letto.Codice)

@@ -7,7 +7,7 @@ Imports Xunit
 Imports Art = Sydadex.Anag.Articoli.Articoli.Articolo
 Imports R = Sydadex.Anag.Articoli.Articoli.CheckItemResult
 
-' Articoli (src/Articoli.vb) against the stand-in: one test per job of issue 4, then the rules they rest on.
+' Articoli (src/Articoli.vb) against the stand-in: one test per job, then the rules they rest on.
 Public Class ArticoliTests
     Implements IClassFixture(Of StandInFixture)
 
@@ -22,28 +22,20 @@ Public Class ArticoliTests
     End Function
 
     ' Wider-system rows (stores, offers, codes of other families) have no call in Articoli: plain SQL.
-    Private Function Exec(Sql As String, ParamArray Args() As Object) As Object
-        Using Conn As SqlConnection = New MSSqlServer().OpenDBConn(_Fx.DBParams, 10, 30)
-            Using Cmd As New SqlCommand(String.Format(Sql, Args), Conn)
-                Return Cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
-
     Private Sub AddCodCassa(IDArt As Integer, Codice As String, Optional UltimaVendita As String = Nothing)
-        Exec("INSERT INTO Articolo_CodiciCassa (IDArt, Codice, CodTipo, DataUltimaVendita) VALUES ({0}, '{1}', {2}, {3})", IDArt, Codice, If(Codice.Length = 7, 3, 1), If(UltimaVendita Is Nothing, "NULL", "'" & UltimaVendita & "'"))
+        Sql(_Fx.DBParams, "INSERT INTO Articolo_CodiciCassa (IDArt, Codice, CodTipo, DataUltimaVendita) VALUES ({0}, '{1}', {2}, {3})", IDArt, Codice, If(Codice.Length = 7, 3, 1), If(UltimaVendita Is Nothing, "NULL", "'" & UltimaVendita & "'"))
     End Sub
 
     ' a look-up row (RepartoCassa, AliquotaIVA ...) and its ID
     Private Function AddLookup(Table As String, Cols As String, Values As String, IDCol As String) As Integer
-        Exec("INSERT INTO {0} ({1}) VALUES ({2})", Table, Cols, Values)
-        Return CInt(Exec("SELECT MAX({0}) FROM {1}", IDCol, Table))
+        Sql(_Fx.DBParams, "INSERT INTO {0} ({1}) VALUES ({2})", Table, Cols, Values)
+        Return CInt(Sql(_Fx.DBParams, "SELECT MAX({0}) FROM {1}", IDCol, Table))
     End Function
 
     ' an offer of the cluster in state 2 (confirmed)
     Private Function NewOfferta(IDClusterPrezzi As Integer) As Integer
-        Exec("INSERT INTO OffertaTestata (IDClusterPrezzi, CodStato) VALUES ({0}, 2)", IDClusterPrezzi)
-        Return CInt(Exec("SELECT MAX(IDOffertaTestata) FROM OffertaTestata"))
+        Sql(_Fx.DBParams, "INSERT INTO OffertaTestata (IDClusterPrezzi, CodStato) VALUES ({0}, 2)", IDClusterPrezzi)
+        Return CInt(Sql(_Fx.DBParams, "SELECT MAX(IDOffertaTestata) FROM OffertaTestata"))
     End Function
 
     Private Function NewArt(Codice As String, Optional Descrizione As String = Nothing) As Art
@@ -65,7 +57,7 @@ Public Class ArticoliTests
 
     <Fact>
     Public Sub Crud_AddGetUpdDel_RoundTripWithViewColumns()
-        Exec("INSERT INTO Articolo_Stati (Codice, Descrizione) VALUES (1, 'Nuovo')")
+        Sql(_Fx.DBParams, "INSERT INTO Articolo_Stati (Codice, Descrizione) VALUES (1, 'Nuovo')")
         Using BizArt As Articoli = Biz()
             Dim Item As Art = NewArt("CRUD1")
             Item.IDRepartoCassa = AddLookup("RepartoCassa", "Codice, Descrizione", "'R1', 'Alimentari'", "IDRepartoCassa")
@@ -114,13 +106,13 @@ Public Class ArticoliTests
             BizArt.AddItem(A)
             AddCodCassa(A.ID, "8000000000024")
             AddCodCassa(A.ID, "2000777")
-            Exec("INSERT INTO Articolo_DistintaBase (IDArt) VALUES ({0})", A.ID)
-            Exec("INSERT INTO Articolo_PuntoVendita_Movimenti (IDPV, IDArt, CodTipo, Data, Quantita, QtaMisura) VALUES (1, {0}, 2, '2024-01-01 00:00:00.000', 10, 5)", A.ID)
-            Exec("INSERT INTO Articolo_PuntoVendita_Movimenti (IDPV, IDArt, CodTipo, Data, Quantita, QtaMisura) VALUES (2, {0}, 1, '2024-01-02 00:00:00.000', 3, 1.5)", A.ID)
+            Sql(_Fx.DBParams, "INSERT INTO Articolo_DistintaBase (IDArt) VALUES ({0})", A.ID)
+            Sql(_Fx.DBParams, "INSERT INTO Articolo_PuntoVendita_Movimenti (IDPV, IDArt, CodTipo, Data, Quantita, QtaMisura) VALUES (1, {0}, 2, '2024-01-01 00:00:00.000', 10, 5)", A.ID)
+            Sql(_Fx.DBParams, "INSERT INTO Articolo_PuntoVendita_Movimenti (IDPV, IDArt, CodTipo, Data, Quantita, QtaMisura) VALUES (2, {0}, 1, '2024-01-02 00:00:00.000', 3, 1.5)", A.ID)
             Dim T As Integer = NewOfferta(1)
-            Exec("INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag) VALUES ({0}, 3, 88)", T)
+            Sql(_Fx.DBParams, "INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag) VALUES ({0}, 3, 88)", T)
             Assert.False(BizArt.GetItem(A.ID).InOfferta)
-            Exec("UPDATE OffertaTestata SET DataInizio = '2000-01-01 00:00:00.000', DataFine = '2099-12-31 00:00:00.000' WHERE IDOffertaTestata = {0}", T)
+            Sql(_Fx.DBParams, "UPDATE OffertaTestata SET DataInizio = '2000-01-01 00:00:00.000', DataFine = '2099-12-31 00:00:00.000' WHERE IDOffertaTestata = {0}", T)
 
             Dim Got As Art = BizArt.GetItem(A.ID)
             Assert.True(Got.InOfferta AndAlso Got.HasDiBa)
@@ -228,7 +220,7 @@ Public Class ArticoliTests
 
             Assert.Equal(-1, BizArt.GetIDUltimoAbbinamentoCompDistintaBase(1, A.ID))
             For Riga As Integer = 1 To 2
-                Exec("INSERT INTO Articolo_PuntoVendita_HoReCaArtComposto (IDPV, IDArt, CodSottoMenu, NumRiga, CodTipoEntitaAnag, IDEntitaAnag) VALUES (1, {0}, 1, {1}, 1, {2})", A.ID, Riga, 500 + Riga)
+                Sql(_Fx.DBParams, "INSERT INTO Articolo_PuntoVendita_HoReCaArtComposto (IDPV, IDArt, CodSottoMenu, NumRiga, CodTipoEntitaAnag, IDEntitaAnag) VALUES (1, {0}, 1, {1}, 1, {2})", A.ID, Riga, 500 + Riga)
             Next
             Assert.Equal(502, BizArt.GetIDUltimoAbbinamentoCompDistintaBase(1, A.ID))
             Assert.Equal(-1, BizArt.GetIDUltimoAbbinamentoCompDistintaBase(2, A.ID))
@@ -242,8 +234,8 @@ Public Class ArticoliTests
             Dim B As Art = AddArt(BizArt, "AC-200")
             Dim C As Art = AddArt(BizArt, "XX-300")
             AddCodCassa(B.ID, "8001112223334")
-            Exec("INSERT INTO Articolo_CodiciBilancia (IDArt, IDBancoBilancia, Codice) VALUES ({0}, 1, '4455')", C.ID)
-            Exec("INSERT INTO Fornitore_Articoli (IDFornitore, IDArt, CodArtForn) VALUES (1, {0}, 'FZ-77')", A.ID)
+            Sql(_Fx.DBParams, "INSERT INTO Articolo_CodiciBilancia (IDArt, IDBancoBilancia, Codice) VALUES ({0}, 1, '4455')", C.ID)
+            Sql(_Fx.DBParams, "INSERT INTO Fornitore_Articoli (IDFornitore, IDArt, CodArtForn) VALUES (1, {0}, 'FZ-77')", A.ID)
 
             Assert.Equal({A.ID.ToString}, BizArt.GetIDArtByAllCode("AC-100"))
             Assert.Equal({B.ID.ToString}, BizArt.GetIDArtByAllCode("8001112223334"))
@@ -282,8 +274,8 @@ Public Class ArticoliTests
         Using BizArt As Articoli = Biz()
             Dim A As Art = AddArt(BizArt, "SEL-1")
             Dim B As Art = AddArt(BizArt, "SEL-2")
-            Exec("INSERT INTO Fornitore_Articoli (IDFornitore, IDArt, CodArtForn) VALUES (42, {0}, 'S1')", B.ID)
-            Exec("INSERT INTO Articolo_PuntoVendita_HoReCa (IDPV, IDArt, FLAttivo) VALUES (9, {0}, 1)", A.ID)
+            Sql(_Fx.DBParams, "INSERT INTO Fornitore_Articoli (IDFornitore, IDArt, CodArtForn) VALUES (42, {0}, 'S1')", B.ID)
+            Sql(_Fx.DBParams, "INSERT INTO Articolo_PuntoVendita_HoReCa (IDPV, IDArt, FLAttivo) VALUES (9, {0}, 1)", A.ID)
 
             Const F As String = "Codice LIKE 'SEL-%'"
             Assert.Equal(2, BizArt.SelectionItemList(, , , F, "Codice").Rows.Count)
@@ -304,9 +296,9 @@ Public Class ArticoliTests
             Dim G As Art = NewArt("VO-2") : G.IDGruppoArt = 77
             BizArt.AddItem(G)
             Dim T As Integer = NewOfferta(1)
-            Exec("INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, FLVariato) VALUES ({0}, 2, {1}, 1)", T, A.ID)
-            Exec("INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, FLVariato) VALUES ({0}, 3, 77, 1)", T)
-            Exec("INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, FLVariato) VALUES ({0}, 2, {1}, 0)", T, G.ID)
+            Sql(_Fx.DBParams, "INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, FLVariato) VALUES ({0}, 2, {1}, 1)", T, A.ID)
+            Sql(_Fx.DBParams, "INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, FLVariato) VALUES ({0}, 3, 77, 1)", T)
+            Sql(_Fx.DBParams, "INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, FLVariato) VALUES ({0}, 2, {1}, 0)", T, G.ID)
 
             Dim Dt As DataTable = BizArt.ItemListVarOfferte()
             Assert.Equal(2, Dt.Select(String.Format("IDArt IN ({0},{1})", A.ID, G.ID)).Length)
@@ -336,7 +328,7 @@ Public Class ArticoliTests
         Using BizArt As Articoli = Biz()
             Dim A As Art = AddArt(BizArt, "TP-10", "Caffe espresso")
             Dim B As Art = AddArt(BizArt, "TP-20", "Cornetto vuoto")
-            Exec("INSERT INTO Articolo_PrezzoVendCluster (IDClusterPrezzi, IDArt, PrezzoVendIvato, PrezzoVendIvato2) VALUES (5, {0}, 1.1, 0.9)", A.ID)
+            Sql(_Fx.DBParams, "INSERT INTO Articolo_PrezzoVendCluster (IDClusterPrezzi, IDArt, PrezzoVendIvato, PrezzoVendIvato2) VALUES (5, {0}, 1.1, 0.9)", A.ID)
             AddCodCassa(B.ID, "2000555")
 
             Dim Dt As DataTable = BizArt.TPTouch_ItemList("TP-10", 5, 1)
@@ -374,7 +366,7 @@ Public Class ArticoliTests
             Dim NoCode As Art = AddArt(BizArt, "IL-2")
             Dim OnScale As Art = AddArt(BizArt, "IL-3")
             AddCodCassa(WithCode.ID, "8000000000017")
-            Exec("INSERT INTO Articolo_CodiciBilancia (IDArt, IDBancoBilancia, Codice) VALUES ({0}, 1, '9911')", OnScale.ID)
+            Sql(_Fx.DBParams, "INSERT INTO Articolo_CodiciBilancia (IDArt, IDBancoBilancia, Codice) VALUES ({0}, 1, '9911')", OnScale.ID)
             Dim Cl As Integer = AddLookup("ClusterPrezzi", "Codice", "'C8'", "IDClusterPrezzi")
             Dim PV As Integer = AddLookup("PuntoVendita", "Codice, IDClusterPrezzi", "'PV8', " & Cl, "IDPV")
             Dim OffPV As Integer = NewOfferta(Cl)
@@ -383,8 +375,8 @@ Public Class ArticoliTests
             BizArt.SetAllArticleStatusForECRInitialLoad(New Collection(Of Integer)({PV}))
             Assert.Equal(Articolo_CodStato.In_TBC, BizArt.GetItem(WithCode.ID).CodStato)
             Assert.Equal(Articolo_CodStato.Nuovo, BizArt.GetItem(NoCode.ID).CodStato)
-            Assert.Equal(3, CInt(Exec("SELECT CodStato FROM OffertaTestata WHERE IDOffertaTestata = " & OffPV)))
-            Assert.Equal(2, CInt(Exec("SELECT CodStato FROM OffertaTestata WHERE IDOffertaTestata = " & OffAltro)))
+            Assert.Equal(3, CInt(Sql(_Fx.DBParams, "SELECT CodStato FROM OffertaTestata WHERE IDOffertaTestata = " & OffPV)))
+            Assert.Equal(2, CInt(Sql(_Fx.DBParams, "SELECT CodStato FROM OffertaTestata WHERE IDOffertaTestata = " & OffAltro)))
 
             BizArt.SetAllArticleStatusForScaleInitialLoad()
             Assert.Equal(Articolo_CodStato.In_TBC, BizArt.GetItem(OnScale.ID).CodStato)

@@ -28,12 +28,6 @@ Public Class AssortimentiPanieriTests
         Return IDs
     End Function
 
-    Private Function Esegui(SQL As String) As Integer
-        Using Conn As SqlConnection = New MSSqlServer().OpenDBConn(DB.DBParams, 400, 120)
-            Return CInt(New MSSqlServer().ExecuteScalar(SQL, Conn))
-        End Using
-    End Function
-
     <Fact>
     Public Sub Assortimenti_AddGetUpdDelCheck_WithArticles()
         Dim IDs = NuoviArticoli("AS-A1", "AS-A2")
@@ -43,7 +37,7 @@ Public Class AssortimentiPanieriTests
             Item.Codice = "AS-01" : Item.Descrizione = "Assortimento" : Item.Nota = "nota"
             Ass.AddItem(Item)
             AssArt.AddItems(Item.ID, IDs)
-            Esegui(String.Format("INSERT INTO ClienteFatt (IDAssortimentoArt) VALUES ({0})", Item.ID))
+            Sql(DB.DBParams, "INSERT INTO ClienteFatt (IDAssortimentoArt) VALUES ({0})", Item.ID)
             Dim Letto = Ass.GetItem(Item.ID)
             Assert.Equal("nota", Letto.Nota)
             Assert.Equal(2, Letto.NumArt)
@@ -69,7 +63,7 @@ Public Class AssortimentiPanieriTests
             AssArt.AddItems(Item.ID, IDs)
             Ass.DelItem(Letto)
             Assert.Equal(-1, Ass.GetItem(Item.ID).ID)
-            Assert.Equal(0, Esegui("SELECT COUNT(*) FROM AssortimentoArt_Articoli WHERE IDAssortimentoArt = " & Item.ID))
+            Assert.Equal(0, CInt(Sql(DB.DBParams, "SELECT COUNT(*) FROM AssortimentoArt_Articoli WHERE IDAssortimentoArt = " & Item.ID)))
         End Using
     End Sub
 
@@ -86,15 +80,15 @@ Public Class AssortimentiPanieriTests
 
             Dim Conta = "SELECT COUNT(*) FROM PaniereArt_Articoli WHERE IDPaniereArt = " & Item.ID
             PanArt.AddItems(Item.ID, IDs)
-            Assert.Equal(3, Esegui(Conta))
+            Assert.Equal(3, CInt(Sql(DB.DBParams, Conta)))
             Dim Legame As New PanieriArtArt.PaniereArtArt With {.IDPaniereArt = Item.ID, .IDArt = IDs(1)}
             PanArt.DelItem(Legame)
-            Assert.Equal(0, Esegui(Conta & " AND IDArt = " & IDs(1)))
-            Assert.Equal(2, Esegui(Conta))
+            Assert.Equal(0, CInt(Sql(DB.DBParams, Conta & " AND IDArt = " & IDs(1))))
+            Assert.Equal(2, CInt(Sql(DB.DBParams, Conta)))
             PanArt.AddItem(Legame)
-            Assert.Equal(3, Esegui(Conta))
+            Assert.Equal(3, CInt(Sql(DB.DBParams, Conta)))
             PanArt.ClearAll(Item.ID)
-            Assert.Equal(0, Esegui(Conta))
+            Assert.Equal(0, CInt(Sql(DB.DBParams, Conta)))
 
             Dim Nuovo As New PanieriArt.PaniereArt
             Nuovo.SetDefault()
@@ -115,7 +109,7 @@ Public Class AssortimentiPanieriTests
             PanArt.AddItems(Item.ID, IDs)
             Pan.DelItem(Letto)
             Assert.Equal(-1, Pan.GetItem(Item.ID).ID)
-            Assert.Equal(0, Esegui(Conta))
+            Assert.Equal(0, CInt(Sql(DB.DBParams, Conta)))
         End Using
     End Sub
 

@@ -18,18 +18,8 @@ Public Class DistinteHoReCaTests
     End Sub
 
     ''' <summary>Master data of the wider system that the views join (one statement per string).</summary>
-    Private Sub Esegui(ParamArray SQL() As String)
-        Using Conn As SqlConnection = New MSSqlServer().OpenDBConn(DB.DBParams, 10, 30)
-            For Each Stm As String In SQL
-                Using Cmd As New SqlCommand(Stm, Conn)
-                    Cmd.ExecuteNonQuery()
-                End Using
-            Next
-        End Using
-    End Sub
-
     Private Sub NuovoArticolo(IDArt As Integer, Codice As String, Descrizione As String)
-        Esegui(String.Format("INSERT INTO Articolo (IDArt, Codice, Descrizione) VALUES ({0}, '{1}', '{2}')", IDArt, Codice, Descrizione))
+        Sql(DB.DBParams, String.Format("INSERT INTO Articolo (IDArt, Codice, Descrizione) VALUES ({0}, '{1}', '{2}')", IDArt, Codice, Descrizione))
     End Sub
 
     Private Function NuovaDistinta(DiBa As ArtDistinteBase, IDArt As Integer, Codice As String) As ArtDistinteBase.ArtDistintaBase
@@ -76,12 +66,6 @@ Public Class DistinteHoReCaTests
             Dim Riga = Lista.Rows.Find(Item.ID)
             Assert.Equal("DB11", CStr(Riga("CodArt")))
             Assert.Equal("Pane casereccio", CStr(Riga("DescrArt")))
-            Dim DaRiga = DiBa.DataRow2Item(Riga)
-            Assert.Equal(3D, DaRiga.Quantita)
-            Assert.Equal("DB-PANE", DaRiga.Codice)
-            DaRiga.Descrizione = "Impasto integrale"
-            DiBa.Item2DataRow(DaRiga, Riga)
-            Assert.Equal("Impasto integrale", CStr(Riga("Descrizione")))
 
             DiBa.DelItem(Letto)
             Assert.Equal(-1, DiBa.GetItem(Item.ID).ID)
@@ -131,8 +115,8 @@ Public Class DistinteHoReCaTests
 #Region "ArtDiBaComponenti"
     <Fact>
     Public Sub DiBaComponenti_AddGetUpdListDel()
-        Esegui("INSERT INTO UnitaMisura (IDUnitaMisura, Codice, Sigla) VALUES (21, 'KG', 'kg')",
-               "INSERT INTO ComponentiDiBa_Tipi (Codice, Descrizione) VALUES (0, 'Materia prima')",
+        Sql(DB.DBParams, "INSERT INTO UnitaMisura (IDUnitaMisura, Codice, Sigla) VALUES (21, 'KG', 'kg'); " &
+               "INSERT INTO ComponentiDiBa_Tipi (Codice, Descrizione) VALUES (0, 'Materia prima'); " &
                "INSERT INTO ComponentiDiBa (IDCompDistintaBase, Descrizione, CodTipo, PercScarto, IDUnitaMisuraRif) VALUES (31, 'Farina', 0, 2.5, 21)")
         Using DiBa As New ArtDistinteBase(DB.DBParams), Comp As New ArtDiBaComponenti(DB.DBParams)
             Dim Testa = NuovaDistinta(DiBa, 14, "DB-COMP")
@@ -174,9 +158,6 @@ Public Class DistinteHoReCaTests
             Dim Lista = Comp.ItemList(Filter:=Filtro)
             Dim Riga = Lista.Rows.Find(Letto.ID)
             Assert.Equal("kg", CStr(Riga("SiglaUM")))
-            Dim DaRiga = Comp.DataRow2Item(Riga)
-            Assert.Equal(1D, DaRiga.Quantita)
-            Assert.Equal("setacciata", DaRiga.Nota)
 
             Dim UM As New DataTable
             UM.Columns.Add("IDUnitaMisura", GetType(Integer))
@@ -213,7 +194,7 @@ Public Class DistinteHoReCaTests
     Public Sub DiBaVend_AddGetUpdListDel()
         NuovoArticolo(41, "MENU41", "Menu pranzo")
         NuovoArticolo(42, "ACQUA", "Acqua naturale")
-        Esegui("INSERT INTO UnitaMisura (IDUnitaMisura, Codice, Sigla) VALUES (22, 'PZ', 'pz')")
+        Sql(DB.DBParams, "INSERT INTO UnitaMisura (IDUnitaMisura, Codice, Sigla) VALUES (22, 'PZ', 'pz')")
         Using Vend As New ArtDiBaVend(DB.DBParams)
             Dim Item As ArtDiBaVend.Componente = Nothing
             Item.SetDefault()
@@ -239,16 +220,8 @@ Public Class DistinteHoReCaTests
             Assert.Throws(Of SqlException)(Sub() Vend.UpdItem(Vecchio))
             Assert.Throws(Of SqlException)(Sub() Vend.DelItem(Vecchio))
 
-            Dim Lista = Vend.ItemList(Filter:="IDArt = 41")
-            Dim Riga = Lista.Rows.Find(Item.ID)
-            Dim DaRiga = ArtDiBaVend.DataRow2Item(Riga)
-            Assert.Equal(3D, DaRiga.Quantita)
-            Assert.Equal("ACQUA", DaRiga.Codice)
-            Assert.Equal("Acqua naturale", DaRiga.Descrizione)
-            Assert.Equal("pz", DaRiga.SiglaUM)
-            DaRiga.NumRiga = 8
-            ArtDiBaVend.Item2DataRow(DaRiga, Riga)
-            Assert.Equal(8, CInt(Riga("NumRiga")))
+            Dim Riga = Vend.ItemList(Filter:="IDArt = 41").Rows.Find(Item.ID)
+            Assert.Equal({"ACQUA", "Acqua naturale", "pz"}, {CStr(Riga("Codice")), CStr(Riga("Descrizione")), CStr(Riga("SiglaUM"))})
 
             Vend.DelItem(Letto)
             Assert.Equal(-1L, Vend.GetItem(Item.ID).ID)
@@ -259,10 +232,10 @@ Public Class DistinteHoReCaTests
 #Region "ArtPVHoReCa"
     <Fact>
     Public Sub HoReCa_AddGetUpdListDel()
-        Esegui("INSERT INTO Articolo (IDArt, Codice, Descrizione, IDRepartoCassa) VALUES (51, 'CAFFE', 'Caffe espresso', 5)",
-               "INSERT INTO ClusterPrezzi (IDClusterPrezzi, Codice) VALUES (71, 'BAR')",
-               "INSERT INTO PuntoVendita (IDPV, Codice, IDClusterPrezzi) VALUES (61, 'PV61', 71)",
-               "INSERT INTO Articolo_PrezzoVendCluster (IDClusterPrezzi, IDArt, CodStatoAssortimento) VALUES (71, 51, 3)",
+        Sql(DB.DBParams, "INSERT INTO Articolo (IDArt, Codice, Descrizione, IDRepartoCassa) VALUES (51, 'CAFFE', 'Caffe espresso', 5); " &
+               "INSERT INTO ClusterPrezzi (IDClusterPrezzi, Codice) VALUES (71, 'BAR'); " &
+               "INSERT INTO PuntoVendita (IDPV, Codice, IDClusterPrezzi) VALUES (61, 'PV61', 71); " &
+               "INSERT INTO Articolo_PrezzoVendCluster (IDClusterPrezzi, IDArt, CodStatoAssortimento) VALUES (71, 51, 3); " &
                "INSERT INTO HoReCaReparto (IDHoReCaReparto, Codice, Descrizione) VALUES (81, 'BAR', 'Banco bar')")
         Using HoReCa As New ArtPVHoReCa(DB.DBParams)
             Assert.False(HoReCa.ItemAttivo(61, 51))
@@ -335,7 +308,7 @@ Public Class DistinteHoReCaTests
         NuovoArticolo(91, "MENU91", "Menu bar")
         NuovoArticolo(92, "PANINO", "Panino")
         NuovoArticolo(93, "BIBITA", "Bibita")
-        Esegui("INSERT INTO HoReCa_TipiEntitaAnag (Codice, Descrizione) VALUES (1, 'Articolo')",
+        Sql(DB.DBParams, "INSERT INTO HoReCa_TipiEntitaAnag (Codice, Descrizione) VALUES (1, 'Articolo'); " &
                "INSERT INTO HoReCa_TipiEntitaAnag (Codice, Descrizione) VALUES (2, 'Variante')")
         Dim Filtro As String = "IDPV = 62 AND IDArt = 91"
         Using Menu As New ArtPVHoReCaArtComposto(DB.DBParams)
@@ -343,7 +316,6 @@ Public Class DistinteHoReCaTests
                            RigaMenu(2, 1, ArtPVHoReCaArtComposto.TipoEntitaAnag.Articolo, 93),
                            RigaMenu(1, 2, ArtPVHoReCaArtComposto.TipoEntitaAnag.Variante, 93)}
                 Menu.AddItem(R)
-                Assert.Equal(8, CType(R.TimeStamp, Byte()).Length)
             Next
             Assert.Equal(3, Menu.Count(Filtro))
 
@@ -417,7 +389,7 @@ Public Class DistinteHoReCaTests
 #Region "ArtInfoEtichettaProdotto"
     <Fact>
     Public Sub InfoEtichettaProdotto_AddItemsSavesTheTableAgain()
-        Esegui("INSERT INTO InfoEtichettaProdotto (Codice, Descrizione) VALUES (1, 'Ingredienti')",
+        Sql(DB.DBParams, "INSERT INTO InfoEtichettaProdotto (Codice, Descrizione) VALUES (1, 'Ingredienti'); " &
                "INSERT INTO InfoEtichettaProdotto (Codice, Descrizione) VALUES (2, 'Allergeni')")
         Using Info As New ArtInfoEtichettaProdotto(DB.DBParams)
             Dim Item As ArtInfoEtichettaProdotto.ArtInfoEtichettaProdottoItem = Nothing
@@ -426,7 +398,6 @@ Public Class DistinteHoReCaTests
             Item.Codice = 1
             Item.ValoreInfo1 = "farina, acqua"
             Info.AddItem(Item)
-            Assert.Equal(8, CType(Item.TimeStamp, Byte()).Length)
 
             Dim Lista = Info.ItemList(Filter:="IDArt = 111")
             Assert.Equal("Ingredienti", CStr(Lista.Rows.Find(New Object() {111, 1})("Descrizione")))

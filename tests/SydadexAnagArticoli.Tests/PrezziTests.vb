@@ -8,13 +8,6 @@ Imports PVC = Sydadex.Anag.Articoli.ArtPrezziVendCluster
 ''' <summary>Data of the wider system the price tests need: VAT 22%, clusters 1 (store 1) and 2, supplier 1.</summary>
 Friend Module DatiPrezzi
 
-    Friend Function Sql(P As MSSqlServer.DBParams, Cmd As String) As Object
-        Dim DB As New MSSqlServer
-        Using Conn As SqlConnection = DB.OpenDBConn(P, 400, 120)
-            Return DB.ExecuteScalar(Cmd, Conn)
-        End Using
-    End Function
-
     Friend Sub Prepara(P As MSSqlServer.DBParams)
         SyncLock GetType(DatiPrezzi)
             If CInt(Sql(P, "SELECT COUNT(*) FROM ClusterPrezzi")) > 0 Then Return

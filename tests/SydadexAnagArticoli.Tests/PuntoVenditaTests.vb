@@ -24,31 +24,22 @@ Public Class PuntoVenditaTests
 
 #Region "Helpers"
 
-    Private Function Sql(Text As String, Optional Tabella As String = Nothing, Optional IDCol As String = Nothing) As Object
-        Dim Ser As New MSSqlServer()
-        Using Conn As SqlConnection = Ser.OpenDBConn(F.DBParams, 10, 30)
-            Dim R = Ser.ExecuteScalar(Text, Conn)
-            If Tabella Is Nothing Then Return R
-            Return Ser.ExecuteScalar(String.Format("SELECT MAX({0}) FROM {1}", IDCol, Tabella), Conn)
-        End Using
-    End Function
-
     Private Shared Function Codice(Prefisso As String) As String
         Return Prefisso & Threading.Interlocked.Increment(Progressivo).ToString()
     End Function
 
     Private Function NuovoPV(Optional IDCluster As Integer = -1, Optional Deposito As Integer = 0) As Integer
-        Return CInt(Sql(String.Format("INSERT INTO PuntoVendita (Codice, Descrizione, IDClusterPrezzi, FLDeposito) VALUES ('{0}', 'Negozio', {1}, {2})",
-                                      Codice("PV"), IDCluster, Deposito), "PuntoVendita", "IDPV"))
+        Return CInt(Sql(F.DBParams, String.Format("INSERT INTO PuntoVendita (Codice, Descrizione, IDClusterPrezzi, FLDeposito) VALUES ('{0}', 'Negozio', {1}, {2})",
+                                      Codice("PV"), IDCluster, Deposito) & "; SELECT MAX(IDPV) FROM PuntoVendita"))
     End Function
 
     Private Function CodPV(IDPV As Integer) As String
-        Return CStr(Sql("SELECT Codice FROM PuntoVendita WHERE IDPV = " & IDPV))
+        Return CStr(Sql(F.DBParams, "SELECT Codice FROM PuntoVendita WHERE IDPV = " & IDPV))
     End Function
 
     Private Function NuovoArt(Optional Colonne As String = "", Optional Valori As String = "") As Integer
-        Return CInt(Sql(String.Format("INSERT INTO Articolo (Codice, Descrizione{1}) VALUES ('{0}', 'Articolo {0}'{2})",
-                                      Codice("ART"), Colonne, Valori), "Articolo", "IDArt"))
+        Return CInt(Sql(F.DBParams, String.Format("INSERT INTO Articolo (Codice, Descrizione{1}) VALUES ('{0}', 'Articolo {0}'{2})",
+                                      Codice("ART"), Colonne, Valori) & "; SELECT MAX(IDArt) FROM Articolo"))
     End Function
 
 #End Region
@@ -97,11 +88,11 @@ Public Class PuntoVenditaTests
 
     <Fact>
     Public Sub ArticoloPV_UltimoPrezzoAcqDelClusterDelNegozio()
-        Dim IDCluster = CInt(Sql("INSERT INTO ClusterPrezzi (Codice) VALUES ('CLA')", "ClusterPrezzi", "IDClusterPrezzi"))
+        Dim IDCluster = CInt(Sql(F.DBParams, "INSERT INTO ClusterPrezzi (Codice) VALUES ('CLA'); SELECT MAX(IDClusterPrezzi) FROM ClusterPrezzi"))
         Dim IDPV = NuovoPV(IDCluster), IDArt = NuovoArt()
         For Each Riga In {IDCluster & ", '2024-01-10 00:00:00.000', 1.11111", IDCluster & ", '2024-02-10 09:30:00.000', 2.22255",
                           IDCluster & ", '2024-03-10 00:00:00.000', 3.5", IDCluster + 100 & ", '2024-02-15 00:00:00.000', 9"}
-            Sql(String.Format("INSERT INTO Articolo_StoricoPrezziAcq (IDArt, CodCausale, IDClusterPrezzi, Data, PrezzoAcq) VALUES ({0}, 1, {1})", IDArt, Riga))
+            Sql(F.DBParams, String.Format("INSERT INTO Articolo_StoricoPrezziAcq (IDArt, CodCausale, IDClusterPrezzi, Data, PrezzoAcq) VALUES ({0}, 1, {1})", IDArt, Riga))
         Next
         Using A As New APV(F.DBParams)
             Assert.Equal(0D, A.GetUltimoPrezzoAcq(IDPV, IDArt, #1/9/2024#))
@@ -115,7 +106,7 @@ Public Class PuntoVenditaTests
     <Fact>
     Public Sub Contatori_GetItem()
         Dim IDPV = NuovoPV(), IDArt = NuovoArt()
-        Sql(String.Format("INSERT INTO Articolo_PuntoVendita_Contatori (IDPV, IDArt, QtaGiacenzaIniziale, QtaAcquistato, ValAcquistato, " &
+        Sql(F.DBParams, String.Format("INSERT INTO Articolo_PuntoVendita_Contatori (IDPV, IDArt, QtaGiacenzaIniziale, QtaAcquistato, ValAcquistato, " &
                           "QtaVenduto, QtaMisuraGiacenza) VALUES ({0}, {1}, 5, 12, 30.25, 7, 3.25)", IDPV, IDArt))
         Using C As New ArticoliPuntoVenditaContatori(F.DBParams)
             Dim It = C.GetItem(IDPV, IDArt)
@@ -201,7 +192,7 @@ Public Class PuntoVenditaTests
     <Fact>
     Public Sub DateScadenza_AddGetUpdDelEFlag()
         Dim IDPV = NuovoPV(), IDArt = NuovoArt(), Giorno = Today.AddDays(30)
-        Dim Esportato = Function(ID As Long) CBool(Sql("SELECT FLEsportato FROM Articolo_DateScadenza WHERE IDArtDataScadenza = " & ID))
+        Dim Esportato = Function(ID As Long) CBool(Sql(F.DBParams, "SELECT FLEsportato FROM Articolo_DateScadenza WHERE IDArtDataScadenza = " & ID))
         Using D As New DS(F.DBParams)
             Dim It = Scadenza(IDPV, IDArt, Giorno)
             D.AddItem(It)
@@ -279,9 +270,9 @@ Public Class PuntoVenditaTests
     <Fact>
     Public Sub Lotti_AddGetUpdDelListEDocumenti()
         Dim IDPV = NuovoPV(), IDPV2 = NuovoPV(), IDArt = NuovoArt()
-        Dim IDForn = Sql("INSERT INTO Fornitore (Codice) VALUES ('FLOT')", "Fornitore", "IDFornitore")
-        Dim IDDoc = CLng(Sql(String.Format("INSERT INTO DocAcqTestata (CodTipoDocAcq, IDPV, IDFornitore, Data, Numero) " &
-                                           "VALUES (3, {0}, {1}, '2024-07-01 00:00:00.000', 'DDT-7')", IDPV, IDForn), "DocAcqTestata", "IDDocAcqTestata"))
+        Dim IDForn = Sql(F.DBParams, "INSERT INTO Fornitore (Codice) VALUES ('FLOT'); SELECT MAX(IDFornitore) FROM Fornitore")
+        Dim IDDoc = CLng(Sql(F.DBParams, String.Format("INSERT INTO DocAcqTestata (CodTipoDocAcq, IDPV, IDFornitore, Data, Numero) " &
+                                           "VALUES (3, {0}, {1}, '2024-07-01 00:00:00.000', 'DDT-7')", IDPV, IDForn) & "; SELECT MAX(IDDocAcqTestata) FROM DocAcqTestata"))
         Using S As New SL(F.DBParams)
             Dim L = NuovoLotto(IDArt, ArtStoricoLotti_TipoDoc.DocAcq, IDDoc, "L'01")
             L.ConservazioneATM = True
@@ -313,11 +304,10 @@ Public Class PuntoVenditaTests
             Assert.Equal(-1L, S.GetItem(L.ID).ID)
 
             ' a transfer: the lot is found on its own rows, or on the transfer's row that carries it
-            Dim IDDocT = CLng(Sql(String.Format("INSERT INTO DocTrasfMerciTestata (IDPV, IDPV2, Numero) VALUES ({0}, {1}, 'TR-1')", IDPV2, IDPV),
-                                  "DocTrasfMerciTestata", "IDDocTrasfMerciTestata"))
+            Dim IDDocT = CLng(Sql(F.DBParams, String.Format("INSERT INTO DocTrasfMerciTestata (IDPV, IDPV2, Numero) VALUES ({0}, {1}, 'TR-1')", IDPV2, IDPV) & "; SELECT MAX(IDDocTrasfMerciTestata) FROM DocTrasfMerciTestata"))
             Dim T = NuovoLotto(IDArt, ArtStoricoLotti_TipoDoc.DocTraf, IDDocT, "LT2")
             S.AddItem(T)
-            Sql(String.Format("INSERT INTO DocTrasfMerciRighe (IDDocTrasfMerciTestata, IDArt, IDLotto, Lotto) VALUES ({0}, {1}, 77, 'LT1')", IDDocT, IDArt))
+            Sql(F.DBParams, String.Format("INSERT INTO DocTrasfMerciRighe (IDDocTrasfMerciTestata, IDArt, IDLotto, Lotto) VALUES ({0}, {1}, 77, 'LT1')", IDDocT, IDArt))
             Assert.Equal(77L, S.GetItemID("LT1", IDArt, ArtStoricoLotti_TipoDoc.DocTraf, IDDocT))
             Letto = S.GetItem(T.ID)
             Assert.Equal(CodPV(IDPV), Letto.DocCodPV2)
@@ -335,7 +325,7 @@ Public Class PuntoVenditaTests
 
     <Fact>
     Public Sub Etichette_ScaffaleProdottoCodiceCassaLottoEReset()
-        Dim IDLayout = CInt(Sql("INSERT INTO LayoutEtichetta (CodTipo, Codice) VALUES (1, 'LS')", "LayoutEtichetta", "IDLayoutEtichetta"))
+        Dim IDLayout = CInt(Sql(F.DBParams, "INSERT INTO LayoutEtichetta (CodTipo, Codice) VALUES (1, 'LS'); SELECT MAX(IDLayoutEtichetta) FROM LayoutEtichetta"))
         Dim IDArt = NuovoArt(", IDLayoutEtichettaStandard, NumEtichetteStandard, IDLayoutEtichettaLotto", String.Format(", {0}, 2, {1}", IDLayout, IDLayout + 50))
         Using E As New ArtEtichetteCodaStampa(F.DBParams)
             Assert.Empty(Coda(E, IDArt))
@@ -366,13 +356,12 @@ Public Class PuntoVenditaTests
 
             E.ResetFlagStampaEtichetteScaffale(IDArt)
             Assert.Equal(4, CInt(Coda(E, IDArt).Single()("NumEtichetteStampare")))
-            Assert.Equal("00000000000000000000", CStr(Sql("SELECT CodCausaleEtichetteStampare FROM Articolo WHERE IDArt = " & IDArt)))
+            Assert.Equal("00000000000000000000", CStr(Sql(F.DBParams, "SELECT CodCausaleEtichetteStampare FROM Articolo WHERE IDArt = " & IDArt)))
             E.ResetFlagStampaEtichetteProdotto(IDArt)
             Assert.Empty(Coda(E, IDArt))
 
             ' with a till code only that row changes, whatever IDArt says
-            Dim IDCod = CInt(Sql(String.Format("INSERT INTO Articolo_CodiciCassa (IDArt, Codice, Prezzo) VALUES ({0}, '{1}', 2.5)", IDArt, Codice("200")),
-                                 "Articolo_CodiciCassa", "IDArtCodCassa"))
+            Dim IDCod = CInt(Sql(F.DBParams, String.Format("INSERT INTO Articolo_CodiciCassa (IDArt, Codice, Prezzo) VALUES ({0}, '{1}', 2.5)", IDArt, Codice("200")) & "; SELECT MAX(IDArtCodCassa) FROM Articolo_CodiciCassa"))
             E.UpdNumEtichetteStampare(IDArt + 1000, 2, IDCod)
             E.UpdIDLayoutEtichettaStampare(IDArt + 1000, 9, IDCod)
             Dim Riga = Coda(E, IDArt).Single()
@@ -403,10 +392,10 @@ Public Class PuntoVenditaTests
         Dim IDArt2 = NuovoArt(", IDGruppoArt", ", " & IDGruppo), IDArt3 = NuovoArt(", IDGruppoArt", ", " & IDGruppo)
         Dim IDOff(2) As Integer
         For i = 0 To 2
-            IDOff(i) = CInt(Sql("INSERT INTO OffertaTestata (CodStato) VALUES (0)", "OffertaTestata", "IDOffertaTestata"))
+            IDOff(i) = CInt(Sql(F.DBParams, "INSERT INTO OffertaTestata (CodStato) VALUES (0); SELECT MAX(IDOffertaTestata) FROM OffertaTestata"))
         Next
         For Each Riga In {IDOff(0) & ", 2, " & IDArt1 & ", 1.99", IDOff(1) & ", 3, " & IDGruppo & ", 4.5", IDOff(2) & ", 2, " & IDArt1 & ", 9"}
-            Sql("INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, PrezzoVendIvato) VALUES (" & Riga & ")")
+            Sql(F.DBParams, "INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipoEntitaAnag, IDEntitaAnag, PrezzoVendIvato) VALUES (" & Riga & ")")
         Next
         Using E As New ArtEtichetteCodaStampa(F.DBParams)
             Assert.Null(E.ItemListOfferta(Nothing))

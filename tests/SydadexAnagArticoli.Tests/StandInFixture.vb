@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports Sydadex.DB.SqlServer
 Imports SqlServerStandIn
 
@@ -35,3 +36,19 @@ Public Class StandInFixture
     End Sub
 
 End Class
+
+''' <summary>Raw SQL for the data of the wider system that the tests set up and read.</summary>
+Friend Module SqlDiProva
+
+    ''' <summary>
+    ''' Runs Cmd (several statements separated by ";" allowed; String.Format with Args when given) and gives
+    ''' the first value of the first result, or Nothing.
+    ''' </summary>
+    Friend Function Sql(P As MSSqlServer.DBParams, Cmd As String, ParamArray Args() As Object) As Object
+        Dim DB As New MSSqlServer
+        Using Conn As SqlConnection = DB.OpenDBConn(P, 400, 120)
+            Return DB.ExecuteScalar(If(Args.Length = 0, Cmd, String.Format(Cmd, Args)), Conn)
+        End Using
+    End Function
+
+End Module

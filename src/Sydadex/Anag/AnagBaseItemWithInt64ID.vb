@@ -6,14 +6,12 @@ Namespace Global.Sydadex.Anag
     Public Class AnagBaseItemWithInt64ID
         Inherits AnagBase
 
-        Protected _IDFieldName As String
         ''' <summary>The timeout, in seconds, of the subclasses' stored procedure calls.</summary>
         Protected _DefTimeout As Integer = MSSqlServer.TIMEOUT_SEC
 
         Public Sub New(ByVal DBParams As MSSqlServer.DBParams, ByVal TableName As String, ByVal ViewName As String,
                        ByVal IDFieldName As String, ByVal KeyFields As String())
             MyBase.New(DBParams, TableName, ViewName, KeyFields)
-            _IDFieldName = IDFieldName
         End Sub
 
     End Class

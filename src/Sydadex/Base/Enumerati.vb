@@ -74,7 +74,7 @@ Namespace Global.Sydadex.Base
             NonDefinito = 0
         End Enum
 
-        ''' <summary>1 is the default type of a new scale code.</summary>
+        ''' <summary>The scale code type (CodTipo); the callers name only NonDefinito.</summary>
         Public Enum ArtCodiceBilancia_Tipo As Short
             NonDefinito = 0
         End Enum

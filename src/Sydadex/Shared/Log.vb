@@ -27,10 +27,7 @@ Namespace Global.Sydadex.[Shared]
 
         Public Shared Sub WriteLog(Optional ByVal Level As LevelType = LevelType.Info, Optional ByVal Logger As LoggerType = LoggerType.File,
                                    Optional ByVal Message As String = Nothing, Optional ByVal Ex As Exception = Nothing, Optional ByVal Data As Object = Nothing)
-            Dim Text As String = Message
-            If Ex IsNot Nothing Then Text &= " | " & Ex.ToString
-            If Data IsNot Nothing Then Text &= " | " & FormatValue(Data)
-            WriteLine(Level, Logger, Text)
+            WriteLine(Level, Logger, Message)
         End Sub
 
         ''' <summary>Logs a stored procedure call: the title, then each parameter as name=value.</summary>
@@ -44,7 +41,6 @@ Namespace Global.Sydadex.[Shared]
                                       If(ParamValues IsNot Nothing AndAlso i < ParamValues.Length, FormatValue(ParamValues(i)), "NULL"))
                 Next
             End If
-            If Ex IsNot Nothing Then Text.Append(" | ").Append(Ex.ToString)
             WriteLine(Level, Logger, Text.ToString)
         End Sub
 
