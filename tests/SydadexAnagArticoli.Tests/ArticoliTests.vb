@@ -258,6 +258,9 @@ Public Class ArticoliTests
             Assert.Equal("IDArt", Dt.PrimaryKey.Single.ColumnName)
             Assert.NotNull(Dt.Rows.Find(B.ID))
             Assert.True(BizArt.ItemList(Nothing, "Codice = 'LS-A'").Columns.Contains("FLInOfferta"))
+            Dim SenzaChiave As DataTable = BizArt.ItemList(New String() {"Codice", "Descrizione"}, "IDArt = " & A.ID, Nothing)
+            Assert.Equal(1, SenzaChiave.Rows.Count) : Assert.Equal("Alfa", CStr(SenzaChiave.Rows(0)("Descrizione")))
+            Assert.Empty(SenzaChiave.PrimaryKey)
 
             Assert.Equal(New Collection(Of Integer)({B.ID, A.ID}), BizArt.GetItemIDs("Codice LIKE 'LS-%'", "Descrizione DESC"))
             Assert.Equal(2, BizArt.Count("Codice LIKE 'LS-%'"))

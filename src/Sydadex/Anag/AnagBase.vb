@@ -6,7 +6,7 @@ Namespace Global.Sydadex.Anag
     ''' <summary>
     ''' Base of the master-data classes over one table and its view. The constructor opens the
     ''' connection that the subclass uses (_DBConn); Dispose closes it. The key fields are the
-    ''' primary key of the lists, in the order given, when they identify the rows.
+    ''' primary key of the lists, in the order given, when the lists hold them and they identify the rows.
     ''' </summary>
     Public Class AnagBase
         Implements IDisposable
@@ -27,7 +27,7 @@ Namespace Global.Sydadex.Anag
 
         ''' <summary>
         ''' The rows of the view: Fields (Nothing for all columns), Filter (a WHERE body) and Sort
-        ''' (an ORDER BY body) as raw SQL. The key fields are the primary key when they identify the rows.
+        ''' (an ORDER BY body) as raw SQL. The key fields are the primary key when Fields holds them and they identify the rows.
         ''' </summary>
         Public Function ItemList(Optional ByVal Fields() As String = Nothing, Optional ByVal Filter As String = Nothing,
                                  Optional ByVal Sort As String = Nothing) As DataTable

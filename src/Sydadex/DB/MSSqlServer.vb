@@ -215,9 +215,10 @@ Namespace Global.Sydadex.DB.SqlServer
             End Using
 
             Dim Keys As String() = If(TypeOf KeyFields Is String, New String() {CStr(KeyFields)}, CType(KeyFields, String()))
-            ' The key fields become the primary key when they identify the rows: a view may give
-            ' several rows with the same key fields.
-            If Keys IsNot Nothing AndAlso Keys.Length > 0 AndAlso DT.DefaultView.ToTable(True, Keys).Rows.Count = DT.Rows.Count Then
+            ' The key fields become the primary key when they are all columns of the result and identify
+            ' the rows: a field list may leave them out, a view may give several rows with the same key fields.
+            If Keys IsNot Nothing AndAlso Keys.Length > 0 AndAlso Array.TrueForAll(Keys, AddressOf DT.Columns.Contains) AndAlso
+               DT.DefaultView.ToTable(True, Keys).Rows.Count = DT.Rows.Count Then
                 DT.PrimaryKey = Array.ConvertAll(Keys, Function(Key) DT.Columns(Key))
             End If
 
