@@ -52,8 +52,8 @@ Public Class ArtCodiciCassa
             NumEtichetteStandard = 1
             NumEtichetteOfferta = 0
             NumEtichetteStampare = 0
-            ' 1/1/1900 stands for no last sale. DataRow2Item uses the same value for a DBNull
-            ' date.
+            ' 1/1/1900 stands for no last sale. GetItem and DataRow2Item use the same value for
+            ' a DBNull date.
             DataUltimaVendita = #1/1/1900#
             IDRaccoltaFid = -1
             IDCategoriaTessFid = -1
@@ -168,7 +168,7 @@ Public Class ArtCodiciCassa
             Item.NumEtichetteStandard = DRArtCodCassa("NumEtichetteStandard")
             Item.NumEtichetteOfferta = DRArtCodCassa("NumEtichetteOfferta")
             Item.NumEtichetteStampare = DRArtCodCassa("NumEtichetteStampare")
-            Item.DataUltimaVendita = DRArtCodCassa("DataUltimaVendita")
+            Item.DataUltimaVendita = If(IsDBNull(DRArtCodCassa("DataUltimaVendita")), #1/1/1900#, DRArtCodCassa("DataUltimaVendita"))
             Item.IDRaccoltaFid = DRArtCodCassa("IDRaccoltaFid")
             Item.IDCategoriaTessFid = DRArtCodCassa("IDCategoriaTessFid")
             Item.CostoPunti = DRArtCodCassa("CostoPunti")
@@ -257,7 +257,7 @@ Public Class ArtCodiciCassa
         If String.IsNullOrEmpty(Codice) Then Return -1
         Dim SQLcmd As String = String.Format("SELECT TOP 1 {0} FROM {1} WHERE {2} = '{3}'", "IDArt", "Articolo_CodiciCassa", "Codice", Replace(Codice, "'", "''"))
         Dim ReturnValue As Object = Me._MSSqlServer.ExecuteScalar(SQLcmd, Me._DBConn)
-        If ReturnValue Is Nothing Then
+        If ReturnValue Is Nothing OrElse IsDBNull(ReturnValue) Then
             Return -1
         Else
             Return CInt(ReturnValue)
@@ -305,7 +305,7 @@ Public Class ArtCodiciCassa
                         If Not Item.Codice.StartsWith("2") Then Return ArtCodiceCassa_CheckItemResult.PrefissoPLUNegozioNonValido
                         If Not (Item.Codice.Length.Equals(6) OrElse Item.Codice.Length.Equals(7)) Then Return ArtCodiceCassa_CheckItemResult.LunghezzaPLUNegozioNonValida
                     Case ArtCodiceCassa_Tipo.PLUBase
-                        If Item.Codice.Length > 5 Then Return ArtCodiceCassa_CheckItemResult.LunghezzaPLUBaseNonValida
+                        If Item.Codice.Length > 6 Then Return ArtCodiceCassa_CheckItemResult.LunghezzaPLUBaseNonValida
                     Case ArtCodiceCassa_Tipo.TicketFid
                         ' -1 is the unset value given by SetDefault, so a loyalty ticket needs
                         ' a points cost, a collection and a card category.

@@ -98,7 +98,7 @@ Public Class ArtDateScadenza
                                             Nothing, _
                                             -1}
         _MSSqlServer.ExecStoredProcedure(salDBSP, _DBConn)
-        Item.ID = CType(salDBSP.IDFieldValue, Integer)
+        Item.ID = CType(salDBSP.IDFieldValue, Int64)
         Item.TimeStamp = salDBSP.TimeStampFieldValue
 
         Log.WriteLog(Log.LevelType.Info, Log.LoggerType.None, _

@@ -44,12 +44,13 @@ Public Class ArtDiBaVend
 	''' <summary>
 	''' Restituisce il campo "IDArtDistintaBaseVend" del primo componente della distinta base per l'articolo
 	''' </summary>
+	''' <param name="IDArt">ID dell'articolo</param>
 	''' <param name="NumRiga">Numero di Riga della DB</param>
 	''' <returns>IDArtDistintaBaseVend</returns>
-	Public Function GetItemID(ByVal NumRiga As Integer) As Long
+	Public Function GetItemID(ByVal IDArt As Integer, ByVal NumRiga As Integer) As Long
 		''Querying
 		Dim oDB As New MSSqlServer
-		Dim SQL As String = String.Format("SELECT TOP 1 {0} FROM {1} WHERE {2} = {3}", "IDArtDistintaBaseVend", "Articolo_DistintaBaseVend", "NumRiga", NumRiga)
+		Dim SQL As String = String.Format("SELECT TOP 1 {0} FROM {1} WHERE {2} = {3} AND {4} = {5}", "IDArtDistintaBaseVend", "Articolo_DistintaBaseVend", "IDArt", IDArt, "NumRiga", NumRiga)
 		Dim CodRes As Object = oDB.ExecuteScalar(SQL, _DBConn)
 
 		If Not CodRes Is Nothing AndAlso Not IsDBNull(CodRes) Then

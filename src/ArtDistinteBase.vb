@@ -61,7 +61,7 @@ Public Class ArtDistinteBase
 	Public Function GetItemCode(ByVal IDArtDistintaBase As Integer) As String
 		''Querying
 		Dim SQL As String = String.Format("SELECT TOP 1 Codice FROM Articolo_DistintaBase WHERE IDArtDistintaBase = {0}", IDArtDistintaBase)
-		Dim CodRes As String = (New MSSqlServer).ExecuteScalar(SQL, _DBConn).ToString.Trim()
+		Dim CodRes As String = If((New MSSqlServer).ExecuteScalar(SQL, _DBConn), String.Empty).ToString.Trim()
 		Return CodRes
 	End Function
 	''' <summary>

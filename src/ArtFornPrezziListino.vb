@@ -44,7 +44,7 @@ Public Class ArtFornPrezziListino
                                              "DataInizioValidita", DataInizioValidita,
                                              "DataFineValidita", DataFineValidita)
         Dim objRes As Object = _MSSqlServer.ExecuteScalar(strSQL, _DBConn)
-        Return If(objRes Is Nothing, -1, CType(objRes, Integer))
+        Return If(objRes Is Nothing, -1, CType(objRes, Long))
     End Function
 
 

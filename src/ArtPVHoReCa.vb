@@ -186,6 +186,12 @@ Public Class ArtPVHoReCa
             ItemHoReCa.IDRepartoCassa = CInt(Reader("IDRepartoCassa"))
             ItemHoReCa.CodStatoAssortimento = CShort(Reader("CodStatoAssortimento"))
             ItemHoReCa.TimeStamp = CObj(Reader("TimeStampCol"))
+            ItemHoReCa.HoReCaCodReparto = Reader("HoReCaCodReparto").ToString
+            ItemHoReCa.HoReCaDescrReparto = Reader("HoReCaDescrReparto").ToString
+            ItemHoReCa.HoReCaCodCentroPrep = Reader("HoReCaCodCentroPrep").ToString
+            ItemHoReCa.HoReCaDescrCentroPrep = Reader("HoReCaDescrCentroPrep").ToString
+            ItemHoReCa.HoReCaCodCentroPrep2 = Reader("HoReCaCodCentroPrep2").ToString
+            ItemHoReCa.HoReCaDescrCentroPrep2 = Reader("HoReCaDescrCentroPrep2").ToString
 
         End If
 

@@ -89,7 +89,7 @@ Public Class ArtStoricoPrezziVend
 
     Public Sub UpdItem(ByRef Item As ArtStoricoPrezzoVend)
         Dim SP As Sydadex.DB.SqlServer.MSSqlServer.SqlDBStoredProc
-        SP = New DB.SqlServer.MSSqlServer.SqlDBStoredProc("uspInsArtStoricoPrzVend", "@TimeStampCol")
+        SP = New DB.SqlServer.MSSqlServer.SqlDBStoredProc("uspUpdArtStoricoPrzVend", "@TimeStampCol")
         With SP
             .ParamNames = {"@IDClusterPrezzi", "@IDArt", "@Data", "@CodCausale",
                            "@PrezzoVendIvato", "@PrezzoVendIvato2", "@PrezzoVendIvato3",

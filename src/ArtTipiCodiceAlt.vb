@@ -102,7 +102,7 @@ Public Class ArtTipiCodiceAlt
 
 #Region " DEL"
     Public Sub DelItem(ByRef Item As ArtTipoCodiceAlt)
-        Dim sp As New SqlDBStoredProc("usDeldArtTipoCodiceAlt")
+        Dim sp As New SqlDBStoredProc("uspDelArtTipoCodiceAlt")
 
         sp.ParamNames = New String() {"@IDArtTipoCodAlt",
                                       "@TimeStampCol"}

@@ -73,7 +73,7 @@ Public Class Articoli
 
     Public Function GetItemCode(ByVal IDArt As Integer) As String
         Dim SQL As String = String.Format("SELECT TOP 1 {0} FROM {1} WHERE {2} = {3}", ArticoloFields.Codice.Name, "Articolo", ArticoloFields.IDArt.Name, IDArt)
-        Return New MSSqlServer().ExecuteScalar(SQL, _DBConn).ToString.Trim
+        Return If(New MSSqlServer().ExecuteScalar(SQL, _DBConn), String.Empty).ToString.Trim
     End Function
 
     Public Function GetItemHoReCaCodeVariante(ByVal IDArt As Integer) As Short

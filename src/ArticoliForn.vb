@@ -174,7 +174,7 @@ Public Class ArticoliForn
              "Fornitore_Articoli", _
              "IDArtForn", IDArtForn)
 
-        Return _MSSqlServer.ExecuteScalar(SQL, _DBConn).ToString
+        Return If(_MSSqlServer.ExecuteScalar(SQL, _DBConn), String.Empty).ToString
 
     End Function
 

@@ -83,6 +83,7 @@ Public Class ArticoloStoricoPrezziAcq
             ScontoPerc = String.Empty
             ScontoMerce = String.Empty
             Ventilazioni = 0
+            PrezzoAcqNetto = 0
 
             TimeStamp = Nothing
         End Sub
@@ -245,6 +246,7 @@ Public Class ArticoloStoricoPrezziAcq
         ItemRow(TableField_IDArt) = Item.IDArt
         ItemRow(TableField_Data) = Item.Data
         ItemRow(TableField_IDFornitore) = Item.IDFornitore
+        ItemRow(TableField_CodArtForn) = Item.CodArtForn
         ItemRow(TableField_CodCausale) = Item.CodCausale
         ItemRow(TableField_PrezzoAcq) = Item.PrezzoAcq
         ItemRow(TableField_CostoAggVal) = Item.CostoAggVal

@@ -290,10 +290,12 @@ Public Class LogicaGestArt
 
                     Articolo = BizArt.GetItem(ArtPrezzoVendCluster.IDArt)
 
-                    ArtPrezzoVendCluster.PrezzoVendIvato = NewPrezziVend(0)
-                    ' The base price is always overwritten, even with zero. Positions 2 to 5
-                    ' keep their current value when the new one is zero.
-                    ArtPrezzoVendCluster.PrezzoVend = MenoIVA(NewPrezziVend(0), Articolo.AliquotaIVA)
+                    ' As in CheckVarPrzVend, a zero new price means "no price": every position,
+                    ' the base one included, keeps its current value when the new one is zero.
+                    If NewPrezziVend(0) <> Decimal.Zero Then
+                        ArtPrezzoVendCluster.PrezzoVendIvato = NewPrezziVend(0)
+                        ArtPrezzoVendCluster.PrezzoVend = MenoIVA(NewPrezziVend(0), Articolo.AliquotaIVA)
+                    End If
 
                     If NewPrezziVend(1) <> Decimal.Zero Then
                         ArtPrezzoVendCluster.PrezzoVendIvato2 = NewPrezziVend(1)
@@ -1050,8 +1052,8 @@ Public Class LogicaGestArt
                             Else
 
                                 ' Same pipe-separated layout as in UpdStoricoPrzAcq. Here,
-                                ' though, field 7 is read as Ventilazioni, and field 8 must
-                                ' hold an integer; an empty supplier id is not accepted.
+                                ' though, field 7 is read as Ventilazioni; an empty supplier id
+                                ' (field 8) means -1, as there.
                                 Dim InfoPrezzoAcqSplitted() As String = InfoPrezzoAcqStorico.Split("|")
 
                                 PrezzoAcqStorico = Decimal.Parse(InfoPrezzoAcqSplitted(0), NumberStyles.Any, CultureInfo.InvariantCulture)
@@ -1061,7 +1063,7 @@ Public Class LogicaGestArt
                                 ScontoPerc = InfoPrezzoAcqSplitted(4)
                                 ScontoMerce = InfoPrezzoAcqSplitted(5)
                                 Ventilazioni = Decimal.Parse(InfoPrezzoAcqSplitted(7), NumberStyles.Any, CultureInfo.InvariantCulture)
-                                IDFornitore = Integer.Parse(InfoPrezzoAcqSplitted(8))
+                                IDFornitore = If(String.IsNullOrEmpty(InfoPrezzoAcqSplitted(8)), -1, Integer.Parse(InfoPrezzoAcqSplitted(8)))
                                 CodArtForn = InfoPrezzoAcqSplitted(9).ToString.Trim()
 
                             End If
@@ -1101,7 +1103,8 @@ Public Class LogicaGestArt
                         End If
 
                         ' PROPAGAZIONE PREZZI VENDITA CLUSTER A ARTICOLI NEL MEDESIMO GRUPPO
-                        If Articolo.IDGruppoArt <> -1 Then
+                        ' (a sale price: only when Articolo was read above for this row)
+                        If Not SalvaSoloPrezzoAcq AndAlso Articolo.IDGruppoArt <> -1 Then
                             PropagaPrezziGruppoArticoli(Articolo.ID, Articolo.IDGruppoArt, artPrezzoVendCluster)
                         End If
 

@@ -28,7 +28,7 @@ IF NOT EXISTS (SELECT 1 FROM Articolo_TipiCodiceAlt WHERE IDArtTipoCodAlt = @IDA
 UPDATE Articolo_TipiCodiceAlt SET Codice = @Codice, Descrizione = @Descrizione, Nota = @Nota WHERE IDArtTipoCodAlt = @IDArtTipoCodAlt;
 SET @TimeStampCol = (SELECT TimeStampCol FROM Articolo_TipiCodiceAlt WHERE IDArtTipoCodAlt = @IDArtTipoCodAlt);
 GO
-CREATE PROCEDURE usDeldArtTipoCodiceAlt
+CREATE PROCEDURE uspDelArtTipoCodiceAlt
     @IDArtTipoCodAlt INT, @TimeStampCol ROWVERSION
 AS
 IF NOT EXISTS (SELECT 1 FROM Articolo_TipiCodiceAlt WHERE IDArtTipoCodAlt = @IDArtTipoCodAlt AND TimeStampCol = @TimeStampCol) RAISERROR('Il tipo codice alternativo è stato modificato o eliminato da un altro utente.', 16, 1);

@@ -35,7 +35,7 @@ CREATE VIEW viewArticolo_CodiciCassa AS
 SELECT cc.IDArtCodCassa, IFNULL(cc.IDArt, -1) AS IDArt, cc.Codice, cc.CodTipo, cc.CodStato, cc.Descrizione,
        cc.NumPezzi, cc.Prezzo, cc.ScontoVal, cc.ScontoPerc, cc.IDLayoutEtichettaStandard, cc.IDLayoutEtichettaOfferta,
        cc.NumEtichetteStandard, cc.NumEtichetteOfferta, cc.NumEtichetteStampare,
-       IFNULL(cc.DataUltimaVendita, '1900-01-01 00:00:00.000') AS DataUltimaVendita,
+       cc.DataUltimaVendita,
        cc.IDRaccoltaFid, cc.IDCategoriaTessFid, cc.CostoPunti, cc.FLEtichettaScaffale, cc.FLEtichettaProdotto,
        cc.DataInserimento, cc.TimeStampCol,
        a.Codice AS CodArt, a.Descrizione AS DescrArt,

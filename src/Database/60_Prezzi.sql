@@ -170,8 +170,20 @@ LEFT JOIN Articolo_StoricoPrezziVend_Causali C ON C.Codice = S.CodCausale
 LEFT JOIN ClusterPrezzi CP ON CP.IDClusterPrezzi = S.IDClusterPrezzi
 GO
 
--- Insert, or update the entry with the same key (UpdItem sends the same procedure).
 CREATE PROCEDURE uspInsArtStoricoPrzVend
+    @IDClusterPrezzi INT, @IDArt INT, @Data DATETIME, @CodCausale TINYINT,
+    @PrezzoVendIvato DECIMAL(18,4), @PrezzoVendIvato2 DECIMAL(18,4), @PrezzoVendIvato3 DECIMAL(18,4),
+    @PrezzoVendIvato4 DECIMAL(18,4), @PrezzoVendIvato5 DECIMAL(18,4),
+    @TimeStampCol ROWVERSION OUTPUT
+AS
+INSERT INTO Articolo_StoricoPrezziVend (IDClusterPrezzi, IDArt, Data, CodCausale,
+    PrezzoVendIvato, PrezzoVendIvato2, PrezzoVendIvato3, PrezzoVendIvato4, PrezzoVendIvato5)
+VALUES (@IDClusterPrezzi, @IDArt, @Data, @CodCausale,
+    @PrezzoVendIvato, @PrezzoVendIvato2, @PrezzoVendIvato3, @PrezzoVendIvato4, @PrezzoVendIvato5);
+SET @TimeStampCol = (SELECT TimeStampCol FROM Articolo_StoricoPrezziVend WHERE IDClusterPrezzi = @IDClusterPrezzi AND IDArt = @IDArt AND Data = @Data);
+GO
+
+CREATE PROCEDURE uspUpdArtStoricoPrzVend
     @IDClusterPrezzi INT, @IDArt INT, @Data DATETIME, @CodCausale TINYINT,
     @PrezzoVendIvato DECIMAL(18,4), @PrezzoVendIvato2 DECIMAL(18,4), @PrezzoVendIvato3 DECIMAL(18,4),
     @PrezzoVendIvato4 DECIMAL(18,4), @PrezzoVendIvato5 DECIMAL(18,4),
@@ -181,11 +193,6 @@ UPDATE Articolo_StoricoPrezziVend SET CodCausale = @CodCausale,
     PrezzoVendIvato = @PrezzoVendIvato, PrezzoVendIvato2 = @PrezzoVendIvato2, PrezzoVendIvato3 = @PrezzoVendIvato3,
     PrezzoVendIvato4 = @PrezzoVendIvato4, PrezzoVendIvato5 = @PrezzoVendIvato5
 WHERE IDClusterPrezzi = @IDClusterPrezzi AND IDArt = @IDArt AND Data = @Data;
-INSERT INTO Articolo_StoricoPrezziVend (IDClusterPrezzi, IDArt, Data, CodCausale,
-    PrezzoVendIvato, PrezzoVendIvato2, PrezzoVendIvato3, PrezzoVendIvato4, PrezzoVendIvato5)
-SELECT @IDClusterPrezzi, @IDArt, @Data, @CodCausale,
-    @PrezzoVendIvato, @PrezzoVendIvato2, @PrezzoVendIvato3, @PrezzoVendIvato4, @PrezzoVendIvato5
-WHERE NOT EXISTS (SELECT 1 FROM Articolo_StoricoPrezziVend WHERE IDClusterPrezzi = @IDClusterPrezzi AND IDArt = @IDArt AND Data = @Data);
 SET @TimeStampCol = (SELECT TimeStampCol FROM Articolo_StoricoPrezziVend WHERE IDClusterPrezzi = @IDClusterPrezzi AND IDArt = @IDArt AND Data = @Data);
 GO
 

@@ -159,7 +159,8 @@ Public Class CodiciTests
     <InlineData("112345", Tipo.PLUNegozio, Esito.PrefissoPLUNegozioNonValido)>
     <InlineData("21234", Tipo.NegozioOut, Esito.LunghezzaPLUNegozioNonValida)>
     <InlineData("2123456", Tipo.NegozioOut, Esito.CodiceValido)>
-    <InlineData("123456", Tipo.PLUBase, Esito.LunghezzaPLUBaseNonValida)>
+    <InlineData("112345", Tipo.PLUBase, Esito.CodiceValido)>
+    <InlineData("1234567", Tipo.PLUBase, Esito.LunghezzaPLUBaseNonValida)>
     Public Sub CheckItem_CodeRules(Codice As String, CodTipo As Tipo, Atteso As Esito)
         Dim Item = NuovoCodCassa(-1, Codice, CodTipo)
         Assert.Equal(Atteso, Cas.CheckItem(Item))

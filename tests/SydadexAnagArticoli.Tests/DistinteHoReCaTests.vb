@@ -49,6 +49,7 @@ Public Class DistinteHoReCaTests
             Assert.True(Item.ID > 0)
 
             Assert.Equal("DB-PANE", DiBa.GetItemCode(Item.ID))
+            Assert.Equal("", DiBa.GetItemCode(-5))
             Assert.Equal(CType(Item.TimeStamp, Byte()), CType(DiBa.GetItemTimeStamp(Item.ID), Byte()))
             Dim Letto = DiBa.GetItem(Item.ID)
             Assert.Equal(11, Letto.IDArt)
@@ -196,6 +197,7 @@ Public Class DistinteHoReCaTests
         NuovoArticolo(42, "ACQUA", "Acqua naturale")
         Sql(DB.DBParams, "INSERT INTO UnitaMisura (IDUnitaMisura, Codice, Sigla) VALUES (22, 'PZ', 'pz')")
         Using Vend As New ArtDiBaVend(DB.DBParams)
+            Sql(DB.DBParams, "INSERT INTO Articolo_DistintaBaseVend (IDArt, IDArtComponente, NumRiga) VALUES (42, 41, 7)")
             Dim Item As ArtDiBaVend.Componente = Nothing
             Item.SetDefault()
             Item.IDArt = 41
@@ -206,8 +208,8 @@ Public Class DistinteHoReCaTests
             Item.Nota = "fredda"
             Vend.AddItem(Item)
             Assert.True(Item.ID > 0)
-            Assert.Equal(Item.ID, Vend.GetItemID(7))
-            Assert.Equal(-1L, Vend.GetItemID(99))
+            Assert.Equal(Item.ID, Vend.GetItemID(41, 7))      ' not article 42's row 7
+            Assert.Equal(-1L, Vend.GetItemID(41, 99))
 
             Dim Letto = Vend.GetItem(Item.ID)
             Assert.Equal(42, Letto.IDArtComponente)

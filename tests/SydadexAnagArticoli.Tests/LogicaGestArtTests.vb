@@ -51,11 +51,13 @@ Public Class LogicaGestArtTests
     <Fact>
     Public Sub PrezziFuturiDiOggiApplicatiAiCluster()
         Dim A As Integer = Chiuso(NuovoArticolo(P, "LG01")), B As Integer = Chiuso(NuovoArticolo(P, "LG02")), C As Integer = NuovoArticolo(P, "LG14")
-        Prezzo(P, A, 1, 1D, 2D) : Prezzo(P, B, 2, 1D, 2D)
+        Dim E As Integer = NuovoArticolo(P, "LG15")
+        Prezzo(P, A, 1, 1D, 2D) : Prezzo(P, B, 2, 1D, 2D) : Prezzo(P, E, 2, 1D, 2D)
         Pianifica(A, 1, Today, SPV.Causale.FlussoDati, 3.05D)
         Pianifica(A, 1, Today.AddDays(-1), SPV.Causale.FlussoDati, 9D)
         Pianifica(B, 2, Today, SPV.Causale.FlussoDati, 2.44D, 1.22D)
         Pianifica(C, 2, Today, SPV.Causale.FlussoDati, 2.44D)
+        Pianifica(E, 2, Today, SPV.Causale.FlussoDati, 0D, 1.5D)
 
         Call New LogicaGestArt(P).CheckApplicazionePrezziVendFuturi(1)
 
@@ -68,6 +70,8 @@ Public Class LogicaGestArtTests
         Assert.Equal(Articolo_CodStato.Aperto, Stato(B))
         ' An article with no price row in the cluster yet gets one.
         Assert.Equal({2.44D, 2D}, {Item(C, 2).PrezzoVendIvato, Item(C, 2).PrezzoVend})
+        ' A zero base price in the entry means "no price": the current one stays.
+        Assert.Equal({2.44D, 2D, 1.5D}, {Item(E, 2).PrezzoVendIvato, Item(E, 2).PrezzoVend, Item(E, 2).PrezzoVendIvato2})
     End Sub
 
     <Theory>
@@ -161,6 +165,8 @@ Public Class LogicaGestArtTests
                                                "SELECT IDArtForn, 1, 1, {1}, '2025-01-01 00:00:00.000' FROM Fornitore_Articoli WHERE IDArt = {0}", IDArt, Prezzo))
                       End Sub
         Listino(L1, 10D)
+        Dim G0 As Integer = NuovoArticolo(P, "LG16", 0)
+        Prezzo(P, G0, 1, 3D, 4D)
         Dim Logica As New LogicaGestArt(P)
 
         ' Without recalculation the sale price stays and the markup follows the new purchase price.
@@ -172,12 +178,16 @@ Public Class LogicaGestArtTests
         Assert.Equal({10D, 12D}, {Item(L1, 1).PrezzoAcq, Item(L1, 1).PrezzoVend})
         Assert.Equal(1, Storico("Articolo_StoricoPrezziAcq", L1, "IDFornitore = -1 AND PrezzoAcq = 10"))
         Assert.Equal(0, Storico("Articolo_StoricoPrezziVend", L1))
+        ' No sale price is saved, so none goes to a group (here an article of group 0).
+        Assert.Equal({3D, 4D}, {Item(G0, 1).PrezzoAcq, Item(G0, 1).PrezzoVend})
 
         ' L1 is now up to date; L2 is saved to every cluster.
         Listino(L2, 5D)
         DS = Logica.GetInfoGestPrzVendArt(1, 1, #2/1/2025#, True, False, 2)
         Assert.Equal({L2}, DS.Tables("Principale").Rows.Cast(Of DataRow).Select(Function(r) CInt(r("IDArt"))).Distinct().ToArray())
+        DS.Tables("Principale").Rows.Find({L2, 1, -1})("InfoPrezzoAcq") = "5|0|0|0|||0|0||FX"      ' no supplier
         Logica.SalvaPrezziVendArt(#2/1/2025#, DS, 1, 1, PropagaPrezziVenditaTraCluster:=True)
+        Assert.Equal(1, Storico("Articolo_StoricoPrezziAcq", L2, "IDFornitore = -1 AND CodArtForn = 'FX'"))
         Assert.Equal({6.25D, 7.625D, 7.625D}, {Item(L2, 1).PrezzoVend, Item(L2, 1).PrezzoVendIvato, Item(L2, 2).PrezzoVendIvato})
     End Sub
 
