@@ -135,7 +135,7 @@ Public Class ArtEtichetteCodaStampa
         ' traced from the log alone.
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.None, _
                    "ArtEtichetteCodaStampa SetFlagEtichettaScaffale", _
-                   SalDBSP.ParamNames, CType(SalDBSP.ParamValues, Object()))
+                   SalDBSP.ParamNames, SalDBSP.ParamValues)
     End Sub
 
     Public Sub SetFlagEtichettaProdotto(ByVal IDArt As Integer, _
@@ -150,7 +150,7 @@ Public Class ArtEtichetteCodaStampa
 
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.None, _
                    "ArtEtichetteCodaStampa SetFlagEtichettaProdotto", _
-                   SalDBSP.ParamNames, CType(SalDBSP.ParamValues, Object()))
+                   SalDBSP.ParamNames, SalDBSP.ParamValues)
     End Sub
 
     Public Sub SetFlagEtichettaProdottoLotto(ByVal IDArt As Integer, _
@@ -168,7 +168,7 @@ Public Class ArtEtichetteCodaStampa
 
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.None, _
                    "ArtEtichetteCodaStampa SetFlagEtichettaProdottoLotto", _
-                   salDBSP.ParamNames, CType(salDBSP.ParamValues, Object()))
+                   salDBSP.ParamNames, salDBSP.ParamValues)
     End Sub
 
     ''' <summary>

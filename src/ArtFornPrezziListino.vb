@@ -235,7 +235,7 @@ Public Class ArtFornPrezziListino
                            "@Nota", "@TimeStampCol", "@IDArtFornPrezzoListino"}
         ' The type is sent as its numeric value. The trailing Nothing and -1L only fill the
         ' output parameters named in the constructor.
-        DBSP.ParamValues = {Item.IDArtForn, Item.IDClusterPrezzi, CType(Item.Tipo, ArtFornPrezzoListino_Tipo).ToString("D"), Item.Prezzo, Item.DataInizioValidita,
+        DBSP.ParamValues = {Item.IDArtForn, Item.IDClusterPrezzi, Item.Tipo.ToString("D"), Item.Prezzo, Item.DataInizioValidita,
                             Item.DataFineValidita, Item.CostoAggVal, Item.CostoAggPerc, Item.ScontoVal, Item.ScontoPerc,
                             Item.Nota, Nothing, -1L}
 
@@ -257,7 +257,7 @@ Public Class ArtFornPrezziListino
                            "@ScontoPerc", "@Nota", "@OriginalTimeStampCol", "@TimeStampCol"}
         ' Item.TimeStamp is sent as the original row version. It must be the value last read,
         ' or the one returned by AddItem or a previous UpdItem.
-        DBSP.ParamValues = {Item.ID, Item.IDArtForn, Item.IDClusterPrezzi, CType(Item.Tipo, ArtFornPrezzoListino_Tipo).ToString("D"), Item.Prezzo,
+        DBSP.ParamValues = {Item.ID, Item.IDArtForn, Item.IDClusterPrezzi, Item.Tipo.ToString("D"), Item.Prezzo,
                             Item.DataInizioValidita, Item.DataFineValidita, Item.CostoAggVal, Item.CostoAggPerc, Item.ScontoVal,
                             Item.ScontoPerc, Item.Nota, Item.TimeStamp, Nothing}
 

@@ -185,7 +185,7 @@ Public Class ArtPVHoReCa
             ItemHoReCa.MaxGustiArtCombinazione = CByte(Reader("MaxGustiArtCombinazione"))
             ItemHoReCa.IDRepartoCassa = CInt(Reader("IDRepartoCassa"))
             ItemHoReCa.CodStatoAssortimento = CShort(Reader("CodStatoAssortimento"))
-            ItemHoReCa.TimeStamp = CObj(Reader("TimeStampCol"))
+            ItemHoReCa.TimeStamp = Reader("TimeStampCol")
             ItemHoReCa.HoReCaCodReparto = Reader("HoReCaCodReparto").ToString
             ItemHoReCa.HoReCaDescrReparto = Reader("HoReCaDescrReparto").ToString
             ItemHoReCa.HoReCaCodCentroPrep = Reader("HoReCaCodCentroPrep").ToString

@@ -338,7 +338,7 @@ Public Class Articoli
         Item.ID = CInt(SqlSP.IDFieldValue)
         Item.TimeStamp = SqlSP.TimeStampFieldValue
 
-        Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "Articoli AddItem", SqlSP.ParamNames, CType(SqlSP.ParamValues, Object()), Nothing)
+        Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "Articoli AddItem", SqlSP.ParamNames, SqlSP.ParamValues, Nothing)
 
     End Sub
 
@@ -423,7 +423,7 @@ Public Class Articoli
         Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
         Item.TimeStamp = SqlSP.TimeStampFieldValue
 
-        Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "Articoli UpdItem", SqlSP.ParamNames, CType(SqlSP.ParamValues, Object()), Nothing)
+        Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "Articoli UpdItem", SqlSP.ParamNames, SqlSP.ParamValues, Nothing)
 
     End Sub
     Public Sub DelItem(ByRef Item As Articolo)
@@ -436,7 +436,7 @@ Public Class Articoli
 
         Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
 
-        Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "Articoli DelItem", SqlSP.ParamNames, CType(SqlSP.ParamValues, Object()), Nothing)
+        Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "Articoli DelItem", SqlSP.ParamNames, SqlSP.ParamValues, Nothing)
 
     End Sub
     Public Sub ResetCodStato(ByVal IDArt As Integer)
@@ -449,7 +449,7 @@ Public Class Articoli
 
         Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
 
-        Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "ResetCodStato Articoli", SqlSP.ParamNames, CType(SqlSP.ParamValues, Object()), Nothing)
+        Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "ResetCodStato Articoli", SqlSP.ParamNames, SqlSP.ParamValues, Nothing)
 
     End Sub
     Public Function GetIDArtByAllCode(ByVal Codice As String) As String()
@@ -563,7 +563,7 @@ Public Class Articoli
 
         Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
 
-        Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "ResetCodStato SetArtStatus", SqlSP.ParamNames, CType(SqlSP.ParamValues, Object()), Nothing)
+        Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "ResetCodStato SetArtStatus", SqlSP.ParamNames, SqlSP.ParamValues, Nothing)
 
     End Sub
     Public Function CheckItem(ByRef Item As Articolo, ByVal CodRequired As Boolean, ByVal CategoriaRequired As Boolean) As Articoli.CheckItemResult

@@ -119,7 +119,7 @@ Public Class ArticoloStoricoPrezziAcq
                                      Item.Data, _
                                      Item.IDFornitore, _
                                      Item.CodArtForn, _
-                                     CType(Item.CodCausale, Causale).ToString("D"), _
+                                     Item.CodCausale.ToString("D"), _
                                      Item.PrezzoAcq, _
                                      Item.CostoAggVal, _
                                      Item.CostoAggPerc, _
@@ -174,7 +174,7 @@ Public Class ArticoloStoricoPrezziAcq
                                      Item.Data, _
                                      Item.IDFornitore, _
                                      Item.CodArtForn, _
-                                     CType(Item.CodCausale, Causale).ToString("D"), _
+                                     Item.CodCausale.ToString("D"), _
                                      Item.PrezzoAcq, _
                                      Item.CostoAggVal, _
                                      Item.CostoAggPerc, _
@@ -258,7 +258,7 @@ Public Class ArticoloStoricoPrezziAcq
         ItemRow(TableField_PrezzoAcqNetto) = Item.PrezzoAcqNetto
 
         If Causali IsNot Nothing Then
-            ItemRow.Item(TableField_DescrCausale) = Causali.Select(String.Concat("Codice", " = ", CType(Item.CodCausale, Causale).ToString("D")), Nothing)(0)("Descrizione").ToString.Trim
+            ItemRow.Item(TableField_DescrCausale) = Causali.Select(String.Concat("Codice", " = ", Item.CodCausale.ToString("D")), Nothing)(0)("Descrizione").ToString.Trim
         End If
 
         If ClusterPrezzi IsNot Nothing Then

@@ -1064,7 +1064,7 @@ Public Class LogicaGestArt
                                 ScontoMerce = InfoPrezzoAcqSplitted(5)
                                 Ventilazioni = Decimal.Parse(InfoPrezzoAcqSplitted(7), NumberStyles.Any, CultureInfo.InvariantCulture)
                                 IDFornitore = If(String.IsNullOrEmpty(InfoPrezzoAcqSplitted(8)), -1, Integer.Parse(InfoPrezzoAcqSplitted(8)))
-                                CodArtForn = InfoPrezzoAcqSplitted(9).ToString.Trim()
+                                CodArtForn = InfoPrezzoAcqSplitted(9).Trim()
 
                             End If
 
