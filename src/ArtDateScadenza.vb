@@ -22,14 +22,14 @@ Public Class ArtDateScadenza
     ''' '20240305'.
     ''' </summary>
     Public Function GetItemID(ByVal IDPV As Integer, ByVal IDArt As Integer, ByVal Data As Date) As Int64
-        Dim argQuery As String = _
+        Dim Query As String = _
             String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5} AND {6} = '{7:yyyyMMdd}'", _
                           "IDArtDataScadenza", _
                           "Articolo_DateScadenza", _
                           "IDPV", IDPV, _
                           "IDArt", IDArt, _
                           "Data", Data)
-        Dim resObj As Object = _MSSqlServer.ExecuteScalar(argQuery, _DBConn)
+        Dim resObj As Object = _MSSqlServer.ExecuteScalar(Query, _DBConn)
         If (Not resObj Is Nothing) Then
             Return CType(resObj, Int64)
         Else
@@ -43,11 +43,11 @@ Public Class ArtDateScadenza
     ''' the caller nothing was found.
     ''' </summary>
     Public Function GetItem(ByVal IDArtDataScadenza As Int64) As ArtDataScadenza
-        Dim argQuery As String = _
+        Dim Query As String = _
             String.Format("SELECT * FROM {0} WHERE {1} = {2}", _
                           "viewArticolo_DateScadenza", _
                           "IDArtDataScadenza", IDArtDataScadenza)
-        Dim dtr As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader(argQuery, _DBConn, CommandBehavior.SingleResult)
+        Dim dtr As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader(Query, _DBConn, CommandBehavior.SingleResult)
         Dim Item As ArtDataScadenza
         ' Without this the fields would hold zero dates and Nothing strings instead of the -1,
         ' 1/1/1900 and empty values the rest of the class treats as unset.
@@ -156,14 +156,14 @@ Public Class ArtDateScadenza
     ''' 0 so the changed row counts as not exported again.
     ''' </summary>
     Public Sub SetEsauritoFlag(ByVal IDArtDataScadenza As Int64, ByVal Data As Date)
-        Dim argExecQuery As String = _
+        Dim ExecQuery As String = _
                 String.Format("UPDATE {0} SET {1} = 1, {2} = '{3:yyyyMMdd HH:mm:ss}', {4} = 0 WHERE {5} = {6}", _
                               "Articolo_DateScadenza", _
                               "FLEsaurito", _
                               "DataEsaurito", Data, _
                               "FLEsportato", _
                               "IDArtDataScadenza", IDArtDataScadenza)
-        _MSSqlServer.ExecuteNonQuery(argExecQuery, _DBConn, 30)
+        _MSSqlServer.ExecuteNonQuery(ExecQuery, _DBConn, 30)
 
         Log.WriteLog(Log.LevelType.Info, Log.LoggerType.None, _
                  String.Format("SetEsauritoFlag IDArtDataScadenza '{0}' DataEsaurito '{1}'", _
@@ -174,12 +174,12 @@ Public Class ArtDateScadenza
     ''' The only method here that sets FLEsportato to 1. The other flag setters reset it to 0.
     ''' </summary>
     Public Sub SetExportFlag(ByVal IDArtDataScadenza As Int64)
-        Dim argExecQuery As String = _
+        Dim ExecQuery As String = _
                 String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {3}", _
                               "Articolo_DateScadenza", _
                               "FLEsportato", _
                               "IDArtDataScadenza", IDArtDataScadenza)
-        _MSSqlServer.ExecuteNonQuery(argExecQuery, _DBConn, 30)
+        _MSSqlServer.ExecuteNonQuery(ExecQuery, _DBConn, 30)
 
         Log.WriteLog(Log.LevelType.Info, Log.LoggerType.None, _
                  String.Format("SetExportFlag IDArtDataScadenza '{0}'", _
@@ -191,13 +191,13 @@ Public Class ArtDateScadenza
     ''' duplicate.
     ''' </summary>
     Public Sub SetDeletedFlag(ByVal IDArtDataScadenza As Int64)
-        Dim argExecQuery As String = _
+        Dim ExecQuery As String = _
                 String.Format("UPDATE {0} SET {1} = 1, {2} = 0 WHERE {3} = {4}", _
                               "Articolo_DateScadenza", _
                               "FLCancellato", _
                               "FLEsportato", _
                               "IDArtDataScadenza", IDArtDataScadenza)
-        _MSSqlServer.ExecuteNonQuery(argExecQuery, _DBConn, 30)
+        _MSSqlServer.ExecuteNonQuery(ExecQuery, _DBConn, 30)
 
         Log.WriteLog(Log.LevelType.Info, Log.LoggerType.None, _
                  String.Format("SetDeletedFlag IDArtDataScadenza '{0}'", _
@@ -219,16 +219,16 @@ Public Class ArtDateScadenza
 
         ' A saved item (ID not -1) excludes its own row, so saving it again unchanged is not
         ' reported as a duplicate. For ID 42 the filter begins "IDArtDataScadenza <> 42 AND ".
-        Dim argIDArtDSclause As String = _
+        Dim IDArtDSclause As String = _
             If(Item.ID = -1, String.Empty, String.Format("{0} <> {1} AND ", "IDArtDataScadenza", Item.ID))
-        Dim argWhere As String = _
+        Dim Filter As String = _
             String.Format("{0}{1} = {2} AND {3} = {4} AND {5} = '{6:yyyyMMdd}' AND {7} = 0", _
-                            argIDArtDSclause, _
+                            IDArtDSclause, _
                             "IDPV", Item.IDPV, _
                             "IDArt", Item.IDArt, _
                             "Data", Item.Data, _
                             "FLCancellato")
-        If (Count(argWhere) = 0) Then
+        If (Count(Filter) = 0) Then
             Return CheckItemResult.OK
         Else
             Return CheckItemResult.DataGiaAssociata

@@ -251,14 +251,14 @@ Public Class ArtEtichetteCodaStampa
     ''' as twenty zeros, no terminal, order 0.
     ''' </summary>
     Public Sub ResetFlagStampaEtichetteScaffale(ByVal IDArt As Integer)
-        Dim argExecQuery As String
-        argExecQuery = _
+        Dim ExecQuery As String
+        ExecQuery = _
             "UPDATE Articolo SET IDLayoutEtichettaStampare = -1, NumEtichetteStampare = 0, " & _
                                 "CodCausaleEtichetteStampare = '00000000000000000000', " & _
                                 "EtichetteCodTerm = '', " & _
                                 "OrdEtichetteFlussoTerm = 0 " & _
                           "WHERE IDArt = {0}"
-        _MSSqlServer.ExecuteNonQuery(String.Format(argExecQuery, IDArt), _DBConn, 30)
+        _MSSqlServer.ExecuteNonQuery(String.Format(ExecQuery, IDArt), _DBConn, 30)
     End Sub
 
     ''' <summary>
@@ -266,12 +266,12 @@ Public Class ArtEtichetteCodaStampa
     ''' labels also clears the order of shelf labels still queued on the same article.
     ''' </summary>
     Public Sub ResetFlagStampaEtichetteProdotto(ByVal IDArt As Integer)
-        Dim argExecQuery As String
-        argExecQuery = _
+        Dim ExecQuery As String
+        ExecQuery = _
             "UPDATE Articolo SET IDLayoutEtichettaProdottoStampare = -1, NumEtichetteProdottoStampare = 0, " & _
                                 "OrdEtichetteFlussoTerm = 0 " & _
                           "WHERE IDArt = {0}"
-        _MSSqlServer.ExecuteNonQuery(String.Format(argExecQuery, IDArt), _DBConn, 30)
+        _MSSqlServer.ExecuteNonQuery(String.Format(ExecQuery, IDArt), _DBConn, 30)
     End Sub
 
     ''' <summary>
@@ -279,11 +279,11 @@ Public Class ArtEtichetteCodaStampa
     ''' article until its own reset.
     ''' </summary>
     Public Sub ResetFlagStampaEtichetteScaffaleCodiceCassa(ByVal IDArtCodCassa As Integer)
-        Dim argExecQuery As String
-        argExecQuery = _
+        Dim ExecQuery As String
+        ExecQuery = _
             "UPDATE Articolo_CodiciCassa SET IDLayoutEtichettaStampare = -1, NumEtichetteStampare = 0 " & _
                           "WHERE IDArtCodCassa = {0}"
-        _MSSqlServer.ExecuteNonQuery(String.Format(argExecQuery, IDArtCodCassa), _DBConn, 30)
+        _MSSqlServer.ExecuteNonQuery(String.Format(ExecQuery, IDArtCodCassa), _DBConn, 30)
     End Sub
 
     ''' <summary>
