@@ -51,10 +51,10 @@ Public Class ArtDiBaVend
 		''Querying
 		Dim oDB As New MSSqlServer
 		Dim SQL As String = String.Format("SELECT TOP 1 {0} FROM {1} WHERE {2} = {3} AND {4} = {5}", "IDArtDistintaBaseVend", "Articolo_DistintaBaseVend", "IDArt", IDArt, "NumRiga", NumRiga)
-		Dim CodRes As Object = oDB.ExecuteScalar(SQL, _DBConn)
+		Dim IDRes As Object = oDB.ExecuteScalar(SQL, _DBConn)
 
-		If Not CodRes Is Nothing AndAlso Not IsDBNull(CodRes) Then
-			Return CodRes
+		If Not IDRes Is Nothing AndAlso Not IsDBNull(IDRes) Then
+			Return IDRes
 		End If
 
 		Return CLng(-1)

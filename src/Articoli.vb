@@ -501,9 +501,9 @@ Public Class Articoli
 
         If Not String.IsNullOrEmpty(Filter) Then SqlOut &= " WHERE " & Filter
 
-        Dim offSet As Integer = (MaxPageRows * (PageNumber - 1)) + 1  'row_number() considera la prima riga come riga "1"
-        Dim fetchSize As Integer = (offSet + (MaxPageRows - 1))
-        SqlOut = String.Format("WITH tmp AS ({0}) SELECT IDArt FROM tmp WHERE RowNum BETWEEN {1} AND {2} ORDER BY RowNum", SqlOut, offSet, fetchSize)
+        Dim FirstRowNum As Integer = (MaxPageRows * (PageNumber - 1)) + 1  'row_number() considera la prima riga come riga "1"
+        Dim LastRowNum As Integer = (FirstRowNum + (MaxPageRows - 1))
+        SqlOut = String.Format("WITH tmp AS ({0}) SELECT IDArt FROM tmp WHERE RowNum BETWEEN {1} AND {2} ORDER BY RowNum", SqlOut, FirstRowNum, LastRowNum)
 
         Dim Res(-1) As String
 
@@ -642,13 +642,13 @@ Public Class Articoli
 
     End Function
     Public Sub UnisciArticolo(ByVal IDArtSorgente As Integer, ByVal IDArtDestinazione As Integer, ByVal EreditaPrezziAcquisto As Boolean, ByVal EreditaPrezziVendita As Boolean)
-        Dim SP As New MSSqlServer
+        Dim DB As New MSSqlServer
         Dim SqlSP As New MSSqlServer.SqlDBStoredProc("uspUnisciArticolo", Nothing, Nothing)
         With SqlSP
             .ParamNames = New String() {"@IDArtSorgente", "@IDArtDestinazione", "@EreditaPrezziAcq", "@EreditaPrezziVend"}
             .ParamValues = New Object() {IDArtSorgente, IDArtDestinazione, EreditaPrezziAcquisto, EreditaPrezziVendita}
         End With
-        SP.ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        DB.ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
     End Sub
     Public Shared Sub Item2DataRow(ByVal Item As Articolo, ByRef ItemRow As DataRow, ByRef UnitaMisura As DataTable)
         ItemRow(ArticoloFields.IDArt.Name) = Item.ID

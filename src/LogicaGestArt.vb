@@ -531,7 +531,7 @@ Public Class LogicaGestArt
 
             Dim rowFilter As String = String.Format("{0} = {1}", ArticoloFields.IDGruppoArt.Name, IDGruppoArt)
             Dim artPrezzoVendCluster As ArtPrezziVendCluster.ArtPrezzoVendCluster
-            Dim newBaseSalePrice, oldBaseSalePrice As Boolean         ' FLAG PER INDICARE CHE IL PREZZO BASE E' DIMINUITO O AUMENTATO
+            Dim VarPrezzoBaseDec, VarPrezzoBaseInc As Boolean         ' FLAG PER INDICARE CHE IL PREZZO BASE E' DIMINUITO O AUMENTATO
 
             If IDArt <> -1 Then
                 rowFilter = rowFilter & " AND IDArt <> " & IDArt
@@ -555,11 +555,11 @@ Public Class LogicaGestArt
 
                     ' The first flag is True when the base price went down, the second when it
                     ' went up. This matches the argument order used in the other label calls.
-                    newBaseSalePrice = (artPrezzoVendCluster.PrezzoVendIvato > Articolo_PrezzoVendCluster.PrezzoVendIvato)
-                    oldBaseSalePrice = (artPrezzoVendCluster.PrezzoVendIvato < Articolo_PrezzoVendCluster.PrezzoVendIvato)
+                    VarPrezzoBaseDec = (artPrezzoVendCluster.PrezzoVendIvato > Articolo_PrezzoVendCluster.PrezzoVendIvato)
+                    VarPrezzoBaseInc = (artPrezzoVendCluster.PrezzoVendIvato < Articolo_PrezzoVendCluster.PrezzoVendIvato)
 
                     BizEtichetteCodaStampa.SetFlagEtichettaScaffale(articolo_Prezzi.ID, 0, False, False,
-                                                                    False, False, newBaseSalePrice, oldBaseSalePrice,
+                                                                    False, False, VarPrezzoBaseDec, VarPrezzoBaseInc,
                                                                     False, Nothing, False)
                 End If
 
@@ -1164,7 +1164,7 @@ Public Class LogicaGestArt
                                     ByVal TipoPrezzoDestinazione As ArtPrezziVendCluster.CodTipoPrezzoDestinazione, ByVal TipoCalcolo As ArtPrezziVendCluster.CodTipoCalcolo,
                                     ByVal ValoreCalcolo As Decimal, ByVal TipoArrotondamento As ArtPrezziVendCluster.CodTipoArrotondamento)
 
-        Dim newPrice, oldPrice, newAliquotaIVA, newPrezzoAcq, newPrezzoVendIvato As Decimal
+        Dim newPrice, oldPrice, newAliquotaIVA, newPrezzoAcq, newPrezzoVend As Decimal
 
         For Each rowPrezzoVend As DataRow In PrezziVend.Rows
 
@@ -1243,11 +1243,11 @@ Public Class LogicaGestArt
                 Case ArtPrezziVendCluster.CodTipoPrezzoDestinazione.PrezzoVendIvato
                     ' For VAT-inclusive destinations the rounded figure is the shelf price.
                     ' Markup and margin are computed on the price less VAT, which
-                    ' newPrezzoVendIvato holds here.
-                    newPrezzoVendIvato = MenoIVA(newPrice, newAliquotaIVA)
-                    rowPrezzoVend("PercRicarico") = CalcolaRicarico(newPrezzoVendIvato, newPrezzoAcq)
-                    rowPrezzoVend("PercMargine") = CalcolaMargine(newPrezzoVendIvato, newPrezzoAcq)
-                    rowPrezzoVend("PrezzoVend") = newPrezzoVendIvato
+                    ' newPrezzoVend holds here.
+                    newPrezzoVend = MenoIVA(newPrice, newAliquotaIVA)
+                    rowPrezzoVend("PercRicarico") = CalcolaRicarico(newPrezzoVend, newPrezzoAcq)
+                    rowPrezzoVend("PercMargine") = CalcolaMargine(newPrezzoVend, newPrezzoAcq)
+                    rowPrezzoVend("PrezzoVend") = newPrezzoVend
                     rowPrezzoVend("PrezzoVendIvato") = newPrice
                 Case ArtPrezziVendCluster.CodTipoPrezzoDestinazione.PrezzoVend2
                     rowPrezzoVend("PercRicarico2") = CalcolaRicarico(newPrice, newPrezzoAcq)
@@ -1255,9 +1255,9 @@ Public Class LogicaGestArt
                     rowPrezzoVend("PrezzoVend2") = newPrice
                     rowPrezzoVend("PrezzoVendIvato2") = PiuIVA(newPrice, newAliquotaIVA)
                 Case ArtPrezziVendCluster.CodTipoPrezzoDestinazione.PrezzoVendIvato2
-                    newPrezzoVendIvato = MenoIVA(newPrice, newAliquotaIVA)
-                    rowPrezzoVend("PercRicarico2") = CalcolaRicarico(newPrezzoVendIvato, newPrezzoAcq)
-                    rowPrezzoVend("PercMargine2") = CalcolaMargine(newPrezzoVendIvato, newPrezzoAcq)
+                    newPrezzoVend = MenoIVA(newPrice, newAliquotaIVA)
+                    rowPrezzoVend("PercRicarico2") = CalcolaRicarico(newPrezzoVend, newPrezzoAcq)
+                    rowPrezzoVend("PercMargine2") = CalcolaMargine(newPrezzoVend, newPrezzoAcq)
                     rowPrezzoVend("PrezzoVend2") = MenoIVA(newPrice, newAliquotaIVA)
                     rowPrezzoVend("PrezzoVendIvato2") = newPrice
                 Case ArtPrezziVendCluster.CodTipoPrezzoDestinazione.PrezzoVend3
@@ -1266,9 +1266,9 @@ Public Class LogicaGestArt
                     rowPrezzoVend("PrezzoVend3") = newPrice
                     rowPrezzoVend("PrezzoVendIvato3") = PiuIVA(newPrice, newAliquotaIVA)
                 Case ArtPrezziVendCluster.CodTipoPrezzoDestinazione.PrezzoVendIvato3
-                    newPrezzoVendIvato = MenoIVA(newPrice, newAliquotaIVA)
-                    rowPrezzoVend("PercRicarico3") = CalcolaRicarico(newPrezzoVendIvato, newPrezzoAcq)
-                    rowPrezzoVend("PercMargine3") = CalcolaMargine(newPrezzoVendIvato, newPrezzoAcq)
+                    newPrezzoVend = MenoIVA(newPrice, newAliquotaIVA)
+                    rowPrezzoVend("PercRicarico3") = CalcolaRicarico(newPrezzoVend, newPrezzoAcq)
+                    rowPrezzoVend("PercMargine3") = CalcolaMargine(newPrezzoVend, newPrezzoAcq)
                     rowPrezzoVend("PrezzoVend3") = MenoIVA(newPrice, newAliquotaIVA)
                     rowPrezzoVend("PrezzoVendIvato3") = newPrice
                 Case ArtPrezziVendCluster.CodTipoPrezzoDestinazione.PrezzoVend4
@@ -1277,9 +1277,9 @@ Public Class LogicaGestArt
                     rowPrezzoVend("PrezzoVend4") = newPrice
                     rowPrezzoVend("PrezzoVendIvato4") = PiuIVA(newPrice, newAliquotaIVA)
                 Case ArtPrezziVendCluster.CodTipoPrezzoDestinazione.PrezzoVendIvato4
-                    newPrezzoVendIvato = MenoIVA(newPrice, newAliquotaIVA)
-                    rowPrezzoVend("PercRicarico4") = CalcolaRicarico(newPrezzoVendIvato, newPrezzoAcq)
-                    rowPrezzoVend("PercMargine4") = CalcolaMargine(newPrezzoVendIvato, newPrezzoAcq)
+                    newPrezzoVend = MenoIVA(newPrice, newAliquotaIVA)
+                    rowPrezzoVend("PercRicarico4") = CalcolaRicarico(newPrezzoVend, newPrezzoAcq)
+                    rowPrezzoVend("PercMargine4") = CalcolaMargine(newPrezzoVend, newPrezzoAcq)
                     rowPrezzoVend("PrezzoVend4") = MenoIVA(newPrice, newAliquotaIVA)
                     rowPrezzoVend("PrezzoVendIvato4") = newPrice
                 Case ArtPrezziVendCluster.CodTipoPrezzoDestinazione.PrezzoVend5
@@ -1288,9 +1288,9 @@ Public Class LogicaGestArt
                     rowPrezzoVend("PrezzoVend5") = newPrice
                     rowPrezzoVend("PrezzoVendIvato5") = PiuIVA(newPrice, newAliquotaIVA)
                 Case ArtPrezziVendCluster.CodTipoPrezzoDestinazione.PrezzoVendIvato5
-                    newPrezzoVendIvato = MenoIVA(newPrice, newAliquotaIVA)
-                    rowPrezzoVend("PercRicarico5") = CalcolaRicarico(newPrezzoVendIvato, newPrezzoAcq)
-                    rowPrezzoVend("PercMargine5") = CalcolaMargine(newPrezzoVendIvato, newPrezzoAcq)
+                    newPrezzoVend = MenoIVA(newPrice, newAliquotaIVA)
+                    rowPrezzoVend("PercRicarico5") = CalcolaRicarico(newPrezzoVend, newPrezzoAcq)
+                    rowPrezzoVend("PercMargine5") = CalcolaMargine(newPrezzoVend, newPrezzoAcq)
                     rowPrezzoVend("PrezzoVend5") = MenoIVA(newPrice, newAliquotaIVA)
                     rowPrezzoVend("PrezzoVendIvato5") = newPrice
             End Select
