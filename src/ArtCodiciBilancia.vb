@@ -88,7 +88,7 @@ Public Class ArtCodiciBilancia
             Me.IDArtCodCassa = -1
             ' Stato 0 has no description row. Item2DataRow shows an empty DescrStato for it
             ' instead of looking it up.
-            Me.Stato = 0
+            Me.Stato = ArtCodiceBilancia_Stato.NonDefinito
             Me.IDBancoBilancia = -1
             Me.Tipo = 1
             Me.Codice = String.Empty
@@ -432,7 +432,7 @@ Public Class ArtCodiciBilancia
                                                                        Item.Tipo))(0)("Descrizione").ToString()
 
         ' Descrizione del stato
-        If Item.Stato = 0 Then
+        If Item.Stato = ArtCodiceBilancia_Stato.NonDefinito Then
             ItemRow("DescrStato") = String.Empty
         Else
             ' Only reached for a non-zero Stato. That value must have a row in

@@ -113,11 +113,11 @@ Public Class ArtCodiciCassa
         End Select
         ' Both queries return IDOffertaDettaglio and IDArtCodCassa, the key columns passed
         ' here. A group entry yields one row per code of every article in the group.
-        Return Me._MSSqlServer.GetDataTable(String.Format(SQLcmd, IDOffertaTestata), Me._DBConn, New String() {"IDOffertaDettaglio", "IDArtCodCassa"}, 360)
+        Return Me._MSSqlServer.GetDataTable(String.Format(SQLcmd, IDOffertaTestata), Me._DBConn, New String() {"IDOffertaDettaglio", "IDArtCodCassa"}, TIMEOUT_SEC)
     End Function
 
     Public Function ItemListVarOfferte() As DataTable
-        Return Me._MSSqlServer.GetDataTable("SELECT * FROM viewArticolo_CodiciCassa_VariazioniOfferte", Me._DBConn, New String() {"IDOffertaDettaglio", "IDArtCodCassa"}, 360)
+        Return Me._MSSqlServer.GetDataTable("SELECT * FROM viewArticolo_CodiciCassa_VariazioniOfferte", Me._DBConn, New String() {"IDOffertaDettaglio", "IDArtCodCassa"}, TIMEOUT_SEC)
     End Function
 
     Public Function ItemListVarCoupons() As DataTable
@@ -127,7 +127,7 @@ Public Class ArtCodiciCassa
         Dim SQLcmd As String = String.Format("SELECT {0} FROM {1} WHERE {2} IN ({3:D},{4:D},{5:D})", "IDCoupon", "Coupon", "CodStato", OffertaTestata_Stato.InLavorazione, OffertaTestata_Stato.Confermata, OffertaTestata_Stato.InVigore)
         SQLcmd = String.Format("SELECT DISTINCT {0} FROM {1} WHERE {2} IN ({3})", "IDArt", "viewCoupon_Articoli", "IDCoupon", SQLcmd)
         SQLcmd = String.Format("SELECT DISTINCT {0}, {1} FROM {2} WHERE {3} IN ({4}) AND {5} <> {6:D}", "IDArt", "Codice", "Articolo_CodiciCassa", "IDArt", SQLcmd, "CodTipo", ArtCodiceCassa_Tipo.TicketFid)
-        Return Me._MSSqlServer.GetDataTable(SQLcmd, Me._DBConn, New String() {"Codice"}, 360)
+        Return Me._MSSqlServer.GetDataTable(SQLcmd, Me._DBConn, New String() {"Codice"}, TIMEOUT_SEC)
     End Function
 
     ''' <summary>
@@ -148,7 +148,7 @@ Public Class ArtCodiciCassa
     Public Shadows Function GetItem(ByVal IDArtCodCassa As Integer) As ArtCodiceCassa
         Dim Item As New ArtCodiceCassa
         Dim SQLcmd As String = String.Format("SELECT * FROM {0} WHERE {1} = {2}", "viewArticolo_CodiciCassa", "IDArtCodCassa", IDArtCodCassa)
-        Dim DRArtCodCassa As SqlDataReader = Me._MSSqlServer.ExecuteReader(SQLcmd, Me._DBConn, CommandBehavior.SingleResult, 360)
+        Dim DRArtCodCassa As SqlDataReader = Me._MSSqlServer.ExecuteReader(SQLcmd, Me._DBConn, CommandBehavior.SingleResult, TIMEOUT_SEC)
         Item.SetDefault()
         ' When no row matches, the item keeps its SetDefault values and ID stays -1.
         If DRArtCodCassa.Read Then
@@ -196,7 +196,7 @@ Public Class ArtCodiciCassa
             Item.NumEtichetteStandard, Item.NumEtichetteOfferta, Item.NumEtichetteStampare, _
             Item.IDRaccoltaFid, Item.IDCategoriaTessFid, Item.CostoPunti, Item.EtichettaScaffale, Item.EtichettaProdotto, _
             Nothing, -1}
-        Me._MSSqlServer.ExecStoredProcedure(mySqlDBSP, Me._DBConn, , 360)
+        Me._MSSqlServer.ExecStoredProcedure(mySqlDBSP, Me._DBConn, , TIMEOUT_SEC)
 
         ' Item is a structure passed ByRef, so the caller's copy receives the new ID and
         ' TimeStamp.
@@ -220,7 +220,7 @@ Public Class ArtCodiciCassa
             Item.NumEtichetteStandard, Item.NumEtichetteOfferta, Item.NumEtichetteStampare, _
             Item.IDRaccoltaFid, Item.IDCategoriaTessFid, Item.CostoPunti, Item.EtichettaScaffale, Item.EtichettaProdotto, _
             Item.TimeStamp, Nothing}
-        Me._MSSqlServer.ExecStoredProcedure(mySqlDBSP, Me._DBConn, , 360)
+        Me._MSSqlServer.ExecStoredProcedure(mySqlDBSP, Me._DBConn, , TIMEOUT_SEC)
 
         ' Refresh the TimeStamp so a later UpdItem or DelItem on the same Item sends the
         ' current value.
@@ -234,7 +234,7 @@ Public Class ArtCodiciCassa
         mySqlDBSP.ParamNames = New String() {"@IDArtCodCassa", "@TimeStampCol"}
         ' Item.TimeStamp must be the value from the last read or write of this row.
         mySqlDBSP.ParamValues = New Object() {Item.ID, Item.TimeStamp}
-        Me._MSSqlServer.ExecStoredProcedure(mySqlDBSP, Me._DBConn, , 360)
+        Me._MSSqlServer.ExecStoredProcedure(mySqlDBSP, Me._DBConn, , TIMEOUT_SEC)
 
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.DB, "ArtCodiciCassa DelItem", mySqlDBSP.ParamNames, mySqlDBSP.ParamValues)
     End Sub
@@ -323,7 +323,7 @@ Public Class ArtCodiciCassa
         Dim mySqlDBSP As New SqlDBStoredProc("uspResetCodStatoArticoloCodiceCassa")
         mySqlDBSP.ParamNames = New String() {"@IDArtCodCassa"}
         mySqlDBSP.ParamValues = New Object() {IDArtCodCassa}
-        Me._MSSqlServer.ExecStoredProcedure(mySqlDBSP, Me._DBConn, , 360)
+        Me._MSSqlServer.ExecStoredProcedure(mySqlDBSP, Me._DBConn, , TIMEOUT_SEC)
 
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.DB, "ArtCodiciCassa ResetCodStato", mySqlDBSP.ParamNames, mySqlDBSP.ParamValues)
     End Sub
@@ -379,7 +379,7 @@ Public Class ArtCodiciCassa
         Dim mySqlDBSP As New SqlDBStoredProc("uspGeneraCodicePLUBreve")
         mySqlDBSP.ParamNames = New String() {"@IDArt"}
         mySqlDBSP.ParamValues = New Object() {IDArt}
-        Me._MSSqlServer.ExecStoredProcedure(mySqlDBSP, Me._DBConn, , 360)
+        Me._MSSqlServer.ExecStoredProcedure(mySqlDBSP, Me._DBConn, , TIMEOUT_SEC)
     End Sub
 
     Public Function GetLastItemID(ByVal IDArt As Integer) As Integer

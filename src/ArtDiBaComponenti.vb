@@ -73,7 +73,7 @@ Public Class ArtDiBaComponenti
 
         Dim ItemIDs As Long() = {}
 
-        Dim rdr As SqlDataReader = New MSSqlServer().ExecuteReader(SQLcmd, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim rdr As SqlDataReader = New MSSqlServer().ExecuteReader(SQLcmd, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
 
         While rdr.Read
             ReDim Preserve ItemIDs(ItemIDs.GetUpperBound(0) + 1)
@@ -102,7 +102,7 @@ Public Class ArtDiBaComponenti
         Dim SQLCmd = String.Format("SELECT * FROM {0} WHERE {1} = {2}",
                                    "viewArticolo_DistintaBase_Componenti", "IDArtDistinaBaseComp", IDArtDistinaBaseComp)
 
-        Dim rdr As SqlDataReader = New MSSqlServer().ExecuteReader(SQLCmd, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim rdr As SqlDataReader = New MSSqlServer().ExecuteReader(SQLCmd, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
 
         GetItem = Nothing
 
@@ -225,7 +225,7 @@ Public Class ArtDiBaComponenti
         If Not String.IsNullOrEmpty(Filter) Then SQLCmd &= " WHERE " & Filter
         If Not String.IsNullOrEmpty(Sort) Then SQLCmd &= " ORDER BY " & Sort
 
-        Return New MSSqlServer().GetDataTable(SQLCmd, _DBConn, "IDArtDistinaBaseComp", 360)
+        Return New MSSqlServer().GetDataTable(SQLCmd, _DBConn, "IDArtDistinaBaseComp", MSSqlServer.TIMEOUT_SEC)
     End Function
 
     Public Function ItemListSchema() As DataTable

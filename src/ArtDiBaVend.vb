@@ -71,7 +71,7 @@ Public Class ArtDiBaVend
 		'Querying
 		Dim oDB As New MSSqlServer
 		Dim Stm As String = String.Format("SELECT * FROM {0} WHERE {1} = {2}", "viewArticolo_DistintaBaseVend", "IDArtDistintaBaseVend", IDArtDistintaBase)
-		Dim SQLRdr As SqlClient.SqlDataReader = oDB.ExecuteReader(Stm, _DBConn, CommandBehavior.SingleResult, 360)
+		Dim SQLRdr As SqlClient.SqlDataReader = oDB.ExecuteReader(Stm, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
 		If SQLRdr.Read Then
 			With ADBV
 				.ID = SQLRdr("IDArtDistintaBaseVend")
@@ -107,7 +107,7 @@ Public Class ArtDiBaVend
 							 Item.Nota,
 							 Nothing, -1L}
 		Dim oDB As New MSSqlServer
-		oDB.ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, 360)
+		oDB.ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, MSSqlServer.TIMEOUT_SEC)
 
 		'Storing new ID and TS
 		Item.ID = SProc.IDFieldValue
@@ -132,7 +132,7 @@ Public Class ArtDiBaVend
 							 Item.Nota,
 							Item.TimeStamp, Nothing}
 		Dim oDB As New MSSqlServer
-		oDB.ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, 360)
+		oDB.ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, MSSqlServer.TIMEOUT_SEC)
 
 		'Storing new TS
 		Item.TimeStamp = SProc.TimeStampFieldValue
@@ -147,7 +147,7 @@ Public Class ArtDiBaVend
 		SProc.ParamNames = {"@IDArtDistintaBaseVend", "@TimeStampCol"}
 		SProc.ParamValues = {Item.ID, Item.TimeStamp}
 		Dim oDB As New MSSqlServer
-		oDB.ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, 360)
+		oDB.ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, MSSqlServer.TIMEOUT_SEC)
 	End Sub
 	''' <summary>
 	''' Costruisce un DataTable con la lista dei Componenti
@@ -173,7 +173,7 @@ Public Class ArtDiBaVend
 		End If
 
 		Dim oDB As New MSSqlServer
-		Dim DTab As DataTable = oDB.GetDataTable(SQL, _DBConn, "IDArtDistintaBaseVend", 360, Nothing)
+		Dim DTab As DataTable = oDB.GetDataTable(SQL, _DBConn, "IDArtDistintaBaseVend", MSSqlServer.TIMEOUT_SEC, Nothing)
 
 		Return DTab
 	End Function

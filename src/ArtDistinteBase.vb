@@ -87,7 +87,7 @@ Public Class ArtDistinteBase
 
 		''Querying
 		Dim SQL As String = String.Format("SELECT * FROM {0} WHERE IDArtDistintaBase = {1}", "viewArticolo_DistintaBase", IDArtDistintaBase)
-		Dim SQLRdr As SqlClient.SqlDataReader = (New MSSqlServer).ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult, 360)
+		Dim SQLRdr As SqlClient.SqlDataReader = (New MSSqlServer).ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
 		If SQLRdr.Read Then
 			With ADB
 				.ID = SQLRdr("IDArtDistintaBase")
@@ -117,7 +117,7 @@ Public Class ArtDistinteBase
 			 Nothing, -1}
 
 		Dim oDB As New MSSqlServer
-		oDB.ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, 360)
+		oDB.ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, MSSqlServer.TIMEOUT_SEC)
 
 		'Storing new ID and TS
 		Item.ID = SProc.IDFieldValue
@@ -135,7 +135,7 @@ Public Class ArtDistinteBase
 		SProc.ParamValues = {Item.ID, Item.IDArt, Item.Codice, Item.Descrizione, Item.Quantita, Item.Tempo, Item.Nota,
 					Item.TimeStamp, Nothing}
 		Dim oDB As New MSSqlServer
-		oDB.ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, 360)
+		oDB.ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, MSSqlServer.TIMEOUT_SEC)
 
 		'Storing new TS
 		Item.TimeStamp = SProc.TimeStampFieldValue
@@ -149,7 +149,7 @@ Public Class ArtDistinteBase
 		Dim SProc As New MSSqlServer.SqlDBStoredProc("uspDelArtDistintaBase", Nothing, Nothing)
 		SProc.ParamNames = {"@IDArtDistintaBase", "@TimeStampCol"}
 		SProc.ParamValues = {Item.ID, Item.TimeStamp}
-		Call (New MSSqlServer).ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, 360)
+		Call (New MSSqlServer).ExecStoredProcedure(SProc, _DBConn, MSSqlServer.ReturnValueType.none, MSSqlServer.TIMEOUT_SEC)
 	End Sub
 	''' <summary>
 	''' Costruisce un DataTable con la lista delle DISTINTE BASE relative ad articoli
@@ -175,7 +175,7 @@ Public Class ArtDistinteBase
 		End If
 
 		Dim oDB As New MSSqlServer
-		Dim DTab As DataTable = oDB.GetDataTable(SQL, _DBConn, "IDArtDistintaBase", 360, Nothing)
+		Dim DTab As DataTable = oDB.GetDataTable(SQL, _DBConn, "IDArtDistintaBase", MSSqlServer.TIMEOUT_SEC, Nothing)
 
 		Return DTab
 	End Function

@@ -150,7 +150,7 @@ Public Class ArtFornPrezziListino
         Dim strSQL As String = String.Format("SELECT * FROM {0} WHERE {1} = {2}",
                                              "viewFornitore_Articoli_PrezziListino",
                                              "IDArtFornPrezzoListino", IDArtFornPrezzoListino)
-        Dim DRItm As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim DRItm As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
         Dim objRes As New ArtFornPrezzoListino : objRes.SetDefault()
 
         ' When no row has this ID, the caller gets the SetDefault values, so ID stays -1.
@@ -194,7 +194,7 @@ Public Class ArtFornPrezziListino
         If Not String.IsNullOrEmpty(Sort) Then strSQL += String.Format(" ORDER BY {0}", Sort)
 
         Dim colRes As New ObjectModel.Collection(Of ArtFornPrezzoListino) : Dim objRes As New ArtFornPrezzoListino
-        Dim DRItm As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim DRItm As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
 
         Do While DRItm.Read()
 
@@ -239,7 +239,7 @@ Public Class ArtFornPrezziListino
                             Item.DataFineValidita, Item.CostoAggVal, Item.CostoAggPerc, Item.ScontoVal, Item.ScontoPerc,
                             Item.Nota, Nothing, -1L}
 
-        _MSSqlServer.ExecStoredProcedure(DBSP, _DBConn, , 360)
+        _MSSqlServer.ExecStoredProcedure(DBSP, _DBConn, , MSSqlServer.TIMEOUT_SEC)
 
         ' Item is ByRef, so the caller receives the new ID and row version.
         Item.ID = CInt(DBSP.IDFieldValue) : Item.TimeStamp = DBSP.TimeStampFieldValue
@@ -261,7 +261,7 @@ Public Class ArtFornPrezziListino
                             Item.DataInizioValidita, Item.DataFineValidita, Item.CostoAggVal, Item.CostoAggPerc, Item.ScontoVal,
                             Item.ScontoPerc, Item.Nota, Item.TimeStamp, Nothing}
 
-        _MSSqlServer.ExecStoredProcedure(DBSP, _DBConn, , 360)
+        _MSSqlServer.ExecStoredProcedure(DBSP, _DBConn, , MSSqlServer.TIMEOUT_SEC)
 
         ' The new row version is stored back, so a following update or delete on the same Item
         ' uses it.
@@ -279,7 +279,7 @@ Public Class ArtFornPrezziListino
         ' Both the ID and the row version the caller last held are required.
         DBSP.ParamValues = {Item.ID, Item.TimeStamp}
 
-        _MSSqlServer.ExecStoredProcedure(DBSP, _DBConn, , 360)
+        _MSSqlServer.ExecStoredProcedure(DBSP, _DBConn, , MSSqlServer.TIMEOUT_SEC)
 
         Log.WriteSPLog(Log.LevelType.Information, , "ArtFornPrezziListino DelItem", DBSP.ParamNames, DBSP.ParamValues)
 

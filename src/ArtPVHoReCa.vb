@@ -161,7 +161,7 @@ Public Class ArtPVHoReCa
         Reader = MSSQL.ExecuteReader(SQL,
                                           _DBConn,
                                           CommandBehavior.SingleResult,
-                                          360)
+                                          MSSqlServer.TIMEOUT_SEC)
 
         ItemHoReCa.SetDefault()
 
@@ -248,7 +248,7 @@ Public Class ArtPVHoReCa
         MSSQL.ExecStoredProcedure(SPDesc,
                                       _DBConn,
                                       MSSQLServer.ReturnValueType.NoReturnValue,
-                                      360)
+                                      MSSqlServer.TIMEOUT_SEC)
 
         Item.ID = SPDesc.IDFieldValue
         Item.TimeStamp = SPDesc.TimeStampFieldValue
@@ -301,7 +301,7 @@ Public Class ArtPVHoReCa
         MSSQL.ExecStoredProcedure(SPDesc,
                                        _DBConn,
                                        MSSQLServer.ReturnValueType.NoReturnValue,
-                                       360)
+                                       MSSqlServer.TIMEOUT_SEC)
 
 
         Item.TimeStamp = SPDesc.TimeStampFieldValue
@@ -320,7 +320,7 @@ Public Class ArtPVHoReCa
                               Item.TimeStamp}
 
         MSSQL = New MSSQLServer
-        MSSQL.ExecStoredProcedure(SPDesc, _DBConn, MSSQLServer.ReturnValueType.NoReturnValue, 360)
+        MSSQL.ExecStoredProcedure(SPDesc, _DBConn, MSSQLServer.ReturnValueType.NoReturnValue, MSSqlServer.TIMEOUT_SEC)
 
 
     End Sub

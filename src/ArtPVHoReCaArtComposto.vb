@@ -62,7 +62,7 @@ Public Class ArtPVHoReCaArtComposto
 
         Dim DB As New DB.SqlServer.MSSqlServer
         Dim MyPrimaryKey() As String = {"IDPV", "IDArt", "CodSottoMenu", "NumRiga"}
-        Return DB.GetDataTable(Query, _DBConn, MyPrimaryKey, 360, Nothing)
+        Return DB.GetDataTable(Query, _DBConn, MyPrimaryKey, MSSqlServer.TIMEOUT_SEC, Nothing)
 
     End Function
 
@@ -78,7 +78,7 @@ Public Class ArtPVHoReCaArtComposto
         Dim DB As New DB.SqlServer.MSSqlServer
         Dim Risultato As SqlClient.SqlDataReader = DB.ExecuteReader(Query, _DBConn,
                                                                     CommandBehavior.SingleResult,
-                                                                    360)
+                                                                    MSSqlServer.TIMEOUT_SEC)
         Dim ritorno As New ArtHoReCaArtComposto
         ritorno.SetDefault()
 

@@ -140,7 +140,7 @@ Partial Public Class ArtPrezziVendCluster : Inherits AnagBase
                             IDArt,
                             "IDClusterPrezzi",
                             IDClusterPrezzi)
-        dr = New MSSqlServer().ExecuteReader(Cmd, _DBConn, CommandBehavior.SingleResult, 360)
+        dr = New MSSqlServer().ExecuteReader(Cmd, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
 
         Dim Item As New ArtPrezzoVendCluster
         Item.SetDefault()
@@ -234,7 +234,7 @@ Partial Public Class ArtPrezziVendCluster : Inherits AnagBase
         ' not unique.
         Return New MSSqlServer().GetDataTable(Cmd, _DBConn, New String() {"IDOffertaDettaglio",
                                               "IDArtPrezzoVendCluster"},
-                                              360)
+                                              MSSqlServer.TIMEOUT_SEC)
     End Function
 
     ''' <summary>
@@ -244,7 +244,7 @@ Partial Public Class ArtPrezziVendCluster : Inherits AnagBase
         Return New MSSqlServer().GetDataTable("SELECT * FROM viewArticolo_PrezzoVendCluster_VariazioniOfferte", _DBConn,
                                               New String() {"IDOffertaDettaglio",
                                               "IDArtPrezzoVendCluster"},
-                                              360)
+                                              MSSqlServer.TIMEOUT_SEC)
     End Function
 
     ''' <summary>
@@ -458,7 +458,7 @@ Partial Public Class ArtPrezziVendCluster : Inherits AnagBase
                           Nothing,
                           -1}
 
-        Call New MSSqlServer().ExecStoredProcedure(Sp, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        Call New MSSqlServer().ExecStoredProcedure(Sp, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
 
         Item.ID = CInt(Sp.IDFieldValue)
         Item.TimeStamp = Sp.TimeStampFieldValue
@@ -494,7 +494,7 @@ Partial Public Class ArtPrezziVendCluster : Inherits AnagBase
                           Item.TimeStamp,
                           Item.TimeStamp}
 
-        Call New MSSqlServer().ExecStoredProcedure(Sp, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        Call New MSSqlServer().ExecStoredProcedure(Sp, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
 
         Item.TimeStamp = Sp.TimeStampFieldValue
 

@@ -68,7 +68,7 @@ Public Class ArtPuntoVenditaMovimenti
         MSSQL.ExecStoredProcedure(SPDesc,
                                   _DBConn,
                                   MSSQLServer.ReturnValueType.NoReturnValue,
-                                  360)
+                                  MSSqlServer.TIMEOUT_SEC)
 
         Item.TimeStamp = SPDesc.TimeStampFieldValue
 
@@ -99,7 +99,7 @@ Public Class ArtPuntoVenditaMovimenti
                               Item.TimeStamp}
 
         MSSQL = New MSSQLServer
-        MSSQL.ExecStoredProcedure(SPDesc, _DBConn, MSSQLServer.ReturnValueType.NoReturnValue, 360)
+        MSSQL.ExecStoredProcedure(SPDesc, _DBConn, MSSQLServer.ReturnValueType.NoReturnValue, MSSqlServer.TIMEOUT_SEC)
 
         Item.TimeStamp = SPDesc.TimeStampFieldValue
 
@@ -125,7 +125,7 @@ Public Class ArtPuntoVenditaMovimenti
             SQL &= " ORDER BY " & Sort
         End If
 
-        Items = MSSQL.GetDataTable(SQL, _DBConn, {"IDPV", "IDArt", "CodTipo", "Data"}, 360, Nothing)
+        Items = MSSQL.GetDataTable(SQL, _DBConn, {"IDPV", "IDArt", "CodTipo", "Data"}, MSSqlServer.TIMEOUT_SEC, Nothing)
 
         ExprField = String.Format("IIF({0} IN (1,5,7,8,11) OR ({1} = 6 And {2} < 0) OR ({3} = 4 AND {4} < 0), {5}, 0)",
                                    "CodTipo", "CodTipo", "Quantita", "CodTipo", "Quantita", "Quantita")

@@ -222,7 +222,7 @@ Public Class ArtStoricoLotti
         If Not String.IsNullOrEmpty(Filter) Then Query &= " WHERE " & Filter
         If Not String.IsNullOrEmpty(Sort) Then Query &= " ORDER BY " & Sort
 
-        Dim Ritorno As DataTable = _MSSqlServer.GetDataTable(Query, _DBConn, "IDLotto", 360, DataTableName)
+        Dim Ritorno As DataTable = _MSSqlServer.GetDataTable(Query, _DBConn, "IDLotto", DB.SqlServer.MSSqlServer.TIMEOUT_SEC, DataTableName)
         If Ritorno.Columns.Contains("QtaEntrata") AndAlso Ritorno.Columns.Contains("QtaUscita") Then
             Ritorno.Columns.Add(New DataColumn("QtaGiacenza", GetType(Decimal), String.Format("[{0}] - [{1}]", "QtaEntrata", "QtaUscita")))
         End If

@@ -120,7 +120,7 @@ Public Class ArtStoricoPrezziVend
 
         Dim DB As New DB.SqlServer.MSSqlServer
         Dim MyPrimaryKey() As String = {TableField_IDClusterPrezzi, TableField_IDArt, TableField_Data}
-        Return DB.GetDataTable(Query, _DBConn, MyPrimaryKey, 360, Nothing)
+        Return DB.GetDataTable(Query, _DBConn, MyPrimaryKey, MSSqlServer.TIMEOUT_SEC, Nothing)
 
     End Function
 

@@ -91,7 +91,7 @@ Public Class Articoli
 
         Dim SqlIns As String = String.Format("SELECT * FROM {0} WHERE {1} = {2}", "viewArticolo", ArticoloFields.IDArt.Name, IDArt)
 
-        Dim dr As SqlDataReader = New MSSqlServer().ExecuteReader(SqlIns, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim dr As SqlDataReader = New MSSqlServer().ExecuteReader(SqlIns, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
         Dim Item As New Articolo
         Item.SetDefault()
         If dr.Read Then
@@ -224,7 +224,7 @@ Public Class Articoli
 
         Dim Res As New Collection(Of Integer)
 
-        Using Reader As SqlDataReader = New MSSqlServer().ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult, 360)
+        Using Reader As SqlDataReader = New MSSqlServer().ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
             While Reader.Read
                 Res.Add(CInt(Reader(ArticoloFields.IDArt.Name)))
             End While
@@ -246,7 +246,7 @@ Public Class Articoli
         If Not String.IsNullOrEmpty(Filter) Then SQL &= " WHERE " & Filter
         If Not String.IsNullOrEmpty(Sort) Then SQL &= " ORDER BY " & Sort
 
-        Return New MSSqlServer().GetDataTable(SQL, _DBConn, ArticoloFields.IDArt.Name, 360, Nothing)
+        Return New MSSqlServer().GetDataTable(SQL, _DBConn, ArticoloFields.IDArt.Name, MSSqlServer.TIMEOUT_SEC, Nothing)
 
     End Function
     Public Function ItemListSchema() As DataTable
@@ -254,7 +254,7 @@ Public Class Articoli
     End Function
     Public Function ItemListVarOfferte() As DataTable
         Dim SQL As String = "SELECT * FROM viewArticolo_VariazioniOfferte"
-        Return New MSSqlServer().GetDataTable(SQL, _DBConn, New String() {VARFields.IDOffertaDettaglio.Name, VARFields.IDArt.Name}, 360, Nothing)
+        Return New MSSqlServer().GetDataTable(SQL, _DBConn, New String() {VARFields.IDOffertaDettaglio.Name, VARFields.IDArt.Name}, MSSqlServer.TIMEOUT_SEC, Nothing)
 
     End Function
     Public Sub AddItem(ByRef Item As Articolo)
@@ -334,7 +334,7 @@ Public Class Articoli
                                          Nothing, -1}
         End With
 
-        Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
         Item.ID = CInt(SqlSP.IDFieldValue)
         Item.TimeStamp = SqlSP.TimeStampFieldValue
 
@@ -420,7 +420,7 @@ Public Class Articoli
                                          Item.TimeStamp, Nothing}
         End With
 
-        Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
         Item.TimeStamp = SqlSP.TimeStampFieldValue
 
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "Articoli UpdItem", SqlSP.ParamNames, SqlSP.ParamValues, Nothing)
@@ -434,7 +434,7 @@ Public Class Articoli
             .ParamValues = New Object() {Item.ID, Item.TimeStamp}
         End With
 
-        Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
 
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "Articoli DelItem", SqlSP.ParamNames, SqlSP.ParamValues, Nothing)
 
@@ -447,7 +447,7 @@ Public Class Articoli
             .ParamValues = New Object() {IDArt}
         End With
 
-        Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
 
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "ResetCodStato Articoli", SqlSP.ParamNames, SqlSP.ParamValues, Nothing)
 
@@ -462,7 +462,7 @@ Public Class Articoli
             .ParamValues = New Object() {Codice.Replace("*", "%").Trim}
         End With
 
-        Using Reader As SqlDataReader = CType(New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.DataReader, 360), SqlDataReader)
+        Using Reader As SqlDataReader = CType(New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.DataReader, MSSqlServer.TIMEOUT_SEC), SqlDataReader)
             ReDim Res(-1)
             While Reader.Read
                 ReDim Preserve Res(Res.GetUpperBound(0) + 1)
@@ -507,7 +507,7 @@ Public Class Articoli
 
         Dim Res(-1) As String
 
-        Using Reader As SqlDataReader = New MSSqlServer().ExecuteReader(SqlOut, _DBConn, CommandBehavior.SingleResult, 360)
+        Using Reader As SqlDataReader = New MSSqlServer().ExecuteReader(SqlOut, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
             While Reader.Read
                 ReDim Preserve Res(Res.GetUpperBound(0) + 1)
                 Res(Res.GetUpperBound(0)) = Reader(ArticoloFields.IDArt.Name).ToString
@@ -561,7 +561,7 @@ Public Class Articoli
             .ParamValues = New Object() {IDArt, CodStato.ToString("D"), If(CheckCodStatoZero, 1, 0)}
         End With
 
-        Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
 
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "ResetCodStato SetArtStatus", SqlSP.ParamNames, SqlSP.ParamValues, Nothing)
 
@@ -576,7 +576,7 @@ Public Class Articoli
         If CategoriaRequired AndAlso Item.IDCategoria = -1 Then Return Articoli.CheckItemResult.CategoriaObbligatoria
         If Item.FLAbilitaGestLotti AndAlso Item.GGConservazioneLotto.Equals(0S) Then Return Articoli.CheckItemResult.GGConservazioneLottoZero
         If Item.FLAbilitaGestLotti AndAlso Item.GGConservazioneLottoATM.Equals(0S) Then Return Articoli.CheckItemResult.GGConservazioneLottoATMZero
-        If Item.HoReCaCodTipoArt = Articolo_HoReCaTipoArt.Variante AndAlso Item.HoReCaCodTipoVariante = 0S Then Return Articoli.CheckItemResult.HoReCaTipoVarianteErrato
+        If Item.HoReCaCodTipoArt = Articolo_HoReCaTipoArt.Variante AndAlso Item.HoReCaCodTipoVariante = HoReCaTipoVar.Nessuno Then Return Articoli.CheckItemResult.HoReCaTipoVarianteErrato
         If Item.FLArtMovMisuraCorpo And Item.PortaleB2B_FLOrdVincoloGiac Then Return Articoli.CheckItemResult.PortaleB2B_ArtMovMisuraCorpo_VincoloGiacNonAttivabile
         Return Articoli.CheckItemResult.OK
     End Function
@@ -638,7 +638,7 @@ Public Class Articoli
         If Not String.IsNullOrEmpty(Filter) Then SQL &= " WHERE " & Filter
         If Not String.IsNullOrEmpty(Sort) Then SQL &= " ORDER BY " & Sort
 
-        Return New MSSqlServer().GetDataTable(SQL, _DBConn, Nothing, 360, Nothing)
+        Return New MSSqlServer().GetDataTable(SQL, _DBConn, Nothing, MSSqlServer.TIMEOUT_SEC, Nothing)
 
     End Function
     Public Sub UnisciArticolo(ByVal IDArtSorgente As Integer, ByVal IDArtDestinazione As Integer, ByVal EreditaPrezziAcquisto As Boolean, ByVal EreditaPrezziVendita As Boolean)
@@ -648,7 +648,7 @@ Public Class Articoli
             .ParamNames = New String() {"@IDArtSorgente", "@IDArtDestinazione", "@EreditaPrezziAcq", "@EreditaPrezziVend"}
             .ParamValues = New Object() {IDArtSorgente, IDArtDestinazione, EreditaPrezziAcquisto, EreditaPrezziVendita}
         End With
-        DB.ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        DB.ExecStoredProcedure(SqlSP, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
     End Sub
     Public Shared Sub Item2DataRow(ByVal Item As Articolo, ByRef ItemRow As DataRow, ByRef UnitaMisura As DataTable)
         ItemRow(ArticoloFields.IDArt.Name) = Item.ID

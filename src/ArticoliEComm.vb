@@ -23,7 +23,7 @@ Public Class ArtImgEComm
         Dim SqlRQF As New MSSqlServer.SqlDBStoredProc("uspInsArtECommImg", "@TimeStampCol", "@IDArtECommImg")
         SqlRQF.ParamNames = {"@IDArt", "@PathImmagine", "@FLImgToEcomm", "@TimeStampCol", "@IDArtECommImg"}
         SqlRQF.ParamValues = {Item.IDArt, Item.PathImmagine, Item.FLImgToEComm, Nothing, -1L}
-        Call New MSSqlServer().ExecStoredProcedure(SqlRQF, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SqlRQF, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, MSSqlServer.TIMEOUT_SEC)
         'il valore della chiave primaria potrebbe anche differire da quello immesso (ad esempio se la logica prevede che un uso automatico sovrascriva un valore impostato manualmente). Dovuota la struttura della SP è necessario utilizzare la chiave primaria restituita come @ParamValue delle altre SP
         Item.ID = SqlRQF.IDFieldValue
         Item.TimeStamp = SqlRQF.TimeStampFieldValue
@@ -33,7 +33,7 @@ Public Class ArtImgEComm
         Dim SqlRQF As New MSSqlServer.SqlDBStoredProc("uspUpdArtImgEComm", "@TimeStampCol", Nothing)
         SqlRQF.ParamNames = {"@IDArtECommImg", "@IDArt", "@PathImmagine", "@FLImgToEcomm", "@OriginalTimeStampCol", "@TimeStampCol"}
         SqlRQF.ParamValues = {Item.ID, Item.IDArt, Item.PathImmagine, Item.FLImgToEComm, Item.TimeStamp, Nothing}
-        Call New MSSqlServer().ExecStoredProcedure(SqlRQF, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SqlRQF, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, MSSqlServer.TIMEOUT_SEC)
         Item.TimeStamp = SqlRQF.TimeStampFieldValue
     End Sub
 
@@ -41,14 +41,14 @@ Public Class ArtImgEComm
         Dim SqlRQF As New MSSqlServer.SqlDBStoredProc("uspDelArtImgEComm", Nothing, Nothing)
         SqlRQF.ParamNames = {"@IDArtECommImg", "@TimeStampCol"}
         SqlRQF.ParamValues = {Item.ID, Item.TimeStamp}
-        Call New MSSqlServer().ExecStoredProcedure(SqlRQF, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SqlRQF, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, MSSqlServer.TIMEOUT_SEC)
     End Sub
 
 #Region "Accesso ai dati"
 #Region "Lettura dati strutturati"
     Public Function GetItem(IDArtECommImg As Long) As ArtImgECommItem
         Dim SQL As String = String.Format("SELECT * FROM {0} WHERE IDArtECommImg = {1}", TableName, IDArtECommImg)
-        Dim dbReader As SqlDataReader = New MSSqlServer().ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim dbReader As SqlDataReader = New MSSqlServer().ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
         Dim objItem As ArtImgECommItem
         objItem.SetDefault()
         If dbReader.Read() Then
@@ -77,7 +77,7 @@ Public Class ArtImgEComm
         If (Not String.IsNullOrEmpty(Sort)) Then
             sSQL &= " ORDER BY " & Sort
         End If
-        Return New MSSqlServer().GetDataTable(sSQL, _DBConn, TableField_ID, 360, Nothing)
+        Return New MSSqlServer().GetDataTable(sSQL, _DBConn, TableField_ID, MSSqlServer.TIMEOUT_SEC, Nothing)
     End Function
 
 #End Region
@@ -152,7 +152,7 @@ Public Class ArtInfoEtichettaProdotto
         Dim SqlRQF As New MSSqlServer.SqlDBStoredProc("uspInsInfoEtichettaProd", "@TimeStampCol", Nothing)
         SqlRQF.ParamNames = {"@IDArt", "@Codice", "@ValoreInfo1", "@ValoreInfo2", "@TimeStampCol"}
         SqlRQF.ParamValues = {Item.IDArt, Item.Codice, Item.ValoreInfo1, Item.ValoreInfo2, Nothing}
-        Call New MSSqlServer().ExecStoredProcedure(SqlRQF, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SqlRQF, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, MSSqlServer.TIMEOUT_SEC)
         Item.TimeStamp = SqlRQF.TimeStampFieldValue
     End Sub
     Public Sub AddItems(Items As DataTable, IDArt As Integer)
@@ -177,7 +177,7 @@ Public Class ArtInfoEtichettaProdotto
         If (Not String.IsNullOrEmpty(Sort)) Then
             sSQL &= " ORDER BY " & Sort
         End If
-        Return New MSSqlServer().GetDataTable(sSQL, _DBConn, {TableField_IDArt, TableField_Codice}, 360, Nothing)
+        Return New MSSqlServer().GetDataTable(sSQL, _DBConn, {TableField_IDArt, TableField_Codice}, MSSqlServer.TIMEOUT_SEC, Nothing)
     End Function
 
     Public Function DataRow2Item(ItemRow As DataRow, IDArt As Integer) As ArtInfoEtichettaProdottoItem

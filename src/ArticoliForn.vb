@@ -186,7 +186,7 @@ Public Class ArticoliForn
     Public Function GetItem(ByVal IDArtForn As Int64) As ArticoloForn
         Dim SQLReader As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader( _
         String.Format("SELECT * FROM {0} WHERE IDArtForn = {1}", "viewFornitore_Articoli", IDArtForn), _
-        _DBConn, CommandBehavior.SingleResult, 360)
+        _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
 
         Dim ItemRes As New ArticoloForn
         ItemRes.SetDefault()
@@ -435,7 +435,7 @@ Public Class ArticoliFornPV
              "IDArtFornPV", IDArtFornPV)
 
         Dim SQLReader As SqlClient.SqlDataReader
-        SQLReader = _MSSqlServer.ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult, 360)
+        SQLReader = _MSSqlServer.ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
 
         Dim ItemRes As New ArticoloFornPV
         ItemRes.SetDefault()

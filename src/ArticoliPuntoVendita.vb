@@ -142,7 +142,7 @@ Public Class ArticoliPuntoVendita
 
         Dim mySQL As String = String.Format("SELECT * FROM {0} WHERE {1} = {2}", ViewName, TableField_ID, IDArtPV)
         Dim ser As MSSqlServer = New MSSqlServer
-        Dim dr As SqlDataReader = ser.ExecuteReader(mySQL, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim dr As SqlDataReader = ser.ExecuteReader(mySQL, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
 
         Item.SetDefault()
 
@@ -202,7 +202,7 @@ Public Class ArticoliPuntoVendita
             Item.DataInventario = Row(TableField_DataInventario)
             Item.PickingCorridoio = Row(TableField_PickingCorridoio)
             Item.PickingLato = If(String.IsNullOrEmpty(Row(TableField_PickingLato).ToString), _
-                                   0, _
+                                   ArticoliPuntoVendita.PickingLato.None, _
                                    Row(TableField_PickingLato))
             Item.PickingHPos = Row(TableField_PickingHPos)
             Item.PickingVPos = Row(TableField_PickingVPos)
@@ -241,7 +241,7 @@ Public Class ArticoliPuntoVendita
                                      }
 
         Dim ser As MSSqlServer = New MSSqlServer
-        ser.ExecStoredProcedure(sqlStoredProc, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        ser.ExecStoredProcedure(sqlStoredProc, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
 
         Item.ID = CInt(sqlStoredProc.IDFieldValue)
         Item.TimeStamp = sqlStoredProc.TimeStampFieldValue
@@ -275,7 +275,7 @@ Public Class ArticoliPuntoVendita
 
         ' Richiama lo Stored Procedure
         Dim ser As MSSqlServer = New MSSqlServer
-        ser.ExecStoredProcedure(sqlStoredProc, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        ser.ExecStoredProcedure(sqlStoredProc, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
 
         ' Recupera le proprietà dallo StoredProc
         Item.TimeStamp = sqlStoredProc.TimeStampFieldValue
@@ -295,7 +295,7 @@ Public Class ArticoliPuntoVendita
 
         ' Richiama lo Stored Procedure
         Dim ser As MSSqlServer = New MSSqlServer
-        ser.ExecStoredProcedure(sqlStoredProc, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        ser.ExecStoredProcedure(sqlStoredProc, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
 
     End Sub
 
@@ -328,7 +328,7 @@ Public Class ArticoliPuntoVendita
         ItemList = ser.GetDataTable(mySQL, _
                                     _DBConn, _
                                     TableField_ID, _
-                                    360, _
+                                    MSSqlServer.TIMEOUT_SEC, _
                                     Nothing)
 
     End Function

@@ -45,7 +45,7 @@ Public Class ArticoliPuntoVenditaContatori
 #Region "Lettura dati strutturati"
     Public Function GetItem(IDPV As Integer, IDArt As Integer) As ArticoloPuntoVenditaContatori
         Dim sSQL As String = String.Format("SELECT * FROM {0} WHERE IDPV = {1} AND IDArt = {2}", "viewArticolo_PuntoVendita_Contatori", IDPV, IDArt)
-        Dim dbReader As SqlDataReader = _MSSqlServer.ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim dbReader As SqlDataReader = _MSSqlServer.ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
         Dim objItem As ArticoloPuntoVenditaContatori
         objItem.SetDefault()
         If dbReader.Read() Then

@@ -131,7 +131,7 @@ Public Class ArticoloStoricoPrezziAcq
                                      Nothing}
 
         Dim ser As MSSqlServer = New MSSqlServer
-        ser.ExecStoredProcedure(sqlStoredProc, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        ser.ExecStoredProcedure(sqlStoredProc, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
 
         Item.TimeStamp = sqlStoredProc.TimeStampFieldValue
 
@@ -187,7 +187,7 @@ Public Class ArticoloStoricoPrezziAcq
 
         ' Richiama lo Stored Procedure
         Dim ser As MSSqlServer = New MSSqlServer
-        ser.ExecStoredProcedure(sqlStoredProc, _DBConn, MSSqlServer.ReturnValueType.None, 360)
+        ser.ExecStoredProcedure(sqlStoredProc, _DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
 
         ' Recupera le proprietà dallo StoredProc
         Item.TimeStamp = sqlStoredProc.TimeStampFieldValue
@@ -225,7 +225,7 @@ Public Class ArticoloStoricoPrezziAcq
         End If
 
         Dim ser As MSSqlServer = New MSSqlServer
-        ItemList = ser.GetDataTable(mySQL, _DBConn, New String() {TableField_IDClusterPrezzi, TableField_IDArt, TableField_Data}, 360, Nothing)
+        ItemList = ser.GetDataTable(mySQL, _DBConn, New String() {TableField_IDClusterPrezzi, TableField_IDArt, TableField_Data}, MSSqlServer.TIMEOUT_SEC, Nothing)
 
     End Function
 

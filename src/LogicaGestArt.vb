@@ -672,7 +672,7 @@ Public Class LogicaGestArt
 
         Using Conn As SqlClient.SqlConnection = db.OpenDBConn(_DBParams, 400, 120)
 
-            Dim DRDR As SqlClient.SqlDataReader = db.ExecStoredProcedure(sp, Conn, MSSqlServer.ReturnValueType.SPDataReader, 360)
+            Dim DRDR As SqlClient.SqlDataReader = db.ExecStoredProcedure(sp, Conn, MSSqlServer.ReturnValueType.SPDataReader, MSSqlServer.TIMEOUT_SEC)
             ' The reader is consumed here, while the connection is still open inside the Using
             ' block.
             DT.Load(DRDR)
@@ -698,7 +698,7 @@ Public Class LogicaGestArt
 
         Using Conn As SqlClient.SqlConnection = db.OpenDBConn(_DBParams, 400, 120)
 
-            Dim DRDR As SqlClient.SqlDataReader = db.ExecStoredProcedure(sp, Conn, MSSqlServer.ReturnValueType.SPDataReader, 360)
+            Dim DRDR As SqlClient.SqlDataReader = db.ExecStoredProcedure(sp, Conn, MSSqlServer.ReturnValueType.SPDataReader, MSSqlServer.TIMEOUT_SEC)
             DT.Load(DRDR)
             ' As above, the procedure must return one row per IDArt.
             DT.PrimaryKey = {DT.Columns("IDArt")}

@@ -36,7 +36,7 @@ Public Class PanieriArt
                             "viewPaniereArt", _
                             "IDPaniereArt", _
                             IDPaniereArt)
-        Dim DAReader As SqlClient.SqlDataReader = MyBase._MSSqlServer.ExecuteReader(SQL, MyBase._DBConn, CommandBehavior.SingleRow Or CommandBehavior.SingleResult, 360)
+        Dim DAReader As SqlClient.SqlDataReader = MyBase._MSSqlServer.ExecuteReader(SQL, MyBase._DBConn, CommandBehavior.SingleRow Or CommandBehavior.SingleResult, MSSqlServer.TIMEOUT_SEC)
         Dim PaniereArt As New PaniereArt
         ' With no matching row the defaults stay, so callers get ID -1 and empty strings instead
         ' of an error.
@@ -69,7 +69,7 @@ Public Class PanieriArt
                                        Item.Nota, _
                                        Nothing, _
                                        -1}
-        MyBase._MSSqlServer.ExecStoredProcedure(SP, MyBase._DBConn, MSSqlServer.ReturnValueType.None, 360)
+        MyBase._MSSqlServer.ExecStoredProcedure(SP, MyBase._DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
         Item.ID = SP.IDFieldValue
         Item.TimeStamp = SP.TimeStampFieldValue
     End Sub
@@ -93,14 +93,14 @@ Public Class PanieriArt
                                        Item.Nota, _
                                        Item.TimeStamp, _
                                        Item.TimeStamp}
-        MyBase._MSSqlServer.ExecStoredProcedure(SP, MyBase._DBConn, MSSqlServer.ReturnValueType.None, 360)
+        MyBase._MSSqlServer.ExecStoredProcedure(SP, MyBase._DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
         Item.TimeStamp = SP.TimeStampFieldValue
     End Sub
     Public Sub DelItem(ByRef Item As PaniereArt)
         Dim SP As New MSSqlServer.SqlDBStoredProc("uspDelPaniereArt", Nothing, Nothing)
         SP.ParamNames = New String() {"@IDPaniereArt", "@TimeStampCol"}
         SP.ParamValues = New Object() {Item.ID, Item.TimeStamp}
-        MyBase._MSSqlServer.ExecStoredProcedure(SP, MyBase._DBConn, MSSqlServer.ReturnValueType.None, 360)
+        MyBase._MSSqlServer.ExecStoredProcedure(SP, MyBase._DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
     End Sub
     ''' <summary>
     ''' Checks run in this order and only the first failure is returned; uniqueness is checked even
@@ -146,7 +146,7 @@ Public Class PanieriArtArt
                                       "@IDArt"}
         SP.ParamValues = New Object() {Item.IDPaniereArt, _
                                        Item.IDArt}
-        MyBase._MSSqlServer.ExecStoredProcedure(SP, MyBase._DBConn, MSSqlServer.ReturnValueType.None, 360)
+        MyBase._MSSqlServer.ExecStoredProcedure(SP, MyBase._DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
         ' The log is written only after the procedure returns without an exception.
         Log.WriteSPLog(Log.LevelType.Information, Log.LoggerType.None, "PanieriArtArt AddItem", SP.ParamNames, SP.ParamValues, Nothing)
     End Sub
@@ -156,7 +156,7 @@ Public Class PanieriArtArt
                                       "@IDArt"}
         SP.ParamValues = New Object() {Item.IDPaniereArt, _
                                        Item.IDArt}
-        MyBase._MSSqlServer.ExecStoredProcedure(SP, MyBase._DBConn, MSSqlServer.ReturnValueType.None, 360)
+        MyBase._MSSqlServer.ExecStoredProcedure(SP, MyBase._DBConn, MSSqlServer.ReturnValueType.None, MSSqlServer.TIMEOUT_SEC)
         Log.WriteSPLog(Log.LevelType.Information, Log.LoggerType.None, "PanieriArtArt DelItem", SP.ParamNames, SP.ParamValues, Nothing)
     End Sub
     ''' <summary>
